@@ -18,7 +18,7 @@ Module Main
             End
         ElseIf Command() = "izyupdate" Then
             'Start update
-            Dim th As New Thread(AddressOf UpdateFiles)
+            Dim th As New Thread(New ParameterizedThreadStart(AddressOf UpdateFiles))
             th.Start(True)
             Form1.ShowDialog()
         ElseIf Command() = "install" Then

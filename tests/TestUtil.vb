@@ -1,0 +1,69 @@
+Imports System.Diagnostics
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the built programs as their users run them (mono, MONO_IOMAP=all, on the Xvfb display of
+''' tests/run.sh) and answers their message boxes: each box's text is copied with Ctrl+C, read back
+''' with xclip and the box is closed with Enter.
+''' </summary>
+Public Module TestUtil
+
+    Public ReadOnly Property InstallRoot As String
+        Get
+            Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(TestUtil).Assembly.Location), "..", "..", "install"))
+        End Get
+    End Property
+
+    Public Function NewTempDir() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "izytest-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    Public Function Tool(ByVal file As String, ByVal args As String) As String
+        Dim psi As New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using p As Process = Process.Start(psi)
+            Dim output As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return output
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Runs exe under mono with args, answers every message box titled boxTitle, and returns the
+    ''' boxes' texts in order. Fails when the program is still running after timeoutSeconds.
+    ''' </summary>
+    Public Function RunWithDialogs(ByVal exe As String, ByVal args As String, ByVal boxTitle As String, Optional ByVal timeoutSeconds As Integer = 60, Optional ByVal home As String = Nothing) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        If home IsNot Nothing Then psi.EnvironmentVariables("HOME") = home
+        Using p As Process = Process.Start(psi)
+            p.BeginOutputReadLine()
+            p.BeginErrorReadLine()
+            Dim watch As Stopwatch = Stopwatch.StartNew()
+            Dim answered As New HashSet(Of String)
+            While Not p.HasExited
+                If watch.Elapsed.TotalSeconds > timeoutSeconds Then
+                    p.Kill()
+                    Throw New TimeoutException(exe & " " & args & " still running; boxes: " & String.Join(" | ", texts))
+                End If
+                For Each win As String In Tool("xdotool", "search --name ""^" & boxTitle & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    If answered.Contains(win) Then Continue For
+                    Thread.Sleep(300)
+                    Tool("xdotool", "key --window " & win & " ctrl+c")
+                    Thread.Sleep(300)
+                    Dim text As String = Tool("timeout", "3 xclip -o -selection clipboard")
+                    texts.Add(text)
+                    answered.Add(win)
+                    Tool("xdotool", "key --window " & win & " Return")
+                Next
+                Thread.Sleep(200)
+            End While
+        End Using
+        Return texts
+    End Function
+
+End Module
