@@ -12,7 +12,7 @@ Public Module TestUtil
 
     Public ReadOnly Property InstallRoot As String
         Get
-            Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(TestUtil).Assembly.Location), "..", "..", "install"))
+            Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(TestUtil).Assembly.Location), ".."))
         End Get
     End Property
 

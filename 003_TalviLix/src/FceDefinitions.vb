@@ -37,6 +37,10 @@ Partial Module FceDefinitions
         Player.PlayPrevious()
     End Sub
 
+    Sub PlayerPause(ByVal request As cRequest)
+        Player.Pause()
+    End Sub
+
     Sub PlayerPlayTrack(ByVal request As cRequest)
 
         Dim xnm As XNamespace = XNamespace.Get("")
@@ -65,7 +69,7 @@ Partial Module FceDefinitions
 
                 ' Any status other than "1" sends the track to the downloader with playSong as the
                 ' follow-up step. Status "1" plays the local file at once.
-                If SQL.SQLoneRow(, "SELECT status FROM song WHERE id='" & Replace(request.xml.Elements(xn_id).Value, "'", "''") & "'", True)("status") <> "1" Then
+                If SQL.SQLoneRow(Nothing, "SELECT status FROM song WHERE id='" & Replace(request.xml.Elements(xn_id).Value, "'", "''") & "'", True)("status") <> "1" Then
                     ' If the download cannot be queued, clients get onPlayerFailed with the id and
                     ' nothing plays.
                     If DownloadManager.AddSong(request.xml.Elements(xn_id).Value, "TAG", True, 2, , True, cDownloader.afterDwlType.playSong, Nothing) = False Then
@@ -81,7 +85,7 @@ Partial Module FceDefinitions
                 ' This element is passed so that SampleDataUrl can add song, interpreter and album
                 ' children. They are read back after the call.
                 Dim sondo As XElement = New XElement(xn_null, "")
-                Dim songdata As String = Media.Item(Media.GetDBid(request.xml.Elements(xn_sampleid).Value, Nothing)).SampleDataUrl(request.xml.Elements(xn_sampleid).Value, request, sondo)
+                Dim songdata As String = Media.db(Media.GetDBid(request.xml.Elements(xn_sampleid).Value, Nothing)).SampleDataUrl(request.xml.Elements(xn_sampleid).Value, request, sondo)
                 ' An empty URL means no sample is available. The failure event carries the
                 ' sampleid as its id.
                 If songdata = "" Then
@@ -101,7 +105,7 @@ Partial Module FceDefinitions
                 ' Called only to fill interpreter through the second argument. The returned value
                 ' is not used here.
                 Media.GetDBid(request.xml.Elements(xn_unsorted).Value, interpreter)
-                Dim file As XElement = Media.Item(4).DWLdataInfo(interpreter & "|%load", Nothing)
+                Dim file As XElement = Media.db(4).DWLdataInfo(interpreter & "|%load", Nothing)
                 ' The storage path and the song path are joined with no separator, so the storage
                 ' path has to end in a backslash. The folder dialog in _ScanDirectorie stores it
                 ' that way.
@@ -200,7 +204,7 @@ Partial Module FceDefinitions
                     ' starting with "5-". An id shorter than two characters throws here, the error
                     ' is logged and no onAlbumEnd is sent.
                     If User.licenseID <> 0 Or request.xml.Elements(xn_id).Value.Substring(0, 2) = "5-" Then
-                        ksStitoveInfo = Media.Item(Media.GetDBid(request.xml.Elements(xn_id).Value, Nothing)).TracksByAlbum(request.xml.Elements(xn_id).Value, request)
+                        ksStitoveInfo = Media.db(Media.GetDBid(request.xml.Elements(xn_id).Value, Nothing)).TracksByAlbum(request.xml.Elements(xn_id).Value, request)
                     End If
                     If ksStitoveInfo Is Nothing Then
                         If Media.local.Exist(request.xml.Elements(xn_id).Value, cLocal.what.album, cLocal.column.id, Nothing, True) = False Then
@@ -402,7 +406,7 @@ abc:
                 Try
                     ' A failed lookup, including no matching row, is swallowed and leaves
                     ' playlistID at 0, so a new playlist is created below.
-                    playlistID = Convert.ToInt32(SQL.SQLoneRow(, "SELECT id FROM playlist WHERE user_id='" & request.userID & "' AND synch_in='" & Replace(request.xml.Elements(xn_synchid).Value, "'", "''") & "' LIMIT 1", True)("id"))
+                    playlistID = Convert.ToInt32(SQL.SQLoneRow(Nothing, "SELECT id FROM playlist WHERE user_id='" & request.userID & "' AND synch_in='" & Replace(request.xml.Elements(xn_synchid).Value, "'", "''") & "' LIMIT 1", True)("id"))
                 Catch ex As Exception
                 End Try
 
@@ -632,7 +636,7 @@ abc:
             Dim mode As Integer = Media.GetDBid(request.xml.Elements(xn_id).Value, interpret)
             Dim response As XElement = New XElement(xn_unsortedadd)
             response.Add(New XElement(xn_id, request.xml.Elements(xn_id).Value))
-            response.Add(Media.Item(mode).DWLdataInfo(interpret & "|%load", Nothing))
+            response.Add(Media.db(mode).DWLdataInfo(interpret & "|%load", Nothing))
 
             request.Send(response, True)
         Catch ex As Exception
@@ -855,6 +859,36 @@ abc:
         ThreadForImport.Join()
     End Sub
 
+    Private Sub _Import(ByVal request As cRequest)
+
+        Dim xnm As XNamespace = XNamespace.Get("")
+        Dim xn_importfinal As XName = xnm.GetName("importfinal")
+        Dim xn_tracks As XName = xnm.GetName("tracks")
+
+        Try
+            Dim cesta As String = DialogSelectDirectory("Vyberte adresář interpreta nebo alba, který chcete načíst do katalogu.", System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyMusic))
+            ' Cancel, or a folder that does not exist, imports nothing.
+            If cesta = "" Then Exit Sub
+            cesta = cesta.TrimEnd("\"c)
+
+            ' A folder with album subfolders is an interpreter. Otherwise the folder is one album
+            ' and its parent folder names the interpreter.
+            Dim struktura As XElement = Media.local.ImportGetInterpreterStructure(cesta)
+            If struktura Is Nothing OrElse struktura.<albums>.Elements.Count = 0 Then struktura = Media.local.ImportGetAlbumStructure(cesta)
+
+            Dim add As Integer = 0
+            Media.local.GUIprocessAdd("import-local", "Probíhá import hudby")
+            For Each album As XElement In struktura.<albums>.Elements
+                add += Media.local.ImportDirectory(album.<id>.Value, struktura.<interpreter>.<name>.Value, album.<name>.Value)
+            Next
+            Media.local.GUIprocessRemove("import-local")
+            request.Send(New XElement(xn_importfinal, New XElement(xn_tracks, add)), True)
+        Catch ex As Exception
+            Log.Add("FceDefinitions._Import", ex.Message, cLog.msgType.critical)
+        End Try
+
+    End Sub
+
     Sub PlayerRemoveQueue(ByVal request As cRequest)
 
         Player.WaitForDWLsongID(0) = ""
@@ -985,7 +1019,7 @@ abc:
 
             ' The timeout comes from the settings. A reply that is not XML makes Parse throw, and
             ' nothing is forwarded.
-            Dim doc As XElement = XElement.Parse(Http.GetContent(UrlArgs("http://203.0.113.10/api.php?{1}", argumenty), 0, False, GlobalSettings.Elements(xn_catalogue).Elements(xn_sylaza).Elements(xn_timeout).Elements(xn_serverapi).Value, request, Http.returnInfo.XML))
+            Dim doc As XElement = XElement.Parse(Http.GetContent(UrlArgs("http://203.0.113.10/api.php?{1}", argumenty), 0, False, GlobalSettings.Elements(xn_catalogue).Elements(xn_sylaza).Elements(xn_timeout).Elements(xn_serverapi).Value, request, 2))
 
             ' Each child of the reply is sent as its own message.
             For Each item As XElement In doc.Elements

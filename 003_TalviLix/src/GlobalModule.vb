@@ -195,7 +195,7 @@ Module GlobalModule
 #End Region
 
     Public Sub InitEvent()
-        Media.temp.DataImport()
+        Media(4).DataImport()
     End Sub
 
     ''' <summary>

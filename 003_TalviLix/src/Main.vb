@@ -29,7 +29,7 @@ Friend Class Main
         End If
 
         If Command() <> "" Then
-            If Command.Substring(0, 4) = "/solsatix" Then
+            If Command.StartsWith("/solsatix") Then
                 For Each prm As String In Command.Substring(5).Split(" ")
                     Dim prmParts() As String = prm.Split(":")
                     Select Case prmParts(0)
@@ -87,7 +87,7 @@ Friend Class Main
 
         User.ServerInit(firstStart)
         Clients = New cClientManager
-        Dim Client As cClient = Clients.connect(New cGUI, "TalviLix GUI")
+        Dim Client As cClientVirtual = Clients.connect(New cGUI, "TalviLix GUI")
         Client.Activate(True)
         WatchDog = New System.Windows.Forms.Timer
         WatchDog.Interval = 5000

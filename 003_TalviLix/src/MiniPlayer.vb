@@ -78,8 +78,8 @@ Partial Class MiniPlayer
         moveDo = False
 
         ' save postion
-        Media.local.Value("miniplayer-position-left") = Left
-        Media.local.Value("miniplayer-position-top") = Top
+        Media.local.options("miniplayer-position-left") = Left
+        Media.local.options("miniplayer-position-top") = Top
 
     End Sub
 
@@ -128,8 +128,8 @@ Partial Class MiniPlayer
             ' A missing or unreadable stored value leaves the position at 0, 0, because any
             ' conversion error is swallowed.
             Try
-                posTop = Convert.ToInt32(Media.local.Value("miniplayer-position-top"))
-                posLeft = Convert.ToInt32(Media.local.Value("miniplayer-position-left"))
+                posTop = Convert.ToInt32(Media.local.options("miniplayer-position-top"))
+                posLeft = Convert.ToInt32(Media.local.options("miniplayer-position-left"))
             Catch
             End Try
 

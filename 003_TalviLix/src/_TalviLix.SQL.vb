@@ -54,7 +54,8 @@ Module SQL
                       ByVal XMLtemplate As String, _
                       Optional ByVal CloseSQLconnect As Boolean = True, _
                       Optional ByVal XMLrootName As String = Nothing, _
-                      Optional ByRef Total As String = Nothing) As XElement
+                      Optional ByRef Total As String = Nothing, _
+                      Optional ByVal Parameters As SQLiteParameter() = Nothing) As XElement
 
         ' Any connection passed in is closed, and the ByRef variable is replaced by the one opened
         ' below.
@@ -97,6 +98,7 @@ Module SQL
 
                 SQLprikaz = SQLconnect.CreateCommand
                 SQLprikaz.CommandText = SQLquery
+                If Parameters IsNot Nothing Then SQLprikaz.Parameters.AddRange(Parameters)
 
                 Dim resultSet As SQLiteDataReader = SQLprikaz.ExecuteReader
 
@@ -118,6 +120,7 @@ Module SQL
                         XMLresult.Add(XElement.Parse(XMLrow))
                     End If
                 End While
+                resultSet.Close()
 
                 'pokud je uveden parametr TOTAL tak i sejme celkovy poce vysledky
                 If Not Total Is Nothing Then
@@ -164,7 +167,8 @@ Module SQL
     'ktery vraci pocet zmenenych dat, napr. v INSERT, UPDATE nebo DELETE prikazu.
     Public Function SQLexecute(ByRef SQLconnect As SQLiteConnection, _
                                 ByVal SQLquery As String, _
-                               Optional ByVal CloseSQLconnect As Boolean = True) As Integer
+                               Optional ByVal CloseSQLconnect As Boolean = True, _
+                               Optional ByVal Parameters As SQLiteParameter() = Nothing) As Integer
 
         Dim finalResult As Integer = 0
         If Not SQLconnect Is Nothing Then SQLconnect.Close()
@@ -179,6 +183,7 @@ Module SQL
                 Dim SQLprikaz As SQLiteCommand = SQLconnect.CreateCommand       'sql prikaz pro zpracovani pozadavku
 
                 SQLprikaz.CommandText = SQLquery
+                If Parameters IsNot Nothing Then SQLprikaz.Parameters.AddRange(Parameters)
 
                 finalResult = SQLprikaz.ExecuteNonQuery
 
@@ -203,7 +208,8 @@ Module SQL
     'je sloupec zapsana do dictionary
     Public Function SQLoneRow(ByRef SQLconnect As SQLiteConnection, _
                               ByVal SQLquery As String, _
-                              Optional ByVal CloseSQLconnect As Boolean = True) As Dictionary(Of String, String)
+                              Optional ByVal CloseSQLconnect As Boolean = True, _
+                              Optional ByVal Parameters As SQLiteParameter() = Nothing) As Dictionary(Of String, String)
 
         If Not SQLconnect Is Nothing Then SQLconnect.Close()
         Dim finalResult As New Dictionary(Of String, String)
@@ -217,6 +223,7 @@ Module SQL
 
                 Dim SQLprikaz As SQLiteCommand = SQLconnect.CreateCommand       'sql prikaz pro zpracovani pozadavku
                 SQLprikaz.CommandText = SQLquery
+                If Parameters IsNot Nothing Then SQLprikaz.Parameters.AddRange(Parameters)
 
                 Dim sqlResult As SQLiteDataReader = SQLprikaz.ExecuteReader
 
@@ -225,7 +232,13 @@ Module SQL
                     For I As Integer = 0 To sqlResult.VisibleFieldCount - 1
                         finalResult.Add(sqlResult.GetName(I), IIf(sqlResult.GetValue(I) Is DBNull.Value, 0, sqlResult.GetValue(I)))
                     Next
+                Else
+                    ' zadny radek: kazdy sloupec je "0", stejne jako NULL (volajici to tak testuji)
+                    For I As Integer = 0 To sqlResult.VisibleFieldCount - 1
+                        finalResult.Add(sqlResult.GetName(I), 0)
+                    Next
                 End If
+                sqlResult.Close()
 
                 SQLprikaz.Dispose()
                 SQLconnect.Close()

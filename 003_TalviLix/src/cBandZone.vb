@@ -19,7 +19,7 @@ Friend Class cBandZone : Inherits cMediaVirtual
             If _rootMusicStorageID = "0" Then
                 _rootMusicStorageID = "3"
                 Media.local("bandzone-storage-id", , True) = _rootMusicStorageID
-                SQL.SQLexecute(, "INSERT INTO storage (id, path) VALUES (" & _rootMusicStorageID & ", '');", True)
+                SQL.SQLexecute(Nothing, "INSERT INTO storage (id, path) VALUES (" & _rootMusicStorageID & ", '');", True)
             End If
 
             _rootMusicPath = SQL.SQLoneRow(SQL.NewSQLconnection, "SELECT path FROM storage WHERE id=" & _rootMusicStorageID, True)("path")
@@ -34,7 +34,7 @@ Friend Class cBandZone : Inherits cMediaVirtual
                 Catch ex As Exception
                 End Try
                 If System.IO.Directory.Exists(_rootMusicPath) = True Then
-                    SQL.SQLexecute(, "UPDATE storage SET path='" & Replace(_rootMusicPath, "'", "''") & "' WHERE id='" & _rootMusicStorageID & "'", True)
+                    SQL.SQLexecute(Nothing, "UPDATE storage SET path='" & Replace(_rootMusicPath, "'", "''") & "' WHERE id='" & _rootMusicStorageID & "'", True)
                 Else
                     ' End terminates the whole application, not just this provider.
                     MsgBox(_rootMusicPath, MsgBoxStyle.Critical)
@@ -48,7 +48,7 @@ Friend Class cBandZone : Inherits cMediaVirtual
             If System.IO.Directory.Exists(_rootMusicPath) = False Then
                 Dim oldRoot As String = _rootMusicPath
                 _rootMusicPath = DialogSelectDirectory("Adresář pro ukládání hudby stažené z Bandzone.cz byl pravděpodobně přesunut. Vyberte jeho nové umístění:", Environment.GetFolderPath(Environment.SpecialFolder.MyMusic))
-                SQL.SQLexecute(, "UPDATE storage SET path='" & Replace(_rootMusicPath, "'", "''") & "' WHERE id='" & _rootMusicStorageID & "'", True)
+                SQL.SQLexecute(Nothing, "UPDATE storage SET path='" & Replace(_rootMusicPath, "'", "''") & "' WHERE id='" & _rootMusicStorageID & "'", True)
                 If _rootMusicPath = "" Then
                     MsgBox("Music storage error:" & vbCrLf & oldRoot, MsgBoxStyle.Critical)
                     End

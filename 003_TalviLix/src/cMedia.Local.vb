@@ -27,4 +27,18 @@ Partial Friend Class cLocal
         album
         interpreter
     End Enum
+    ''' <summary>
+    ''' song.status: 1 = na disku, 100 = čeká ve stahování, 101 = zpracovává se (při selhání 100 + kód chyby)
+    ''' </summary>
+    Public Enum songStatus
+        ok = 1
+        down0attempt = 100
+        down1process = 101
+    End Enum
+    ''' <summary>
+    ''' Speciální playlist (1-4), do kterého se načítají skladby předané při startu
+    ''' </summary>
+    Public Enum playlistID
+        destination = 3
+    End Enum
 End Class

@@ -56,7 +56,7 @@ Public Class cPlayerEngine
         Me.WatchDog = New Windows.Forms.Timer
         Me.WatchDog.Interval = 100
         Me.WatchDog.Enabled = True
-        Me._volume(Media.local.stringSettings("player-volume"))
+        Me._volume(Media.local.options("player-volume"))
     End Sub
     ''' <summary>
     ''' Runs on the UI timer every 100 ms. It does the crossfade, the client broadcast, play
@@ -370,7 +370,7 @@ Public Class cPlayerEngine
     Public Sub ActualSongWasRemovedFromPlaylist()
         Me.LoadNewSong = True
     End Sub
-    Default Public Property position(Optional ByVal posType As cPlayer.positionType = cPlayer.positionType.fromStart) As Double
+    Public Property position(Optional ByVal posType As cPlayer.positionType = cPlayer.positionType.fromStart) As Double
         Get
             If posType = cPlayer.positionType.fromStart Then Return Me.ActualPlayer.position(cPlayer.positionType.fromStart) Else Return Me.ActualPlayer.position(cPlayer.positionType.toEnd)
         End Get
@@ -384,7 +384,7 @@ Public Class cPlayerEngine
         End Get
         Set(ByVal value As Integer)
             Me._volume(value)
-            Media.local.stringSettings("player-volume") = value
+            Media.local.options("player-volume") = value
         End Set
     End Property
     Private Sub _volume(ByVal value As Integer)

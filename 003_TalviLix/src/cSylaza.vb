@@ -11,6 +11,56 @@ Friend Class cSylaza
     Private _rootMusicStorageID As String
 
     ''' <summary>
+    ''' Like cBandZone: the download folder is a storage row whose id is kept in local settings.
+    ''' The licence gets systemt, which nothing fills, so shop file paths stay locked.
+    ''' </summary>
+    Sub New(ByVal parent As cMedia)
+        _parent = parent
+
+        license = New cSylazaLicense(systemt)
+        SylazaCheckRootLicense = AddressOf license.CheckRootLicense
+
+        Try
+            _rootMusicStorageID = Media.local("sylaza-storage-id", , True)
+            ' "0" means no storage is assigned yet, so this source takes id 1.
+            If _rootMusicStorageID = "0" Then
+                _rootMusicStorageID = "1"
+                Media.local("sylaza-storage-id", , True) = _rootMusicStorageID
+                SQL.SQLexecute(Nothing, "INSERT INTO storage (id, path) VALUES (@id, '')", True, {New SQLite.SQLiteParameter("@id", _rootMusicStorageID)})
+            End If
+
+            _rootMusicPath = SQL.SQLoneRow(Nothing, "SELECT path FROM storage WHERE id=@id", True, {New SQLite.SQLiteParameter("@id", _rootMusicStorageID)})("path")
+
+            ' An empty path gets the default folder under the user's Music directory.
+            If _rootMusicPath = "" Then
+                _rootMusicPath = Environment.GetFolderPath(Environment.SpecialFolder.MyMusic) & "\izyPlayer\"
+                Try
+                    System.IO.Directory.CreateDirectory(_rootMusicPath)
+                Catch ex As Exception
+                End Try
+                If System.IO.Directory.Exists(_rootMusicPath) = False Then
+                    MsgBox(_rootMusicPath, MsgBoxStyle.Critical)
+                    End
+                End If
+                SQL.SQLexecute(Nothing, "UPDATE storage SET path=@path WHERE id=@id", True, {New SQLite.SQLiteParameter("@path", _rootMusicPath), New SQLite.SQLiteParameter("@id", _rootMusicStorageID)})
+            End If
+
+            ' A saved folder that no longer exists is chosen again by the user.
+            If System.IO.Directory.Exists(_rootMusicPath) = False Then
+                Dim oldRoot As String = _rootMusicPath
+                _rootMusicPath = DialogSelectDirectory("Adresář pro ukládání stažené hudby byl pravděpodobně přesunut. Vyberte jeho nové umístění:", Environment.GetFolderPath(Environment.SpecialFolder.MyMusic))
+                If _rootMusicPath = "" Then
+                    MsgBox("Music storage error:" & vbCrLf & oldRoot, MsgBoxStyle.Critical)
+                    End
+                End If
+                SQL.SQLexecute(Nothing, "UPDATE storage SET path=@path WHERE id=@id", True, {New SQLite.SQLiteParameter("@path", _rootMusicPath), New SQLite.SQLiteParameter("@id", _rootMusicStorageID)})
+            End If
+        Catch ex As Exception
+            Log.Add("cSylaza.New", ex.Message, cLog.msgType.critical)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The keys match the type names that Search builds from the store result.
     ''' </summary>
     Public Overrides Function GetAvailableTypes() As Collection

@@ -1,0 +1,28 @@
+Imports TalviLix
+
+''' <summary>
+''' The player's start-up, through Main's steps as far as its windows.
+''' </summary>
+<Collection("Player")>
+Public Class StartTests
+
+    Private ReadOnly fixture As PlayerFixture
+
+    Public Sub New(ByVal fixture As PlayerFixture)
+        Me.fixture = fixture
+    End Sub
+
+    <Fact>
+    Public Sub StartsWithItsSourcesPlayerPlaylistAndClients()
+        Assert.IsType(Of cSylaza)(Media.db(1))
+        Assert.IsType(Of cLocal)(Media.db(2))
+        Assert.IsType(Of cUnsortedFiles)(Media.db(4))
+        Assert.IsType(Of cBandZone)(Media.db(5))
+        Assert.Equal(1, Playlist.id)
+        Assert.Equal(2, Clients.count)
+        Assert.True(Player.volume >= 0)
+        Assert.NotNull(DownloadManager)
+        Assert.False(User.appServerInicialized)
+    End Sub
+
+End Class
