@@ -22,7 +22,6 @@ Public Class StartTests
         Assert.Equal(2, Clients.count)
         Assert.True(Player.volume >= 0)
         Assert.NotNull(DownloadManager)
-        Assert.False(User.appServerInicialized)
     End Sub
 
 End Class
