@@ -10,6 +10,44 @@ Imports System.Threading
 ''' </summary>
 Public Module TestUtil
 
+    <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
+    Private Structure XClientMessageEvent
+        Public type As Integer
+        Public serial As IntPtr
+        Public send_event As Integer
+        Public display As IntPtr
+        Public window As IntPtr
+        Public message_type As IntPtr
+        Public format As Integer
+        Public data0 As IntPtr
+        Public data1 As IntPtr
+        Public data2 As IntPtr
+        Public data3 As IntPtr
+        Public data4 As IntPtr
+        <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=12)>
+        Public pad As IntPtr()
+    End Structure
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal name As IntPtr) As IntPtr
+    Private Declare Ansi Function XInternAtom Lib "libX11.so.6" (ByVal display As IntPtr, ByVal name As String, ByVal onlyIfExists As Boolean) As IntPtr
+    Private Declare Function XSendEvent Lib "libX11.so.6" (ByVal display As IntPtr, ByVal window As IntPtr, ByVal propagate As Boolean, ByVal mask As IntPtr, ByRef ev As XClientMessageEvent) As Integer
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
+
+    ''' <summary>
+    ''' Closes the first window of that title as a window manager's close button does
+    ''' (WM_DELETE_WINDOW); returns False when no such window is there.
+    ''' </summary>
+    Public Function CloseWindow(ByVal title As String) As Boolean
+        Dim win As String = Tool("xdotool", "search --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+        If win Is Nothing Then Return False
+        Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
+        Dim ev As New XClientMessageEvent With {.type = 33, .window = New IntPtr(CLng(win)), .format = 32, .pad = New IntPtr(11) {}}
+        ev.message_type = XInternAtom(display, "WM_PROTOCOLS", False)
+        ev.data0 = XInternAtom(display, "WM_DELETE_WINDOW", False)
+        XSendEvent(display, ev.window, False, IntPtr.Zero, ev)
+        XCloseDisplay(display)
+        Return True
+    End Function
+
     Public ReadOnly Property InstallRoot As String
         Get
             Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(TestUtil).Assembly.Location), ".."))

@@ -547,10 +547,10 @@ Module GlobalModule
                 ' The updater is started from the copy in update_tmp, so nothing it runs is held
                 ' open inside the update folder. Shell does not wait for it to finish.
                 For Each file As String In System.IO.Directory.GetFiles(Application.StartupPath & "\..\update", "*.*")
-                    System.IO.File.Copy(file, file.Replace("\update\", "\update_tmp\"), True)
+                    System.IO.File.Copy(file, Application.StartupPath & "\..\update_tmp\" & System.IO.Path.GetFileName(file), True)
                 Next
 
-                Shell(Application.StartupPath & "\..\update_tmp\AutoUpdate.exe izyupdate", AppWinStyle.MinimizedFocus, False)
+                Shell(System.IO.Path.Combine(Application.StartupPath, "..", "update_tmp", "AutoUpdate.exe") & " izyupdate", AppWinStyle.MinimizedFocus, False)
             Catch
             End Try
         End If

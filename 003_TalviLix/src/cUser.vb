@@ -115,7 +115,7 @@ Friend Class cUser
 
             'předplatné z minula - licenci přizná jen odpověď serveru
             Dim stored As Dictionary(Of String, String) = SQL.SQLoneRow(Nothing, "SELECT username, password FROM license WHERE password<>'' ORDER BY id DESC LIMIT 1", True)
-            If stored.ContainsKey("username") Then LogIn(loginType.license, stored("username"), stored("password"), Nothing)
+            If stored("username") <> "0" Then LogIn(loginType.license, stored("username"), stored("password"), Nothing)
 
             'komponenty pro AutoUpdate
             For Each component As XElement In answer.<components>.Elements

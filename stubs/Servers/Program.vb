@@ -2,7 +2,7 @@
 ' download.php), the music shop catalogue, its file host and the licence server. It listens on
 ' 127.0.0.1:3128 as an HTTP proxy (http_proxy): plain requests come as "GET http://host/path",
 ' https comes as CONNECT and is answered over TLS with the certificate made by setup.sh.
-' Usage: mono Servers.exe [folder with catalogue.xml and certs/] [data file]
+' Usage: mono Servers.exe [folder with catalogue.xml and certs/] [data file] [port, 3128]
 '        mono Servers.exe --audio <dir> [data file]   (writes the catalogue's tracks as MP3 files)
 Imports System.Net
 Imports System.Net.Security
@@ -43,9 +43,10 @@ Module Program
         Dim pfx As String = Path.Combine(folder, "certs", "server.pfx")
         If File.Exists(pfx) Then _cert = New X509Certificate2(pfx, "") Else Console.WriteLine("no " & pfx & ": https is not served (run setup.sh)")
 
-        Dim listener As New TcpListener(IPAddress.Loopback, 3128)
+        Dim port As Integer = If(args.Length > 2, CInt(args(2)), 3128)
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
-        Console.WriteLine("stand-in servers on 127.0.0.1:3128, data " & dataFile)
+        Console.WriteLine("stand-in servers on 127.0.0.1:" & port & ", data " & dataFile)
         Do
             Dim client As TcpClient = listener.AcceptTcpClient()
             Dim th As New Threading.Thread(AddressOf Handle)
