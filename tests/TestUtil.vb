@@ -32,12 +32,17 @@ Public Module TestUtil
     Private Declare Function XSendEvent Lib "libX11.so.6" (ByVal display As IntPtr, ByVal window As IntPtr, ByVal propagate As Boolean, ByVal mask As IntPtr, ByRef ev As XClientMessageEvent) As Integer
     Private Declare Function XCloseDisplay Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
 
+    ''' <summary>The X windows (ids) whose name is title, a regular expression.</summary>
+    Public Function Windows(ByVal title As String) As String()
+        Return Tool("xdotool", "search --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
     ''' <summary>
-    ''' Closes the first window of that title as a window manager's close button does
-    ''' (WM_DELETE_WINDOW); returns False when no such window is there.
+    ''' Closes the first window of that title that is not among those already there, as a window
+    ''' manager's close button does (WM_DELETE_WINDOW); returns False when there is none.
     ''' </summary>
-    Public Function CloseWindow(ByVal title As String) As Boolean
-        Dim win As String = Tool("xdotool", "search --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+    Public Function CloseWindow(ByVal title As String, ByVal already As String()) As Boolean
+        Dim win As String = Windows(title).FirstOrDefault(Function(w) Not already.Contains(w))
         If win Is Nothing Then Return False
         Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
         Dim ev As New XClientMessageEvent With {.type = 33, .window = New IntPtr(CLng(win)), .format = 32, .pad = New IntPtr(11) {}}
@@ -53,6 +58,18 @@ Public Module TestUtil
             Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(TestUtil).Assembly.Location), ".."))
         End Get
     End Property
+
+    ''' <summary>
+    ''' The database where the installed player looks for it, made from the schema as the start
+    ''' command makes it when it is missing.
+    ''' </summary>
+    Public Sub MakeInstalledDatabase()
+        Dim database As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "SolsaTix", "izyPlayer", "resources", "solsatix.sqlite")
+        If Not File.Exists(database) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(database))
+            Tool("sh", "-c ""sqlite3 '" & database & "' < '" & Path.Combine(InstallRoot, "resources", "solsatix.sql") & "'""")
+        End If
+    End Sub
 
     Public Function NewTempDir() As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "izytest-" & Guid.NewGuid().ToString("N"))
@@ -71,24 +88,26 @@ Public Module TestUtil
 
     ''' <summary>
     ''' Runs exe under mono with args, answers every message box titled boxTitle, and returns the
-    ''' boxes' texts in order. Fails when the program is still running after timeoutSeconds.
+    ''' boxes' texts in order; once a box was answered, closeAfterBoxes names a window to close.
+    ''' Fails when the program is still running after timeoutSeconds.
     ''' </summary>
-    Public Function RunWithDialogs(ByVal exe As String, ByVal args As String, ByVal boxTitle As String, Optional ByVal timeoutSeconds As Integer = 60, Optional ByVal home As String = Nothing) As List(Of String)
+    Public Function RunWithDialogs(ByVal exe As String, ByVal args As String, ByVal boxTitle As String, Optional ByVal timeoutSeconds As Integer = 60, Optional ByVal home As String = Nothing, Optional ByVal closeAfterBoxes As String = Nothing) As List(Of String)
         Dim texts As New List(Of String)
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         If home IsNot Nothing Then psi.EnvironmentVariables("HOME") = home
+        Dim answered As New HashSet(Of String)(Windows(boxTitle))
+        Dim already As String() = If(closeAfterBoxes Is Nothing, Nothing, Windows(closeAfterBoxes))
         Using p As Process = Process.Start(psi)
             p.BeginOutputReadLine()
             p.BeginErrorReadLine()
             Dim watch As Stopwatch = Stopwatch.StartNew()
-            Dim answered As New HashSet(Of String)
             While Not p.HasExited
                 If watch.Elapsed.TotalSeconds > timeoutSeconds Then
                     p.Kill()
                     Throw New TimeoutException(exe & " " & args & " still running; boxes: " & String.Join(" | ", texts))
                 End If
-                For Each win As String In Tool("xdotool", "search --name ""^" & boxTitle & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                For Each win As String In Windows(boxTitle)
                     If answered.Contains(win) Then Continue For
                     Thread.Sleep(300)
                     Tool("xdotool", "key --window " & win & " ctrl+c")
@@ -98,6 +117,7 @@ Public Module TestUtil
                     answered.Add(win)
                     Tool("xdotool", "key --window " & win & " Return")
                 Next
+                If closeAfterBoxes IsNot Nothing AndAlso texts.Count > 0 Then CloseWindow(closeAfterBoxes, already)
                 Thread.Sleep(200)
             End While
         End Using

@@ -24,4 +24,13 @@ Public Class StartTests
         Assert.NotNull(DownloadManager)
     End Sub
 
+    <Fact>
+    Public Sub SolsatixSwitchTakesEffect()
+        MakeInstalledDatabase()
+
+        Dim boxes As List(Of String) = RunWithDialogs(Path.Combine(InstallRoot, "program", "TalviLix.exe"), "/solsatix about", "TalviLix", 90, NewTempDir(), "izyPlayer \(beta\)")
+
+        Assert.Contains("SolsaTix.cz", boxes(0))
+    End Sub
+
 End Class

@@ -33,11 +33,7 @@ Public Class UpdateHandOffTests
             CopyTree(Path.Combine(InstallRoot, part), Path.Combine(root, part))
         Next
         Directory.CreateDirectory(Path.Combine(root, "data", "tmp"))
-        Dim database As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "SolsaTix", "izyPlayer", "resources", "solsatix.sqlite")
-        If Not File.Exists(database) Then
-            Directory.CreateDirectory(Path.GetDirectoryName(database))
-            Tool("sh", "-c ""sqlite3 '" & database & "' < '" & Path.Combine(InstallRoot, "resources", "solsatix.sql") & "'""")
-        End If
+        MakeInstalledDatabase()
 
         Dim servers As String = Path.Combine(InstallRoot, "..", "stubs", "Servers")
         Dim data As String = Path.Combine(root, "catalogue.xml")
@@ -48,9 +44,10 @@ Public Class UpdateHandOffTests
             psi.EnvironmentVariables("MONO_IOMAP") = "all"
             psi.EnvironmentVariables("HOME") = NewTempDir()
             psi.EnvironmentVariables("http_proxy") = "http://127.0.0.1:3129"
+            Dim already As String() = Windows("izyPlayer \(beta\)")
             Using player As Process = Process.Start(psi)
                 Assert.True(WaitUntil(Function() File.Exists(Path.Combine(root, "data", "tmp", "skins-izy.tmp")), 60), "component downloaded")
-                Assert.True(WaitUntil(Function() CloseWindow("izyPlayer \(beta\)"), 60), "main window")
+                Assert.True(WaitUntil(Function() CloseWindow("izyPlayer \(beta\)", already), 60), "main window")
                 Assert.True(player.WaitForExit(30000), "player exits")
             End Using
 
