@@ -96,7 +96,7 @@ Partial Class MiniPlayer
 
         ' skin path
         If IO.Directory.Exists(Application.StartupPath & "\..\skins") Then
-            skinPath = Application.StartupPath & "\..\skins\izy\mini"
+            skinPath = IO.Path.Combine(Application.StartupPath, "..", "skins", "izy", "mini")
         Else
             If Application.ExecutablePath.IndexOf("Petr Novak") > -1 Or Application.ExecutablePath.IndexOf("C:\TalviLix") > -1 Then
                 skinPath = GlobalModule.RootPath & "\..\izy\release\skins\izy\mini"
@@ -110,11 +110,12 @@ Partial Class MiniPlayer
             ' style
             Me.ControlBox = False
             Me.ShowInTaskbar = False
+            Me.StartPosition = FormStartPosition.Manual
             ' The window has no border, so moving it relies only on the mouse handlers above.
             Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
 
             ' background image
-            BackgroundImage = Image.FromFile(skinPath & "\player.png")
+            BackgroundImage = Image.FromFile(IO.Path.Combine(skinPath, "player.png"))
 
             ' window size by background image
             Width = BackgroundImage.Width
@@ -143,23 +144,23 @@ Partial Class MiniPlayer
             Me.Top = posTop
 
             ' load images
-            img_play = Image.FromFile(skinPath & "\play.png")
-            img_pause = Image.FromFile(skinPath & "\pause.png")
-            img_next = Image.FromFile(skinPath & "\next.png")
-            img_volume = Image.FromFile(skinPath & "\volume.png")
-            img_exit = Image.FromFile(skinPath & "\exit.png")
-            img_app = Image.FromFile(skinPath & "\app.png")
+            img_play = Image.FromFile(IO.Path.Combine(skinPath, "play.png"))
+            img_pause = Image.FromFile(IO.Path.Combine(skinPath, "pause.png"))
+            img_next = Image.FromFile(IO.Path.Combine(skinPath, "next.png"))
+            img_volume = Image.FromFile(IO.Path.Combine(skinPath, "volume.png"))
+            img_exit = Image.FromFile(IO.Path.Combine(skinPath, "exit.png"))
+            img_app = Image.FromFile(IO.Path.Combine(skinPath, "app.png"))
 
-            img_hover_play = Image.FromFile(skinPath & "\play_hover.png")
-            img_hover_pause = Image.FromFile(skinPath & "\pause_hover.png")
-            img_hover_next = Image.FromFile(skinPath & "\next_hover.png")
-            img_hover_volume = Image.FromFile(skinPath & "\volume_hover.png")
-            img_hover_exit = Image.FromFile(skinPath & "\exit_hover.png")
-            img_hover_app = Image.FromFile(skinPath & "\app_hover.png")
+            img_hover_play = Image.FromFile(IO.Path.Combine(skinPath, "play_hover.png"))
+            img_hover_pause = Image.FromFile(IO.Path.Combine(skinPath, "pause_hover.png"))
+            img_hover_next = Image.FromFile(IO.Path.Combine(skinPath, "next_hover.png"))
+            img_hover_volume = Image.FromFile(IO.Path.Combine(skinPath, "volume_hover.png"))
+            img_hover_exit = Image.FromFile(IO.Path.Combine(skinPath, "exit_hover.png"))
+            img_hover_app = Image.FromFile(IO.Path.Combine(skinPath, "app_hover.png"))
 
             ' The cover image comes from the skin's parent folder. It is used as the ErrorImage,
             ' so a cover that fails to load shows this one instead.
-            img_cover = Image.FromFile(skinPath & "\..\images\cover.jpg")
+            img_cover = Image.FromFile(IO.Path.Combine(skinPath, "..", "images", "cover.jpg"))
 
             ' apply images
             b_play.Image = img_play

@@ -276,7 +276,7 @@ Partial Friend Class cLocal
         Dim interpreter As XName = XMLns.GetName("interpreter")
         Dim _album As XName = XMLns.GetName("album")
         Dim year As XName = XMLns.GetName("year")
-        Dim tracknum As XName = XMLns.GetName("tracknum")
+        Dim tracknum As XName = XMLns.GetName("trackcount")
         Dim cover As XName = XMLns.GetName("cover")
 
         Try

@@ -74,7 +74,7 @@ Friend MustInherit Class cMediaVirtual
                 <id></id>
                 <name><%= albumName %></name>
                 <year>0</year>
-                <tracknum>0</tracknum>
+                <trackcount>0</trackcount>
                 <duration>0</duration>
                 <cover></cover>
 

@@ -113,6 +113,9 @@ Friend Class cUser
             _onlineMode = True
             Log.Add("cUser.ServerInit", "Aplikační server inicializován", cLog.msgType.information)
 
+            'přehrání uložená v režimu offline
+            Media.local.SongPlayed_SendCachedData()
+
             'předplatné z minula - licenci přizná jen odpověď serveru
             Dim stored As Dictionary(Of String, String) = SQL.SQLoneRow(Nothing, "SELECT username, password FROM license WHERE password<>'' ORDER BY id DESC LIMIT 1", True)
             If stored("username") <> "0" Then LogIn(loginType.license, stored("username"), stored("password"), Nothing)

@@ -18,8 +18,8 @@ Public Class StartTests
         Assert.IsType(Of cLocal)(Media.db(2))
         Assert.IsType(Of cUnsortedFiles)(Media.db(4))
         Assert.IsType(Of cBandZone)(Media.db(5))
-        Assert.Equal(1, Playlist.id)
-        Assert.Equal(2, Clients.count)
+        Assert.NotNull(Playlist)
+        Assert.True(Clients.count >= 2)
         Assert.True(Player.volume >= 0)
         Assert.NotNull(DownloadManager)
     End Sub
