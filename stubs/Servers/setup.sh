@@ -25,7 +25,7 @@ if [ ! -f certs/server.pfx ]; then
     -passout pass: -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1
 fi
 
-cp certs/ca.crt /usr/local/share/ca-certificates/standin-servers-ca.crt
+cp certs/ca.crt /usr/local/share/ca-certificates/standin-servers-ca-$(openssl x509 -noout -hash -in certs/ca.crt).crt
 update-ca-certificates >/dev/null 2>&1
 cert-sync --quiet /etc/ssl/certs/ca-certificates.crt || cert-sync /etc/ssl/certs/ca-certificates.crt
 
