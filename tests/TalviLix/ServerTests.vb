@@ -201,7 +201,6 @@ Public Class ServerTests
     Public Sub SendsPlayedSongsAndUnsortedLists()
         Dim played As Func(Of Integer) = Function() State().<played>.<played>.Count(Function(p) p.Value.StartsWith("5:111:0:"))
         Dim before As Integer = played()
-        If Not User.OnlineMode Then User.ServerInit(False)
         Media.local.SongPlayed("5-111")
         Assert.Equal(before + 1, played())
 
@@ -209,7 +208,11 @@ Public Class ServerTests
         Assert.True(Media.local.AddSong(song))
         Dim unsorted As Func(Of Integer) = Function() State().<unsorted>.<unsorted>.Count(Function(u) u.<id>.Value = song AndAlso u.<track>.Value = "Návrat")
         before = unsorted()
-        Media.local.SendUnsortedSongs()
+        ' each call sends the 15 longest songs not yet checked; earlier tests leave others waiting
+        For batch As Integer = 1 To 20
+            Media.local.SendUnsortedSongs()
+            If unsorted() > before Then Exit For
+        Next
         Assert.Equal(before + 1, unsorted())
         Assert.NotEqual("", SQL.SQLoneRow(Nothing, "SELECT lastcheck FROM song WHERE id='" & song & "'", True)("lastcheck"))
         Media.local.SendUnsortedSongs()
