@@ -162,7 +162,9 @@ Public Class RequestPlayerTests
 
     <Fact>
     Public Sub PlayUnsortedFilePlaysItUnderItsUnsortedId()
-        Dim storage As String = SQL.SQLoneRow(Nothing, "SELECT path FROM storage WHERE id=2", True)("path")
+        Dim before As String = SQL.SQLoneRow(Nothing, "SELECT path FROM storage WHERE id=2", True)("path")
+        Dim storage As String = NewTempDir() & "/"
+        SQL.SQLexecute(Nothing, "UPDATE storage SET path='" & storage & "' WHERE id=2", True)
         Mp3.Make(storage & "nesetridena.mp3", 20, "Nesetříděná", "Někdo")
         Media.db(4).DataImport()
         Dim rowid As String = SQL.SQLoneRow(Nothing, "SELECT rowid FROM tmp_unsortedfiles WHERE path='nesetridena.mp3'", True)("rowid")
@@ -170,6 +172,7 @@ Public Class RequestPlayerTests
         fixture.Request("playerplay", <r><unsorted>4-<%= rowid %></unsorted></r>)
         Dim ev As XElement = TrackChange(fixture, "4-" & rowid)
         File.Delete(storage & "nesetridena.mp3")
+        SQL.SQLexecute(Nothing, "UPDATE storage SET path='" & before & "' WHERE id=2", True)
         Media.db(4).DataImport()
         Assert.NotNull(ev)
         Assert.Equal("Nesetříděná", ev.<name>.Value)

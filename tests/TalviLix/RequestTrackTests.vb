@@ -155,7 +155,7 @@ Friend Module RequestHelp
                             While watch.Elapsed.TotalSeconds < timeoutSeconds
                                 For Each win As String In Windows()
                                     If before.Contains(win) Then Continue For
-                                    Thread.Sleep(700)
+                                    Thread.Sleep(1500)
                                     Dim name As String = Tool("xdotool", "getwindowname " & win).Trim
                                     If copyText Then
                                         Tool("xdotool", "key --window " & win & " ctrl+c")
@@ -175,7 +175,7 @@ Friend Module RequestHelp
     End Function
 
     Private Function Windows() As String()
-        Return Tool("xdotool", "search --onlyvisible --name .").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Return Tool("xdotool", "search --onlyvisible --maxdepth 1 --name .").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
 End Module
