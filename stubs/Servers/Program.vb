@@ -118,7 +118,13 @@ Module Program
                 stream.Write(replyHead, 0, replyHead.Length)
                 stream.Write(answer.Body, 0, answer.Body.Length)
                 stream.Flush()
-                If TypeOf stream Is SslStream Then stream.Close()
+                If TypeOf stream Is SslStream Then stream.Close() : Exit Sub
+                ' closing with unread bytes would reset the connection before the client reads the answer
+                client.Client.Shutdown(SocketShutdown.Send)
+                client.Client.ReceiveTimeout = 2000
+                Dim drain(1023) As Byte
+                Do While client.Client.Receive(drain) > 0
+                Loop
             End Using
         Catch ex As Exception
             Console.WriteLine("connection: " & ex.Message)
