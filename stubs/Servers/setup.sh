@@ -11,8 +11,9 @@ HOSTS="www.musicshop.example license.vendor.example subdown.sylaza.cz"
 dotnet build Servers.vbproj -nologo -v q >/dev/null
 
 mkdir -p certs
+# the CA gets a name of its own, so CAs made by other checkouts can stay trusted beside it
 if [ ! -f certs/server.pfx ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Stand-in servers CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Stand-in servers CA $(date +%s)-$$" \
     -keyout certs/ca.key -out certs/ca.crt 2>/dev/null
   SAN=$(for h in $HOSTS; do printf 'DNS:%s,' "$h"; done | sed 's/,$//')
   openssl req -newkey rsa:2048 -nodes -subj "/CN=www.musicshop.example" \
