@@ -174,7 +174,7 @@ Friend Class cUnsortedFiles
                            <id></id>
                            <name><%= ID3.album %></name>
                            <year><%= ID3.year %></year>
-                           <tracknum>0</tracknum>
+                           <trackcount>0</trackcount>
                            <duration>0</duration>
                            <cover></cover>
                            <interpreter>
