@@ -41,10 +41,6 @@ Public Class EngineTests
         fixture.Client.Clear()
     End Sub
 
-    Private Function TrackChange(ByVal songID As String, Optional ByVal timeoutSeconds As Integer = 10) As XElement
-        Return fixture.Client.WaitFor(Function(x) x.@name = "onTrackChange" AndAlso x.<id>.Value = songID, timeoutSeconds)
-    End Function
-
     Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean), Optional ByVal timeoutSeconds As Double = 5, Optional ByVal what As String = "")
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While Not condition()
@@ -59,7 +55,7 @@ Public Class EngineTests
         PlaylistOf()
         Try
             fixture.Request("playerplay", <r><id><%= song %></id></r>)
-            Assert.NotNull(TrackChange(song))
+            Assert.NotNull(TrackChange(fixture, song, 10))
             WaitUntil(Function() Player.playing)
             Assert.InRange(Player.duration, 5.8, 6.2)
             Assert.NotNull(fixture.Client.WaitFor(Function(x) x.@name = "onPlayerTick" AndAlso x.<playstate>.Value = "playing" AndAlso x.<duration>.Value = "6"))
@@ -88,10 +84,10 @@ Public Class EngineTests
         PlaylistOf(a, b)
         Try
             fixture.Request("playerplay", <r><rank>1</rank></r>)
-            Assert.NotNull(TrackChange(a))
+            Assert.NotNull(TrackChange(fixture, a, 10))
             Thread.Sleep(2500)
             fixture.Request("playerforward")
-            Assert.NotNull(TrackChange(b))
+            Assert.NotNull(TrackChange(fixture, b, 10))
             Thread.Sleep(300)
             Assert.Equal(cPlayer.tPlayState.playing, Player.Player1.PlayState)
             Assert.Equal(cPlayer.tPlayState.playing, Player.Player2.PlayState)
@@ -109,9 +105,9 @@ Public Class EngineTests
         PlaylistOf(a, b)
         Try
             fixture.Request("playerplay", <r><rank>1</rank></r>)
-            Assert.NotNull(TrackChange(a))
+            Assert.NotNull(TrackChange(fixture, a, 10))
             Dim watch As Stopwatch = Stopwatch.StartNew()
-            Assert.NotNull(TrackChange(b))
+            Assert.NotNull(TrackChange(fixture, b, 10))
             Assert.InRange(watch.Elapsed.TotalSeconds, 2.5, 3.8)
             Assert.Equal(b, Player.song.<id>.Value)
             Assert.Equal(2, Playlist.position)
@@ -134,7 +130,7 @@ Public Class EngineTests
         Dim p2 As cPlayer.VolumeChangeEventHandler = Sub(v) changes.Add(New KeyValuePair(Of cPlayer, Byte)(Player.Player2, v))
         Try
             fixture.Request("playerplay", <r><rank>1</rank></r>)
-            Assert.NotNull(TrackChange(a))
+            Assert.NotNull(TrackChange(fixture, a, 10))
             Thread.Sleep(2500)
             Dim oldPlayer As cPlayer = IIf(Player.Player1.PlayState = cPlayer.tPlayState.playing, Player.Player1, Player.Player2)
             Dim newPlayer As cPlayer = IIf(oldPlayer Is Player.Player1, Player.Player2, Player.Player1)
@@ -143,7 +139,7 @@ Public Class EngineTests
             AddHandler Player.Player1.VolumeChange, p1
             AddHandler Player.Player2.VolumeChange, p2
             fixture.Request("playerforward")
-            Assert.NotNull(TrackChange(b))
+            Assert.NotNull(TrackChange(fixture, b, 10))
             Thread.Sleep(2500)
             RemoveHandler Player.Player1.VolumeChange, p1
             RemoveHandler Player.Player2.VolumeChange, p2
@@ -191,7 +187,7 @@ Public Class EngineTests
         PlaylistOf()
         Try
             fixture.Request("playerplay", <r><id><%= song %></id></r>)
-            Assert.NotNull(TrackChange(song))
+            Assert.NotNull(TrackChange(fixture, song, 10))
             WaitUntil(Function() Player.playing)
             fixture.Request("playermove", <r><percent>750</percent></r>)
             WaitUntil(Function() Player.position > 4)
