@@ -124,4 +124,14 @@ Public Module TestUtil
         Return texts
     End Function
 
+    ''' <summary>Whether the condition comes true within that many seconds.</summary>
+    Public Function WaitUntil(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Not condition()
+            If watch.Elapsed.TotalSeconds > seconds Then Return False
+            Thread.Sleep(250)
+        End While
+        Return True
+    End Function
+
 End Module

@@ -10,5 +10,7 @@ server=$!
 trap 'kill $server' EXIT
 export http_proxy=http://127.0.0.1:3128
 export MONO_IOMAP=all
+# The player starts izyPlayerPortableDevice.exe by its bare name; Windows looks beside the program.
+export PATH="$PWD/install/program:$PATH"
 xvfb-run -a -s "-screen 0 1280x1024x24" \
   mono install/tests/xunit.console.exe install/tests/Tests.dll -noappdomain "$@"

@@ -25,6 +25,15 @@ Public Class RequestOtherTests
     End Sub
 
     <Fact>
+    Public Sub LogoutLicenseLeavesTheUserSignedIn()
+        Assert.Equal("0", Reply(fixture, Ask(fixture, "formsubmit", <r><name>userlogin</name><username>alice</username><password>alice123</password></r>)).<status>.Value)
+        fixture.Client.Clear()
+        Finished(fixture, Ask(fixture, "logoutlicense"))
+        Assert.Null(fixture.Client.WaitFor(Function(x) x.@name = "userlogout", 2))
+        Assert.Equal(0, User.licenseID)
+    End Sub
+
+    <Fact>
     Public Sub RegistrationTestTellsATakenNameFromAFreeOne()
         Dim taken As XElement = Reply(fixture, Ask(fixture, "formsubmit", <r><name>izyusertest</name><username>Alice</username></r>))
         Assert.Equal("1", taken.<status>.<code>.Value)
@@ -75,6 +84,25 @@ Public Class RequestOtherTests
     End Sub
 
     <Fact>
+    Public Sub AlbumCoverIsCopiedFromTheChosenFile()
+        Dim id As String = LocalSong(fixture, "Obalova", "Cover Band", "Cover Album")
+        Dim album As String = SQL.SQLoneRow(Nothing, "SELECT album_id FROM song WHERE id='" & id.Replace("'", "''") & "'", True)("album_id")
+        ' A short name: under Mono a name that scrolls the dialog's box hangs it (its thread waits
+        ' for an X event that the main thread reads).
+        Dim picture As String = "/tmp/o.jpg"
+        File.WriteAllBytes(picture, {&HFF, &HD8, &HFF, &HD9})
+        Try
+            Dim dialog As Task(Of String) = AnswerWindow(, picture)
+            Finished(fixture, Ask(fixture, "albumcover", <r><id><%= album %></id></r>))
+            Assert.Equal("Vyberte obrázek pro album..", dialog.Result)
+        Finally
+            File.Delete(picture)
+        End Try
+        Dim update As XElement = fixture.Client.WaitFor(Function(x) x.@name = "onCoverUpdate" AndAlso x.<id>.Value = album)
+        Assert.Equal({&HFF, &HD8, &HFF, &HD9}, File.ReadAllBytes(update.<coverpath>.Value.Replace("\", "/")))
+    End Sub
+
+    <Fact>
     Public Sub StatisticsGoToThePagesGrid()
         Dim id As String = LocalSong(fixture, "Hrana", "Statisticka Kapela", "Stat Album")
         SQL.SQLexecute(Nothing, "UPDATE song SET pcount=7 WHERE id=@id", True, {New SQLiteParameter("@id", id)})
@@ -97,8 +125,8 @@ Public Class RequestOtherTests
         Assert.Equal(1, exported.count)
         Assert.Equal(Media.local.GetSongInfo(id).<name>.Value, "Do Prehravace")
         Assert.EndsWith("Do Prehravace.mp3", exported.Item(0).sourceURL)
-        ' Mono's Shell finds no izyPlayerPortableDevice.exe by its bare name: the code says so in a box.
-        Assert.NotNull(box.Result)
+        ' The helper is up when its own box (here: no Windows Media Player) shows, not the player's.
+        Assert.StartsWith("izyPlayerPortableDevice" & vbLf, box.Result)
     End Sub
 
     <Fact>

@@ -17,15 +17,6 @@ Public Class UpdateHandOffTests
         Next
     End Sub
 
-    Private Shared Function WaitUntil(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        While Not condition()
-            If watch.Elapsed.TotalSeconds > seconds Then Return False
-            Thread.Sleep(250)
-        End While
-        Return True
-    End Function
-
     <Fact>
     Public Sub NewerComponentIsDownloadedAndInstalledOnExit()
         Dim root As String = NewTempDir()
