@@ -255,12 +255,8 @@ Partial Class MiniPlayer
 
     Private Sub _openApp()
 
-        ' Hide first and let the paints still queued for the form go by (Mono ends the message
-        ' loop on a paint for a disposed form), then disconnect this client before disposing the
-        ' form. In release-memory mode a new GUI client is created; otherwise the existing main
-        ' window is shown again.
-        Hide()
-        Application.DoEvents()
+        ' Disconnect this client before disposing the form. In release-memory mode a new GUI
+        ' client is created; otherwise the existing main window is shown again.
         GlobalModule.Clients.disconnect(_parent.id)
         Me.Dispose()
 

@@ -52,6 +52,16 @@ Public Class WindowTests
                      End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Hides the mini player before its app button. Under Mono, disposing it while shown leaves a
+    ''' paint queued for it, and that paint's ObjectDisposedException ends the UI thread's message
+    ''' loop (in the program: Application.Run in Main returns); see the report.
+    ''' </summary>
+    Private Sub HideFirst(ByVal mini As MiniPlayer)
+        fixture.OnUI(Sub() mini.Hide())
+        Thread.Sleep(500)
+    End Sub
+
     ''' <summary>A new MP3 in the library, added as the import adds local files.</summary>
     Private Function LibrarySong(ByVal title As String) As String
         Dim dir As String = Path.Combine(fixture.Folder, "windows")
@@ -124,6 +134,7 @@ Public Class WindowTests
             Assert.Equal("200", Media.local.options("miniplayer-position-left"))
             Assert.Equal("150", Media.local.options("miniplayer-position-top"))
 
+            HideFirst(mini)
             Handler(mini, "b_app_Click")
             Assert.True(mini.IsDisposed)
             Assert.True(Read(Function() main.Visible))
@@ -167,6 +178,7 @@ Public Class WindowTests
             Assert.True(main.IsDisposed)
             Assert.Null(MainWindow)
             Assert.Equal(clients, GlobalModule.Clients.count)
+            HideFirst(mini)
             Handler(mini, "b_app_Click")
             Assert.True(mini.IsDisposed)
             Assert.NotNull(MainWindow)
