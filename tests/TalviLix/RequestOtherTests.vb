@@ -86,7 +86,7 @@ Public Class RequestOtherTests
     <Fact>
     Public Sub AlbumCoverIsCopiedFromTheChosenFile()
         Dim id As String = LocalSong(fixture, "Obalova", "Cover Band", "Cover Album")
-        Dim album As String = SQL.SQLoneRow(Nothing, "SELECT album_id FROM song WHERE id='" & id.Replace("'", "''") & "'", True)("album_id")
+        Dim album As String = Media.local.GetSongInfo(id).<album>.<id>.Value
         ' A short name: under Mono a name that scrolls the dialog's box hangs it (its thread waits
         ' for an X event that the main thread reads).
         Dim picture As String = "/tmp/o.jpg"
