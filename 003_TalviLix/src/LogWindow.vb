@@ -1,5 +1,12 @@
 Class LogWindow
 
+    Public Sub New()
+        InitializeComponent()
+        ' Out of the taskbar outside DevelopmentMode; set before the handle exists, as setting it
+        ' later makes a new handle.
+        If Not DevelopmentMode Then Me.ShowInTaskbar = False
+    End Sub
+
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Select Case m.Msg
             ' Messages at WM_USER (&H400) go to AppMsg.ProcessString with their LParam and are not
@@ -51,11 +58,11 @@ Class LogWindow
 
     Private Sub LogWindow_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Outside DevelopmentMode the window is loaded but hidden, so it can still receive
-        ' messages in WndProc.
+        ' messages in WndProc. It is hidden once Load is over, as the form that Application.Run
+        ' shows is made visible after its Load.
         If Not DevelopmentMode Then
             Me.Opacity = 0
-            Me.Visible = False
-            Me.ShowInTaskbar = False
+            Me.BeginInvoke(New MethodInvoker(AddressOf Hide))
         End If
     End Sub
 

@@ -206,6 +206,7 @@ Partial Class MiniPlayer
         Me.Controls.Add(Me.l_track_name)
         Me.Name = "MiniPlayer"
         Me.Opacity = 0
+        Me.ShowInTaskbar = False
         Me.Text = "izyPlayer - Mini"
         Me.TopMost = True
         CType(Me.coverImage, System.ComponentModel.ISupportInitialize).EndInit()

@@ -109,7 +109,6 @@ Partial Class MiniPlayer
 
             ' style
             Me.ControlBox = False
-            Me.ShowInTaskbar = False
             Me.StartPosition = FormStartPosition.Manual
             ' The window has no border, so moving it relies only on the mouse handlers above.
             Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None

@@ -72,9 +72,6 @@ Public Class PlayerFixture
             startError = ex
         End Try
         ready.Set()
-        ' Under Mono, ShowInTaskbar = False in the log window's Load destroys its handle and a hidden
-        ' form gets none back; the TestClient and OnUI invoke through it, so it is made again.
-        AddHandler WindowForLog.Load, Sub() WindowForLog.Handle.ToString()
         If startError Is Nothing Then Application.Run(WindowForLog)
     End Sub
 

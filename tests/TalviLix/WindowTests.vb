@@ -52,16 +52,6 @@ Public Class WindowTests
                      End Sub)
     End Sub
 
-    ''' <summary>
-    ''' Hides the mini player before its app button. Under Mono, disposing it while shown leaves a
-    ''' paint queued for it, and that paint's ObjectDisposedException ends the UI thread's message
-    ''' loop (in the program: Application.Run in Main returns); see the report.
-    ''' </summary>
-    Private Sub HideFirst(ByVal mini As MiniPlayer)
-        fixture.OnUI(Sub() mini.Hide())
-        Thread.Sleep(500)
-    End Sub
-
     ''' <summary>A new MP3 in the library, added as the import adds local files.</summary>
     Private Function LibrarySong(ByVal title As String) As String
         Dim dir As String = Path.Combine(fixture.Folder, "windows")
@@ -82,6 +72,14 @@ Public Class WindowTests
         Thread.Sleep(300)
         Tool("xdotool", "key --window " & win & " Return")
         WaitUntil(Function() Not Tool("xdotool", "search --name ""^" & title & "$""").Contains(win), 10, title & " closed")
+    End Sub
+
+    ''' <summary>Outside development mode the log window is out of sight and the taskbar, and keeps its handle for AppMessages.</summary>
+    <Fact>
+    Public Sub LogWindowStaysHiddenWithItsHandleOutsideDevelopmentMode()
+        Dim window As LogWindow = WindowForLog
+        Assert.Equal({False, False, True}, Read(Function() {window.Visible, window.ShowInTaskbar, window.IsHandleCreated}))
+        Assert.Equal("", Tool("xdotool", "search --onlyvisible --name ""^TalviLix-player$"""))
     End Sub
 
     <Fact>
@@ -134,7 +132,6 @@ Public Class WindowTests
             Assert.Equal("200", Media.local.options("miniplayer-position-left"))
             Assert.Equal("150", Media.local.options("miniplayer-position-top"))
 
-            HideFirst(mini)
             Handler(mini, "b_app_Click")
             Assert.True(mini.IsDisposed)
             Assert.True(Read(Function() main.Visible))
@@ -178,7 +175,6 @@ Public Class WindowTests
             Assert.True(main.IsDisposed)
             Assert.Null(MainWindow)
             Assert.Equal(clients, GlobalModule.Clients.count)
-            HideFirst(mini)
             Handler(mini, "b_app_Click")
             Assert.True(mini.IsDisposed)
             Assert.NotNull(MainWindow)
