@@ -12,4 +12,6 @@ trap 'kill $server' EXIT
 export http_proxy=http://127.0.0.1:3128 MONO_IOMAP=all
 # The player starts izyPlayerPortableDevice.exe by its bare name; Windows looks beside the program.
 export PATH="$PWD/install/program:$PATH"
-xvfb-run -a -s "-screen 0 1280x1024x24" mono install/program/TalviLix.exe "$@"
+# --page first: the page's stand-in (stubs/PageEngine) runs the player and sends it the requests read from standard input.
+exe=TalviLix.exe; [ "$1" = "--page" ] && { exe=PageEngine.exe; shift; }
+xvfb-run -a -s "-screen 0 1280x1024x24" mono install/program/$exe "$@"
