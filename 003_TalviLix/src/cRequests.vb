@@ -41,9 +41,14 @@
         Dim fce As Action(Of Object) = data.fce
         Dim request As cRequest = data.request
 
-        fce.Invoke(request)
+        Try
+            fce.Invoke(request)
+        Catch ex As Exception
+            Log.Add("cRequests.ExecuteFce", ex.Message, cLog.msgType.exception)
+        End Try
         SyncLock RequestList
-            RequestList.Remove(request.tag)
+            ' A newer request with the same tag may have replaced this one; its entry stays.
+            If RequestList.ContainsKey(request.tag) AndAlso RequestList(request.tag) Is request Then RequestList.Remove(request.tag)
         End SyncLock
 
         ' The completion notice goes out without the header, and only when the request carries a

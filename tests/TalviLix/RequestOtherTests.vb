@@ -140,6 +140,42 @@ Public Class RequestOtherTests
         Finished(fixture, tag)
     End Sub
 
+    ''' <summary>A request's handler run to its end as on its own thread (cRequests.ExecuteFce).</summary>
+    Private Sub RunToItsEnd(ByVal handler As Action(Of Object), ByVal request As cRequest)
+        Dim execute As Reflection.MethodInfo = GetType(cRequests).GetMethod("ExecuteFce", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        execute.Invoke(fixture.Client.Requests, {New With {.fce = handler, .request = request}})
+    End Sub
+
+    Private Function Listed() As Dictionary(Of String, cRequest)
+        Return GetType(cRequests).GetField("RequestList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fixture.Client.Requests)
+    End Function
+
+    <Fact>
+    Public Sub AFailingHandlerStillEndsItsRequest()
+        Dim failing As New cRequest(fixture.Client.Requests, <request action="track" tag="failing"><tracker>failing</tracker></request>)
+        SyncLock Listed()
+            Listed()("failing") = failing
+        End SyncLock
+        RunToItsEnd(Sub(r) Throw New InvalidOperationException("handler failed"), failing)
+        Assert.False(Listed().ContainsKey("failing"))
+        Finished(fixture, "failing", 5)
+    End Sub
+
+    <Fact>
+    Public Sub AReplacedRequestEndingLateLeavesTheNewerOneListed()
+        Dim older As New cRequest(fixture.Client.Requests, <request action="track" tag="replaced"/>)
+        Dim newer As New cRequest(fixture.Client.Requests, <request action="track" tag="replaced"/>)
+        SyncLock Listed()
+            Listed()("replaced") = newer
+        End SyncLock
+        RunToItsEnd(Sub(r)
+                    End Sub, older)
+        Assert.Same(newer, Listed()("replaced"))
+        SyncLock Listed()
+            Listed().Remove("replaced")
+        End SyncLock
+    End Sub
+
     <Fact>
     Public Sub ServerAndApiPassTheAnswersOn()
         Dim server As XElement = Reply(fixture, Ask(fixture, "server", <r><action>ping</action></r>))
