@@ -24,9 +24,10 @@ Friend Class cClientManager
 
             client.Init(cID)
 
-            log.Add("cClientManager.connect", "Client ID: " & cID, cLog.msgType.information)
-
         End SyncLock
+
+        ' Logged outside the lock: the log waits for the UI thread, which may be waiting for the lock.
+        log.Add("cClientManager.connect", "Client ID: " & cID, cLog.msgType.information)
 
         Return client
 
@@ -38,7 +39,9 @@ Friend Class cClientManager
 
             ' The event is raised before removal so handlers can still read this client's userID.
             ' An unknown ID throws here and is only logged.
-            RaiseEvent ClientDisconect(clientID, _clientsList(clientID).userID)
+            SyncLock _clientsList
+                RaiseEvent ClientDisconect(clientID, _clientsList(clientID).userID)
+            End SyncLock
 
             ' vymazanie z jednotlivych zoznamov
 
@@ -63,7 +66,12 @@ Friend Class cClientManager
 
         Try
 
-            For Each client In _clientsList
+            ' Copied under the lock, so a connect or disconnect meanwhile does not break the loop.
+            Dim clients As KeyValuePair(Of Integer, cClientVirtual)()
+            SyncLock _clientsList
+                clients = _clientsList.ToArray
+            End SyncLock
+            For Each client In clients
                 client.Value.sendResponse(xml)
             Next
 
@@ -75,7 +83,11 @@ Friend Class cClientManager
 
     Public Sub Request(ByVal client As Integer, ByVal xml As XElement)
 
-        _clientsList(client).Requests.request(xml)
+        Dim target As cClientVirtual
+        SyncLock _clientsList
+            target = _clientsList(client)
+        End SyncLock
+        target.Requests.request(xml)
 
     End Sub
 
