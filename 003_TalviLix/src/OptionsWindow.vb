@@ -198,6 +198,7 @@ Public Class OptionsWindow
     Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         Dim xPath As XName
         xPath = XNamespace.Get("").GetName("path")
+        If listStorageSylaza.SelectedIndex < 0 Then Exit Sub
         Process.Start("explorer.exe", storage_data.Elements.ElementAt(listStorageSylaza.SelectedIndex).Elements(xPath).Value)
     End Sub
 

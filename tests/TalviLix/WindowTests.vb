@@ -270,6 +270,25 @@ Public Class WindowTests
         End Try
     End Sub
 
+    ''' <summary>With the stored storage not among those listed nothing is selected, and the open-folder button does nothing.</summary>
+    <Fact>
+    Public Sub OptionsWindowOpenFolderWithNoStorageSelected()
+        Dim stored As String = Media.local("sylaza-storage-id")
+        Media.local("sylaza-storage-id") = "99"
+        Dim window As OptionsWindow = Nothing
+        fixture.OnUI(Sub()
+                         window = New OptionsWindow
+                         window.Show()
+                     End Sub)
+        Try
+            Assert.Equal(-1, Read(Function() window.listStorageSylaza.SelectedIndex))
+            Handler(window, "Button5_Click")
+        Finally
+            fixture.OnUI(Sub() window.Dispose())
+            Media.local("sylaza-storage-id") = stored
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LogWindowInDevelopmentModeFillsItsListsSendsAndSetsItsOptions()
         Dim window As LogWindow = WindowForLog
