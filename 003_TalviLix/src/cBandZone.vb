@@ -284,8 +284,8 @@ Friend Class cBandZone : Inherits cMediaVirtual
                         Select Case True
                             Case w = "interpreters"
                                 xmlItem = <interpreter>
-                                              <id>5-<%= xmlW.Elements("id").Value %></id>
-                                              <name><%= xmlW.Elements("name").Value %></name>
+                                              <id>5-<%= xmlW.Elements("interpreter").Elements("id").Value %></id>
+                                              <name><%= xmlW.Elements("interpreter").Elements("name").Value %></name>
                                           </interpreter>
 
                             Case w = "albums"

@@ -98,9 +98,10 @@ Public Class ServerTests
         Assert.Contains(tracks, Function(i) i.StartsWith("2-"))
         Assert.Contains("1-1001", tracks)
 
-        found = Ask("search", <r><query>sklep</query><media>bandzone</media><what>albums,tracks</what></r>, Function(x) x.<end>.Value = "1")
+        found = Ask("search", <r><query>sklep</query><media>bandzone</media><what>interpreters,albums,tracks</what></r>, Function(x) x.<end>.Value = "1")
         Assert.Equal({"5-111"}, found.SelectMany(Function(s) s.<tracks>.<data>.<track>.<id>).Select(Function(i) i.Value))
         Assert.Equal({"5-11"}, found.SelectMany(Function(s) s.<albums>.<data>.<album>.<id>).Select(Function(i) i.Value))
+        Assert.Equal({"5-1|Garážníci"}, found.SelectMany(Function(s) s.<interpreters>.<data>.<interpreter>).Select(Function(i) i.<id>.Value & "|" & i.<name>.Value))
     End Sub
 
     <Fact>
