@@ -199,22 +199,23 @@ Module GlobalModule
     End Sub
 
     ''' <summary>
-    ''' A leaf made only of digits is written as a bare number. Any other leaf, including "-5",
-    ''' "1.5" and an empty element, is written as a quoted string. An element with array="1" becomes
-    ''' a JSON array, and its child names are dropped. Otherwise each child name becomes a key, so
-    ''' repeated names give repeated keys. Any exception makes the result "".
+    ''' A leaf made only of digits, without a leading zero, is written as a bare number. Any other
+    ''' leaf, including "-5", "05", "1.5" and an empty element, is written as a quoted string. An
+    ''' element with array="1" becomes a JSON array, and its child names are dropped. Otherwise each
+    ''' child name becomes a key, so repeated names give repeated keys. Any exception makes the
+    ''' result "".
     ''' </summary>
     Public Function Xml2JSON(xml As XElement) As String
         Try
             If xml.Elements.Count = 0 Then
-                If Regex.IsMatch(xml.Value.ToString, "^[0-9]+$") = True Then
+                If Regex.IsMatch(xml.Value.ToString, "^(0|[1-9][0-9]*)$") = True Then
                     Return xml.Value
                 End If
-                ' Only backslash, slash and double quote are escaped here.
-                Return """" & _
+                ' Backslash, slash, double quote and control characters are escaped here.
+                Return """" & Regex.Replace( _
                     xml.Value.Replace("\", "\\") _
                         .Replace("/", "\/") _
-                        .Replace("""", "\""") & """"
+                        .Replace("""", "\"""), "[\x00-\x1F]", Function(m) "\u" & AscW(m.Value).ToString("x4")) & """"
             End If
             Dim res As String = String.Empty
 
@@ -557,7 +558,7 @@ Module GlobalModule
 
         Try
             'Smažu po sobě program z registru
-            key = Registry.CurrentUser.OpenSubKey("Software", True).CreateSubKey("izyPlayer")
+            key = Registry.CurrentUser.CreateSubKey("Software\izyPlayer")
             key.DeleteValue("flag")
             key.Close()
         Catch

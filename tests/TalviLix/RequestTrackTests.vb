@@ -24,6 +24,15 @@ Public Class RequestTrackTests
         Assert.Equal("Info Album", track.<album>.<name>.Value)
     End Sub
 
+    ''' <summary>A tab in a song's name reaches the page escaped, as JSON strings must have it.</summary>
+    <Fact>
+    Public Sub TrackReachesThePageAsValidJson()
+        Dim id As String = LocalSong(fixture, "Tab" & vbTab & "Song", "Json Band", "Json Album")
+        Dim track As XElement = Reply(fixture, Ask(fixture, "track", <r><id><%= id %></id></r>))
+        Assert.Equal("Tab" & vbTab & "Song", track.<name>.Value)
+        Assert.Contains("""name"":""Tab\u0009Song""", Xml2JSON(track))
+    End Sub
+
     <Fact>
     Public Sub TrackStatusListsOnlyTheLocalSongsAsked()
         Dim id As String = LocalSong(fixture, "Status Song", "Status Band", "Status Album")
