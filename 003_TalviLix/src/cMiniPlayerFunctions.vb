@@ -3,6 +3,7 @@ Imports System.Xml.Linq
 Class cMiniPlayerFunctions
 
     Private window As MiniPlayer
+    Private coverURL As String
 
     Public Sub New(MiniPlayerWindow As MiniPlayer)
         Me.window = MiniPlayerWindow
@@ -57,18 +58,23 @@ Class cMiniPlayerFunctions
     End Sub
 
     Private Sub _loadCoverImage(ByVal URL As String)
-        ' Each call starts a new thread, so a slow download does not block the caller.
+        ' Each call starts a new thread, so a slow download does not block the caller. Only the
+        ' cover asked for last is shown.
+        coverURL = URL
         Dim thread As New System.Threading.Thread(AddressOf _loadCoverImage_thread)
         thread.Start(URL)
     End Sub
 
     Private Sub _loadCoverImage_thread(ByVal URL As String)
+        Dim cover As Object
         Try
-            window.coverImage.Load(URL)
+            cover = Image.FromStream(New IO.MemoryStream(New Net.WebClient().DownloadData(URL)))
         Catch ex As Exception
             ' On failure the default image img_cover is shown and the error is logged as critical.
-            window.coverImage.Image = window.img_cover
+            cover = window.img_cover
             Log.Add("MiniPlayerFunctions._loadCoverImage", ex.Message, cLog.msgType.critical)
         End Try
+        ' The picture is set on the window's thread; a closed window drops it.
+        Log.CallFce(Sub(o) If URL = coverURL Then window.coverImage.Image = cover, Nothing, window)
     End Sub
 End Class
