@@ -139,8 +139,8 @@ Partial Class GUI
             Else
                 ' detekce - musí být použit File protokol
                 If e.Url.OriginalString.ToLower.Substring(0, 10) = "izyplayer:" Then
-                    ' Everything after "izyplayer:" is lowercased, including parameter values.
-                    izyPlayerApi(e.Url.OriginalString.ToLower.Substring(10))
+                    ' Everything after "izyplayer:" keeps its case; izyPlayerApi lowercases the command.
+                    izyPlayerApi(e.Url.OriginalString.Substring(10))
                     e.Cancel = True
 
                 ElseIf DevelopmentMode AndAlso e.Url.OriginalString.ToLower.Substring(0, 11) = "javascript:" Then
@@ -313,7 +313,7 @@ Partial Class GUI
         Threading.Thread.Sleep(1000)
 
         Try
-            GEngine.Navigate(SkinRootPath & SkinName & "\layout.html")
+            Me.Invoke(New MethodInvoker(Sub() GEngine.Navigate(SkinRootPath & SkinName & "\layout.html")))
         Catch ex As Exception
             Log.Add("GUI.DelayNavigate", ex.Message, cLog.msgType.critical)
         End Try
