@@ -1,5 +1,5 @@
 Module GC
-    Public Declare Function SetProcessWorkingSetSize Lib "kernel32" (ByVal hProcess As Integer, ByVal dwMinimumWorkingSetSize As Integer, ByVal dwMaximumWorkingSetSize As Integer) As Integer
+    Public Declare Function SetProcessWorkingSetSize Lib "kernel32" (ByVal hProcess As IntPtr, ByVal dwMinimumWorkingSetSize As IntPtr, ByVal dwMaximumWorkingSetSize As IntPtr) As Integer
 
     Friend Sub ReleaseMemory()
         ' http://support.microsoft.com/kb/330539/en-us
@@ -12,7 +12,7 @@ Module GC
             ' If the platform is Microsoft Windows NT.
             If System.Environment.OSVersion.Platform = PlatformID.Win32NT Then
                 ' We have to use declared externally function.
-                SetProcessWorkingSetSize(System.Diagnostics.Process.GetCurrentProcess.Handle, -1, -1)
+                SetProcessWorkingSetSize(System.Diagnostics.Process.GetCurrentProcess.Handle, New IntPtr(-1), New IntPtr(-1))
             End If
         Catch ex As Exception
             ' Failures are logged and not rethrown, so callers never see an exception.

@@ -78,7 +78,7 @@ Friend Class Main
         Dim firstStart As Boolean = True
         Try
             Dim regKey As Microsoft.Win32.RegistryKey
-            regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True).CreateSubKey("izyPlayer")
+            regKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\izyPlayer")
             firstStart = IIf(regKey.GetValue("flag") = "", True, False)
             regKey.SetValue("flag", Date.Now.ToString)
             regKey.Close()

@@ -45,9 +45,10 @@ Friend MustInherit Class cClientVirtual
                Dim params(0) As Object
                params(0) = fceArg
                ' Invoke blocks until ProcessResponse has run on the thread that owns synchObj.
-               ' Exceptions from it end here and never reach sendResponse's caller.
+               ' Exceptions from it are logged here and never reach sendResponse's caller.
                synchObj.Invoke(ff, params)
            Catch ex As Exception
+               Log.Add("cClientVirtual.CallFce", ex.Message, cLog.msgType.critical)
            End Try
        End Sub
 

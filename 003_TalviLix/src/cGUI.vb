@@ -22,8 +22,8 @@ Class cGUI
 
     ''' <summary>
     ''' Routing depends on the root element name: jsexecute, event, system, or anything else as a
-    ''' plain response. Any exception is swallowed, so a malformed element or a missing page
-    ''' function drops the message without notice.
+    ''' plain response. Any exception is logged, and a malformed element or a missing page
+    ''' function drops the message.
     ''' </summary>
     Public Overrides Sub ProcessResponse(ByVal xml As System.Xml.Linq.XElement)
         Try
@@ -93,6 +93,7 @@ Class cGUI
 
 
         Catch ex As Exception
+            Log.Add("cGUI.ProcessResponse", ex.Message, cLog.msgType.critical)
         End Try
     End Sub
 

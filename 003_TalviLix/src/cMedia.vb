@@ -43,9 +43,9 @@ Friend Class cMedia
             request.Send(Media.local.Catalogue(request, request.xml.Elements(typeName).Value, request.xml.Elements(idName).Value, what), True)
 
             Dim dbid As Integer = Media.GetDBid(request.xml.Elements(idName).Value)
-            ' The local library always answers first, and every source except 2 is then asked too.
-            ' Any exception is logged as critical and stops the rest.
-            If dbid <> 2 Then
+            ' The local library always answers first, and every other registered source is then asked
+            ' too. Any exception is logged as critical and stops the rest.
+            If dbid <> 2 AndAlso Media.db(dbid) IsNot Nothing Then
                 request.Send(Media.db(dbid).Catalogue(request, request.xml.Elements(typeName).Value, request.xml.Elements(idName).Value, what), True)
             End If
         Catch ex As Exception

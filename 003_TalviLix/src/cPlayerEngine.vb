@@ -318,7 +318,7 @@ Public Class cPlayerEngine
         Else
             Me._LoadSongInfoToMemory()
         End If
-        Me.__PlayPrepareSong()
+        Me.__PlayPrepareSong(, Not (Not Me.LoadNewSong And Me.NowPlayingStation))
         Me.LoadNewSong = True
     End Sub
 
