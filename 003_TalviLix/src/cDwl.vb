@@ -11,6 +11,7 @@ Public Class cDwl
 
     Public Function Download(ByVal URL As String, ByVal Location As String, Optional ByVal SafeFileName As Boolean = True) As Boolean
         Dim DestFile As System.IO.FileStream = Nothing
+        Dim objWebResp As System.Net.WebResponse = Nothing
         Dim DestFileName As String = Location
 
         Dim data() As Byte
@@ -43,7 +44,7 @@ Public Class cDwl
             DestFile = New System.IO.FileStream(DestFileName, IO.FileMode.Create, System.IO.FileAccess.Write)
 
             Dim objWebReq As System.Net.WebRequest = System.Net.WebRequest.Create(URL)
-            Dim objWebResp As System.Net.WebResponse = objWebReq.GetResponse()
+            objWebResp = objWebReq.GetResponse()
 
             'events
             RaiseEvent DownloadStartGetFileSize(objWebResp.ContentLength)
@@ -75,7 +76,8 @@ Public Class cDwl
                 End If
 
                 'report progress
-                Dim iNewProgressValue As Integer = Convert.ToInt32((100.0R / objWebResp.ContentLength) * iCurrentProgressValue)
+                ' An empty body (ContentLength 0) is complete at once: 100 / 0 would give NaN.
+                Dim iNewProgressValue As Integer = If(objWebResp.ContentLength = 0, 100, Convert.ToInt32((100.0R / objWebResp.ContentLength) * iCurrentProgressValue))
                 ' Example: ContentLength 2000 with 1000 bytes read gives 100/2000*1000 = 50. The
                 ' event fires only when the rounded value changes.
                 If iOldProgressValue <> iNewProgressValue Then
@@ -107,6 +109,8 @@ Public Class cDwl
                     DestFile.Close()
                     DestFile = Nothing
                 End If
+                ' Closing the response also closes its stream and frees the connection.
+                If Not objWebResp Is Nothing Then objWebResp.Close()
                 ' Deletion errors are swallowed so that DownloadFailed and the log entry still
                 ' happen.
                 My.Computer.FileSystem.DeleteFile(DestFileName)

@@ -128,6 +128,59 @@ Public Class ServerTests
     End Sub
 
     ''' <summary>
+    ''' A stopped download lets go of its connection: after two stopped downloads (as many
+    ''' connections as a server gets at once) a third one from that server still goes through.
+    ''' The server here (on this machine, so not behind the proxy) sends the start of a long file
+    ''' and waits, or a short file whole.
+    ''' </summary>
+    <Fact>
+    Public Sub AStoppedDownloadLetsGoOfItsConnection()
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim url As String = "http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port & "/"
+        Dim clients As New List(Of Sockets.TcpClient)
+        Dim server As New Threading.Thread(Sub()
+                                               Try
+                                                   Do
+                                                       Dim client As Sockets.TcpClient = listener.AcceptTcpClient()
+                                                       SyncLock clients
+                                                           clients.Add(client)
+                                                       End SyncLock
+                                                       Dim stream As Sockets.NetworkStream = client.GetStream()
+                                                       Dim head(4095) As Byte
+                                                       Dim isShort As Boolean = Text.Encoding.ASCII.GetString(head, 0, stream.Read(head, 0, head.Length)).Contains("/short")
+                                                       Dim reply As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & If(isShort, 1000, 1000000) & vbCrLf & vbCrLf)
+                                                       stream.Write(reply, 0, reply.Length)
+                                                       stream.Write(New Byte(999) {}, 0, 1000)
+                                                   Loop
+                                               Catch
+                                               End Try
+                                           End Sub)
+        server.IsBackground = True
+        server.Start()
+        Dim folder As String = NewTempDir()
+        Dim third As Task(Of Boolean)
+        Dim done As Boolean
+        Try
+            For i As Integer = 1 To 2
+                Dim stopped As New cDwl
+                AddHandler stopped.DownloadStart, Sub() stopped.Abort()
+                Assert.False(stopped.Download(url & "long.mp3", folder & "\long" & i & ".mp3"))
+            Next
+            third = Task.Run(Function() (New cDwl).Download(url & "short.mp3", folder & "\short.mp3"))
+            done = third.Wait(20000)
+        Finally
+            listener.Stop()
+            SyncLock clients
+                clients.ForEach(Sub(c) c.Close())
+            End SyncLock
+        End Try
+        Assert.True(done, "the third download still waits for a connection")
+        Assert.True(third.Result)
+        Assert.Equal(1000, New FileInfo(Path.Combine(folder, "short.mp3")).Length)
+    End Sub
+
+    ''' <summary>
     ''' Without a subscription (licenseID 0; the stand-in refuses every subscription login) the
     ''' downloader passes shop tracks by: queued before a BandZone track, the shop track is still
     ''' waiting when the BandZone one is done.
