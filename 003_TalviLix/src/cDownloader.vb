@@ -177,16 +177,25 @@ Friend Class cDownloader
         pathSongName = String.Empty
 
         'muze byt pouze jeden process, takze kdyz bezi vyhod ho a opust sub
-        If IamBussy = True Then
-            ' Only one loop downloads at a time. Rows queued meanwhile are found by the running
-            ' loop on its next pass.
-            Exit Sub
-        End If
+        ' The check and the set happen under one lock, so two workers started together cannot
+        ' both pass.
+        SyncLock LockObj
+            If IamBussy = True Then
+                ' Only one loop downloads at a time. Rows queued meanwhile are found by the running
+                ' loop on its next pass.
+                Exit Sub
+            End If
 
-        IamBussy = True
+            IamBussy = True
+        End SyncLock
         Try
             Do While True
-                _actualSongID = _GetSong()
+                ' An empty queue clears IamBussy under the lock AddSong inserts under, so a row
+                ' queued meanwhile is either found here or its worker starts a new loop.
+                SyncLock LockObj
+                    _actualSongID = _GetSong()
+                    If _actualSongID = "0" Then IamBussy = False
+                End SyncLock
                 GlobalModule.Log.Add("cDownloader._Process", "CHECK, songID: " & _actualSongID, cLog.msgType.information)
 
                 'lze zpracovavat?
@@ -320,8 +329,8 @@ Friend Class cDownloader
                 'pracuj dokud je co stahovat
             Loop
 
-            ' IamBussy is cleared on both exits so a later StartProcess can run.
-            IamBussy = False
+            ' IamBussy was cleared above with the empty check, and the catch clears it too, so a
+            ' later StartProcess can run.
         Catch ex As Exception
             GlobalModule.Log.Add("cDownloader._Process", ex.Message, cLog.msgType.critical)
             IamBussy = False
