@@ -219,6 +219,8 @@ Friend Class cPlaylist
         NextSong = _GetSong()
         ' The ready flag keeps a second radio thread from starting while one is still adding.
         If _autoBiding AndAlso _autoBidingReady Then
+            ' Cleared here, not only in the thread, so a quick second call starts no second thread.
+            _autoBidingReady = False
             Dim radioThread As New Thread(AddressOf AddSongFromMyRadioList)
             radioThread.Start()
         End If
@@ -656,12 +658,14 @@ Friend Class cPlaylist
             SQL.SQLexecute(Nothing, sqlCmd, True)
             ' Each slot keeps its own position, which is read back when switching to it.
             Media.local("playlist-virtual" & specialPlsID & "-position") = _posPlaying
-            If EmptyCurrent Then Empty()
 
             If specialPlsID = 1 Then 'list
                 Media.local("playlist-virtual1-id") = _id
                 Media.local("playlist-virtual1-data") = _playlistDataInfoGetString()
             End If
+            ' Emptied only after the slot's data string is stored, since Empty sets the save
+            ' status to 1.
+            If EmptyCurrent Then Empty()
         End If
     End Sub
     Private Function _playlistDataInfoGetString() As String
