@@ -238,11 +238,14 @@ Friend Class cPlaylists
         Dim sql As String
         Dim eachResponse As XElement
 
-        If SynchOutIamBussy Then
-            SynchOutRepeatIt = forced
-            Exit Sub
-        End If
-        SynchOutIamBussy = True
+        ' Checked and set under one lock, so two calls at once cannot both run.
+        SyncLock dataLock
+            If SynchOutIamBussy Then
+                SynchOutRepeatIt = forced
+                Exit Sub
+            End If
+            SynchOutIamBussy = True
+        End SyncLock
 
         'Prepare data for server
         UserData = <playlist>
@@ -323,11 +326,14 @@ Friend Class cPlaylists
         Dim SynchID As String
         Dim i, DataCounter As Integer
 
-        If SynchInIamBussy Then
-            SynchInRepeatIt = forced
-            Exit Sub
-        End If
-        SynchInIamBussy = True
+        ' Checked and set under one lock, so two calls at once cannot both run.
+        SyncLock dataLock
+            If SynchInIamBussy Then
+                SynchInRepeatIt = forced
+                Exit Sub
+            End If
+            SynchInIamBussy = True
+        End SyncLock
         SynchID = ""
 
         'Prepare data to send to server
