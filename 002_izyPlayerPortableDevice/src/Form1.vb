@@ -14,10 +14,14 @@ Public Class Form1
             Me.Hide()
 
             ' later if it's needed for to kill the previous application 
-            Process.GetProcessById(wmpHandle).CloseMainWindow()
-            ' Gives the player 2 seconds to close by itself before it is killed.
-            Threading.Thread.Sleep(2000)
-            Process.GetProcessById(wmpHandle).Kill()
+            Try
+                Process.GetProcessById(wmpHandle).CloseMainWindow()
+                ' Gives the player 2 seconds to close by itself before it is killed.
+                Threading.Thread.Sleep(2000)
+                Process.GetProcessById(wmpHandle).Kill()
+            Catch ex As Exception
+                ' The player has already ended
+            End Try
 
             ' After close WMP application - restore old parameters in Registry
             Dim WMPregistryOptions As Microsoft.Win32.RegistryKey

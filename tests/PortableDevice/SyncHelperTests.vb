@@ -5,6 +5,7 @@
 Public Class SyncHelperTests
 
     Private Const Title As String = "izyPlayerPortableDevice"
+    Private Const SyncWindow As String = "izyPlayer: Synchronizace.*"
     Private ReadOnly home As String = NewTempDir()
 
     Private ReadOnly Property Helper As String
@@ -55,6 +56,38 @@ Public Class SyncHelperTests
         Assert.Equal("0", Preference("FirstRun"))
         Assert.Equal("0", Preference("FirstMediaGuideRun"))
         Assert.Equal("1", Preference("ShowAppTitlebarVTen"))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingRestoresPlayerPreferencesOncePlayerHasEnded()
+        Directory.CreateDirectory(Path.GetDirectoryName(PreferencesFile))
+        File.WriteAllText(PreferencesFile, "<values><value name=""FirstRun"" type=""int"">1</value><value name=""FirstMediaGuideRun"" type=""int"">1</value></values>")
+        ' A stand-in player where the helper starts it: Mono looks for "C:\Program Files\...\wmplayer.exe"
+        ' by that literal name and runs C:/Program Files/.../wmplayer.exe under the working folder.
+        ' Under Mono the close request ends it at once, well inside the helper's two seconds.
+        Dim work As String = NewTempDir()
+        Dim player As String = Path.Combine(work, "C:", "Program Files", "Windows Media Player", "wmplayer.exe")
+        Directory.CreateDirectory(Path.GetDirectoryName(player))
+        File.WriteAllText(player, "#!/bin/sh" & vbLf & "exec sleep 120" & vbLf)
+        Tool("chmod", "+x """ & player & """")
+        Tool("ln", "-s """ & player & """ """ & Path.Combine(work, "C:\Program Files\Windows Media Player\wmplayer.exe") & """")
+        Dim psi As New Diagnostics.ProcessStartInfo("mono", """" & Helper & """ 12 IZYPLAYER") With {.UseShellExecute = False, .WorkingDirectory = work}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("HOME") = home
+        Dim already As String() = Windows(SyncWindow)
+        Using p As Diagnostics.Process = Diagnostics.Process.Start(psi)
+            Try
+                ' the helper waits about 10 s for the player's window before it shows its own
+                Assert.True(WaitUntil(Function() CloseWindow(SyncWindow, already), 60), "sync window")
+                Assert.True(p.WaitForExit(30000), "helper still running")
+            Finally
+                If Not p.HasExited Then p.Kill()
+            End Try
+        End Using
+
+        Assert.Equal("1", Preference("FirstRun"))
+        Assert.Equal("1", Preference("FirstMediaGuideRun"))
+        Assert.Equal("0", Preference("ShowAppTitlebarVTen"))
     End Sub
 
     <Fact>
