@@ -4,7 +4,7 @@ Module Main
     Sub Main()
         Dim res As Boolean
         AppMutex = New Mutex(False, "izyPlayer-update", res)
-        If Not res Then
+        If Not res AndAlso Command() <> "delete-tmp" Then
             Return
         End If
 

@@ -153,6 +153,7 @@ BackupRestore:
     End Function
 
     Private Sub DirectoryMove(ByVal oldPath As String, ByVal newPath As String)
+        Dim moveError As Exception = Nothing
         If oldPath.Substring(oldPath.Length - 1, 1) = "\" Then oldPath = oldPath.Substring(0, oldPath.Length - 1)
         If newPath.Substring(newPath.Length - 1, 1) = "\" Then newPath = newPath.Substring(0, newPath.Length - 1)
         For Each oldFileName As String In Directory.GetFiles(oldPath, "*.*", SearchOption.AllDirectories)
@@ -166,10 +167,11 @@ BackupRestore:
                 End If
 
                 IO.File.Move(oldFileName, newFileName)
-            Catch
-
+            Catch ex As Exception
+                moveError = ex
             End Try
         Next
+        If moveError IsNot Nothing Then Throw moveError
 
     End Sub
 

@@ -80,6 +80,27 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub LockedComponentFileShowsErrorAndRestoresComponents()
+        Installed("skins", "old skin")
+        Installed(Path.Combine("plugins", "izy"), "old plugin")
+        Component("skins", "new skin", True)
+        Component("plugins-izy", "new plugin", True)
+        ' a file that can be neither moved nor replaced, as one in use on Windows
+        Dim locked As String = Path.Combine(root, "skins", "sub", "file.txt")
+        Tool("chattr", "+i """ & locked & """")
+        Dim boxes As List(Of String)
+        Try
+            boxes = RunWithDialogs(Updater("update"), "install", "(izyPlayer|AutoUpdate)")
+        Finally
+            Tool("chattr", "-i """ & locked & """")
+        End Try
+
+        Assert.Contains(boxes, Function(b) b.Contains("Chyba při aktualizaci komponent."))
+        Assert.Equal("old skin", File.ReadAllText(locked))
+        Assert.Equal("old plugin", File.ReadAllText(Path.Combine(root, "plugins", "izy", "sub", "file.txt")))
+    End Sub
+
+    <Fact>
     Public Sub NoArgumentEndsAtOnce()
         Installed("skins", "old skin")
         Component("skins", "new skin", True)
