@@ -20,7 +20,6 @@ Module Update
         Try
             'Get files for update
             Dim addFiles() As String = Directory.GetFiles(Application.StartupPath & "\..\data\tmp", "*.tmp", SearchOption.TopDirectoryOnly)
-            files = addFiles
 
 
             'Copy files from temp
@@ -29,6 +28,7 @@ Module Update
                     ff.ExtractAll(Application.StartupPath & "\..\data\new\" & GetFileName(fff), ExtractExistingFileAction.OverwriteSilently)
                 End Using
             Next
+            files = addFiles
 
             'Backup components
             For Each addFile As String In addFiles

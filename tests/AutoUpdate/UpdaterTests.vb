@@ -80,6 +80,20 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub BrokenPackageAfterEarlierUpdateLeavesComponent()
+        Installed(Path.Combine("data", "backup", "skins"), "older skin")
+        Installed("skins", "old skin")
+        Component("skins", "new skin", False)
+
+        Dim boxes As List(Of String) = RunWithDialogs(Updater("update"), "install", "izyPlayer")
+
+        Assert.Single(boxes)
+        Assert.Contains("Chyba při aktualizaci komponent.", boxes(0))
+        Assert.Equal("old skin", File.ReadAllText(Path.Combine(root, "skins", "sub", "file.txt")))
+        Assert.Equal("older skin", File.ReadAllText(Path.Combine(root, "data", "backup", "skins", "sub", "file.txt")))
+    End Sub
+
+    <Fact>
     Public Sub LockedComponentFileShowsErrorAndRestoresComponents()
         Installed("skins", "old skin")
         Installed(Path.Combine("plugins", "izy"), "old plugin")
