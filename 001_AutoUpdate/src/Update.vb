@@ -20,7 +20,6 @@ Module Update
         Try
             'Get files for update
             Dim addFiles() As String = Directory.GetFiles(Application.StartupPath & "\..\data\tmp", "*.tmp", SearchOption.TopDirectoryOnly)
-            files = addFiles
 
 
             'Copy files from temp
@@ -29,6 +28,7 @@ Module Update
                     ff.ExtractAll(Application.StartupPath & "\..\data\new\" & GetFileName(fff), ExtractExistingFileAction.OverwriteSilently)
                 End Using
             Next
+            files = addFiles
 
             'Backup components
             For Each addFile As String In addFiles
@@ -153,6 +153,7 @@ BackupRestore:
     End Function
 
     Private Sub DirectoryMove(ByVal oldPath As String, ByVal newPath As String)
+        Dim moveError As Exception = Nothing
         If oldPath.Substring(oldPath.Length - 1, 1) = "\" Then oldPath = oldPath.Substring(0, oldPath.Length - 1)
         If newPath.Substring(newPath.Length - 1, 1) = "\" Then newPath = newPath.Substring(0, newPath.Length - 1)
         For Each oldFileName As String In Directory.GetFiles(oldPath, "*.*", SearchOption.AllDirectories)
@@ -166,10 +167,11 @@ BackupRestore:
                 End If
 
                 IO.File.Move(oldFileName, newFileName)
-            Catch
-
+            Catch ex As Exception
+                moveError = ex
             End Try
         Next
+        If moveError IsNot Nothing Then Throw moveError
 
     End Sub
 
