@@ -69,6 +69,7 @@ Module SQL
         End If
 
         Dim XMLresult As XElement = Nothing
+        Dim resultSet As SQLiteDataReader = Nothing
 
         Dim NS As XNamespace = XNamespace.Get("") 'set namespace
         Dim NS_Array As XName = NS.GetName("array")
@@ -100,7 +101,7 @@ Module SQL
                 SQLprikaz.CommandText = SQLquery
                 If Parameters IsNot Nothing Then SQLprikaz.Parameters.AddRange(Parameters)
 
-                Dim resultSet As SQLiteDataReader = SQLprikaz.ExecuteReader
+                resultSet = SQLprikaz.ExecuteReader
 
                 'vysledek hledani
                 While resultSet.Read
@@ -133,6 +134,8 @@ Module SQL
                             end_ = SQLquery.IndexOf("ORDER") + 1
                         ElseIf SQLquery.IndexOf("LIMIT") > 0 Then
                             end_ = SQLquery.IndexOf("LIMIT")
+                        Else
+                            end_ = SQLquery.Length + 1
                         End If
 
                         SQLprikaz = SQLconnect.CreateCommand
@@ -157,6 +160,8 @@ Module SQL
 
         Catch e As Exception
             Log.Add("SQL.SQLtoXML", e.Message, cLog.msgType.critical)
+            If Not resultSet Is Nothing Then resultSet.Close()
+            If Not SQLconnect Is Nothing Then SQLconnect.Close()
         End Try
 
         Return XMLresult
@@ -198,6 +203,7 @@ Module SQL
             Return finalResult
         Catch e As Exception
             Log.Add("SQL.SQLexecute", e.Message & " (" & SQLquery & ")", cLog.msgType.critical)
+            If Not SQLconnect Is Nothing Then SQLconnect.Close()
 
             Return 0
         End Try
@@ -213,6 +219,7 @@ Module SQL
 
         If Not SQLconnect Is Nothing Then SQLconnect.Close()
         Dim finalResult As New Dictionary(Of String, String)
+        Dim sqlResult As SQLiteDataReader = Nothing
 
         Try
             Dim SWspeed As New Stopwatch     'konrola rychlosti nacitani ze zdroje
@@ -225,7 +232,7 @@ Module SQL
                 SQLprikaz.CommandText = SQLquery
                 If Parameters IsNot Nothing Then SQLprikaz.Parameters.AddRange(Parameters)
 
-                Dim sqlResult As SQLiteDataReader = SQLprikaz.ExecuteReader
+                sqlResult = SQLprikaz.ExecuteReader
 
                 'vysledek hledani
                 If sqlResult.Read Then
@@ -249,6 +256,8 @@ Module SQL
             End If
         Catch e As Exception
             Log.Add("SQL.SQLoneRow", e.Message, cLog.msgType.critical)
+            If Not sqlResult Is Nothing Then sqlResult.Close()
+            If Not SQLconnect Is Nothing Then SQLconnect.Close()
         End Try
 
         Return finalResult
@@ -276,7 +285,7 @@ Module SQL
 
                 'kompletace query
                 'spusteni insert query
-                SQLexecute(sqlc, SQLquery & buffer)
+                If SQLexecute(sqlc, SQLquery & buffer) = 0 Then Exit Sub
             End If
 
             'reset count

@@ -187,7 +187,7 @@ Partial Friend Class cLocal
                 ' An unknown name in what has no SQLsettings entry and throws. That exception
                 ' is caught and logged below.
                 XMLresult.Element(item).Add(SQL.SQLtoXML(SQLconnect, _
-                                                         SQLsettings(item).SQL.Replace("{query}", SQL.CheckInput(GetTXTid(query))).Replace("{offset}", offset * count).Replace("{count}", count), _
+                                                         SQLsettings(item).SQL.Replace("{query}", SQL.CheckInput(IIf(item = "playlists", query, GetTXTid(query)))).Replace("{offset}", offset * count).Replace("{count}", count), _
                                                          SQLsettings(item).template.ToString, _
                                                          False, _
                                                          "data", _

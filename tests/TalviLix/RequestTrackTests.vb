@@ -1,3 +1,4 @@
+Imports System.Data.SQLite
 Imports System.Threading
 Imports TalviLix
 
@@ -71,6 +72,64 @@ Public Class RequestTrackTests
         Dim local As XElement = got(1)
         Assert.Equal("Katalog Album", local.<album>.<name>.Value)
         Assert.Contains(id, local.<tracks>...<id>.Select(Function(e) e.Value))
+    End Sub
+
+    <Fact>
+    Public Sub SearchFindsAPlaylistByItsNameWithSpacesAndAccents()
+        Dim id As Integer = Playlists.CreateNew("Hledaný seznam", 0)
+        Dim got As List(Of XElement) = Replies(fixture, Ask(fixture, "search", <r><query>Hledaný seznam</query><media>local</media><what>playlists</what></r>), Function(all) all.Any(Function(r) r.<end>.Value = "1"))
+        Assert.Contains(CStr(id), got(1)...<playlist>.<id>.Select(Function(e) e.Value))
+    End Sub
+
+    ''' <summary>A row the search cannot turn into XML (a control character in a name) leaves no lock behind.</summary>
+    <Fact>
+    Public Sub ASongTheSearchCannotListLeavesTheLibraryWritable()
+        Dim id As String = LocalSong(fixture, "Zlomena", "Zlomena Kapela", "Zlomene Album")
+        SQL.SQLexecute(Nothing, "UPDATE song SET name=@name WHERE id=@id", True, {New SQLiteParameter("@name", "Zlomena" & ChrW(1)), New SQLiteParameter("@id", id)})
+        Replies(fixture, Ask(fixture, "search", <r><query>Zlomena</query><media>local</media><what>tracks</what></r>), Function(all) all.Any(Function(r) r.<end>.Value = "1"))
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Assert.True(Media.local.SongRename(id, "Opravena"))
+        Assert.True(watch.Elapsed.TotalSeconds < 10)
+    End Sub
+
+    <Fact>
+    Public Sub TotalCountsAQueryWithoutOrderOrLimit()
+        LocalSong(fixture, "Spocitana", "Pocet Band", "Pocet Album")
+        Dim total As String = ""
+        SQL.SQLtoXML(Nothing, "SELECT id FROM song WHERE status=1", "<id>%id%</id>", True, "data", total)
+        Assert.Equal(SQL.SQLoneRow(Nothing, "SELECT COUNT(*) AS n FROM song WHERE status=1", True)("n"), total)
+    End Sub
+
+    ''' <summary>
+    ''' Rows of a batch insert that fails while another program holds the database (inserts wait
+    ''' for it 1 s here instead of 30) go in with the next batch.
+    ''' </summary>
+    <Fact>
+    Public Sub BatchInsertKeepsTheRowsABusyDatabaseRefused()
+        Dim query As String = "INSERT INTO myradio_data (interpreter_id,album_id,song_id)"
+        Dim mark As String = Guid.NewGuid().ToString("N")
+        Dim rows As String = " SELECT '" & mark & "','1','1'"
+        Dim count As Integer = 0
+        Dim saved As String = DatabasePath
+        Using other As New SQLiteConnection("Data Source=" & saved)
+            other.Open()
+            Using cmd As SQLiteCommand = other.CreateCommand()
+                cmd.CommandText = "BEGIN IMMEDIATE"
+                cmd.ExecuteNonQuery()
+                DatabasePath = saved & ";Default Timeout=1"
+                Try
+                    SQL.InsertDataToDB(query, rows, count, 1)
+                Finally
+                    DatabasePath = saved
+                    cmd.CommandText = "ROLLBACK"
+                    cmd.ExecuteNonQuery()
+                End Try
+            End Using
+        End Using
+        rows &= IIf(rows = "", "", " UNION ALL") & " SELECT '" & mark & "','2','2'"
+        SQL.InsertDataToDB(query, rows, count, 0)
+        Assert.Equal("2", SQL.SQLoneRow(Nothing, "SELECT COUNT(*) AS n FROM myradio_data WHERE interpreter_id=@mark", True, {New SQLiteParameter("@mark", mark)})("n"))
+        SQL.SQLexecute(Nothing, "DELETE FROM myradio_data WHERE interpreter_id=@mark", True, {New SQLiteParameter("@mark", mark)})
     End Sub
 
     <Fact>
