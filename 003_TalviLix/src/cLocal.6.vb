@@ -160,10 +160,9 @@ Partial Class cLocal
 
         xData = New XElement(ndata)
 
-        ' Empty names leave empty elements. The same element is passed to AddSong for every file,
-        ' so all files share one interpreter and album.
-        xData.Add(New XElement(ninterpreter,
-                               IIf(Interpreter = "", Nothing, New XElement(nname, Interpreter))))
+        ' An empty interpreter name adds no interpreter, so the file's own stays. The same element
+        ' is passed to AddSong for every file, so all files share one interpreter and album.
+        xData.Add(IIf(Interpreter = "", Nothing, New XElement(ninterpreter, New XElement(nname, Interpreter))))
 
         xData.Add(New XElement(nalbum,
                                IIf(Album = "", Nothing, New XElement(nname, Album)),

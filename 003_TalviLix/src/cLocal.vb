@@ -87,13 +87,13 @@ Partial Friend Class cLocal
                     Log.Add("cLocal.AddSong", "Song s tímto ID (" & songID & ") již existuje, není nutné jej přidávat", cLog.msgType.information)
                 Else
                     songID = _AddSong(DWLdata, SQLconnect)
+                    If songID Is Nothing Then Return False
                 End If
 
             End If
 
 
-            ' True only means no exception was raised. It holds whether the song was found, reused
-            ' or inserted.
+            ' True means the song was found, reused or inserted.
             Return True
 
         Catch ex As Exception
@@ -117,11 +117,11 @@ Partial Friend Class cLocal
                  & "\" & NameToPathString(xml.<album>.<name>.Value, 50) _
                  & "\" & NameToPathString(xml.<song>.<name>.Value, 50)
             End If
-            ' The album path is the song path up to its last backslash, so "A\B\C" gives "A\B". A
-            ' path with no backslash makes Substring throw, and the method then logs the error and
-            ' returns Nothing. Each call also appends another path element to the album node of
+            ' The album path is the song path up to its last backslash or slash, so "A\B\C" gives
+            ' "A\B". A path with neither makes Substring throw, and the method then logs the error
+            ' and returns Nothing. Each call also appends another path element to the album node of
             ' the XML it was given.
-            xml.Element("album").Add(New XElement("path", xml.<song>.<path>.Value.Substring(0, xml.<song>.<path>.Value.LastIndexOf("\"))))
+            xml.Element("album").Add(New XElement("path", xml.<song>.<path>.Value.Substring(0, xml.<song>.<path>.Value.LastIndexOfAny("\/".ToCharArray))))
 
             ' The lock covers the whole check-then-insert sequence and the per-source counter
             ' update, so two callers cannot both miss the same album or song and then take the
@@ -161,6 +161,7 @@ Partial Friend Class cLocal
                                            & SQL.CheckInput(xml.<album>.<year>.Value) & "')", False) <> 0 Then
                             ' The counter only advances after a successful insert.
                             Me("table-album-id-db" & xml.<album>.<db>.Value, Nothing, True) = CStr(maxId)
+                            If xml.<album>.<cover>.Value <> "" Then saveCover = True
                         Else
                             ' When the insert reports zero rows, the counter is reset from the
                             ' table's real maximum for this prefix, so the next call does not

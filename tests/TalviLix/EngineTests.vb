@@ -213,6 +213,27 @@ Public Class EngineTests
         Assert.Equal("1", row("status"))
     End Sub
 
+    ''' <summary>A song of a new album that comes with a cover gets the cover in its folder.</summary>
+    <Fact>
+    Public Sub SavesTheCoverOfANewAlbum()
+        Dim dir As String = Path.Combine(fixture.Folder, "cover-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim name As String = "Cover " & Guid.NewGuid().ToString("N")
+        Mp3.Make(Path.Combine(dir, name & ".mp3"), 2, name, "Cover Artist", name)
+        Dim picture As String = Path.Combine(fixture.Folder, name & ".jpg")
+        File.WriteAllBytes(picture, {&HFF, &HD8, &HFF, &HD9})
+        Dim songID As String = "2-|" & dir & "\" & name & ".mp3"
+        Assert.True(Media.local.AddSong(songID, Nothing, True, <data><album><cover><%= New Uri(picture).AbsoluteUri %></cover></album></data>, Nothing))
+        Assert.Equal({&HFF, &HD8, &HFF, &HD9}, File.ReadAllBytes(Path.Combine(dir, "cover.jpg")))
+    End Sub
+
+    ''' <summary>A song that can't be stored (its path names no folder) is not reported as added.</summary>
+    <Fact>
+    Public Sub ASongThatCannotBeStoredIsNotAdded()
+        Dim songID As String = "2-|" & Guid.NewGuid().ToString("N") & ".mp3"
+        Assert.False(Media.local.AddSong(songID, Nothing, True, Nothing, Nothing))
+    End Sub
+
     ''' <summary>
     ''' The unsorted-files scan: the folder is chosen in the dialog (here the one it offers, chosen
     ''' before), the MP3 in it is listed, the "kamikadze" import adds it to the library with its
