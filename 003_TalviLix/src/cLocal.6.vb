@@ -170,7 +170,7 @@ Partial Class cLocal
 
         xElem = xData
 
-        For Each file As String In GetDirectoriesMultiSearch(path, "*.mp3|*.wma")
+        For Each file As String In If(GetDirectoriesMultiSearch(path, "*.mp3|*.wma"), New String() {})
             If AddSong("2-|" & file, Nothing, True, xElem, Nothing) Then
                 i += 1
             End If
@@ -216,10 +216,9 @@ Partial Class cLocal
                 'get all albums - level 1
                 For Each dir As String In IO.Directory.GetDirectories(path)
                     pathSplit = dir.Split("\")
-                    ' Only subfolders with audio files directly inside become albums. If the
-                    ' search returns Nothing, .Length throws, and the whole result becomes
-                    ' Nothing.
-                    files = GetDirectoriesMultiSearch(dir, "*.mp3|*.wma").Length
+                    ' Only subfolders with audio files directly inside become albums. A
+                    ' subfolder that cannot be read counts as having none.
+                    files = If(GetDirectoriesMultiSearch(dir, "*.mp3|*.wma"), New String() {}).Length
                     If files > 0 Then
                         xAlbum = New XElement(nalbum, New XElement(nname, pathSplit(pathSplit.Length - 1).Replace("_", " ")),      'first album
                                                       New XElement(npath, pathSplit(pathSplit.Length - 1)),
@@ -279,7 +278,7 @@ Partial Class cLocal
 
             'get this album as first data
             pathSplit = pathOrg.Split("\")
-            files = GetDirectoriesMultiSearch(pathOrg, "*.mp3|*.wma").Length
+            files = If(GetDirectoriesMultiSearch(pathOrg, "*.mp3|*.wma"), New String() {}).Length
             If files > 0 Then
                 xAlbum = New XElement(nalbum, New XElement(nname, pathSplit(pathSplit.Length - 1).Replace("_", " ")),      'first album
                                       New XElement(npath, pathSplit(pathSplit.Length - 1)),
@@ -291,7 +290,7 @@ Partial Class cLocal
             ImportGetAlbumStructure = xElem
         Else    'is album
             pathSplit = path.Split("\")
-            files = GetDirectoriesMultiSearch(path, "*.mp3|*.wma").Length
+            files = If(GetDirectoriesMultiSearch(path, "*.mp3|*.wma"), New String() {}).Length
 
             xElem = New XElement(ndata,
                                  New XElement(npath, pathSplit(0)),

@@ -84,6 +84,14 @@ Public Class RequestOtherTests
     End Sub
 
     <Fact>
+    Public Sub ImportOfAMissingFolderFindsNothing()
+        Dim missing As String = fixture.Folder & "\music\Chybejici_Kapela\Chybejici_Album"
+        Assert.Equal(0, Media.local.ImportDirectory(missing, "Chybejici Kapela", "Chybejici Album"))
+        Assert.Empty(Media.local.ImportGetAlbumStructure(missing).<albums>.<album>)
+        Assert.Equal("0", Media.local.ImportGetAlbumStructure(Path.Combine(fixture.Folder, "chybejici")).<albums>.<album>.<tracks>.Value)
+    End Sub
+
+    <Fact>
     Public Sub AlbumCoverIsCopiedFromTheChosenFile()
         Dim id As String = LocalSong(fixture, "Obalova", "Cover Band", "Cover Album")
         Dim album As String = Media.local.GetSongInfo(id).<album>.<id>.Value
