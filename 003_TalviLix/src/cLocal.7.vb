@@ -75,7 +75,7 @@ Partial Class cLocal
         Dim splnk As New Dictionary(Of String, String)
         ' The inner query picks the newest rows. The outer ORDER BY returns them oldest first.
         ' GROUP BY album.id keeps one song per album, and pcount 0 excludes never-played songs.
-        If type = "all" Then splnk("lastplayed") = "SELECT * FROM " & _
+        If type = "all" Or type = "last" Then splnk("lastplayed") = "SELECT * FROM " & _
             "(SELECT song.id as tid, song.name as tname, song.duration as tduration, song.status as tstatus, " & _
             "album.id as aid, album.name as aname, storage.path||album.path||'\cover.jpg' as cover, " & _
             "interpreter.id as iid, interpreter.name as iname, " & _

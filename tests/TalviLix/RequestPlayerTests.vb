@@ -73,6 +73,13 @@ Public Class RequestPlayerTests
     End Sub
 
     <Fact>
+    Public Sub HomeScreenLastGivesTheNewestPlayedSong()
+        Dim id As String = LocalSong(fixture, "Naposledy Hrana", "Naposledy Band", "Naposledy Album")
+        SQL.SQLexecute(Nothing, "UPDATE song SET pcount=1, lastplayed=datetime('now','+1 hour') WHERE id=@id", True, {New SQLiteParameter("@id", id)})
+        Assert.Equal({id}, Media.local.HomeScreenData("last").<lastplayed>.<track>.<id>.Select(Function(e) e.Value))
+    End Sub
+
+    <Fact>
     Public Sub PlayByRankPlaysThatPlaylistPosition()
         Dim ids As List(Of String) = Album(fixture, "Pořadí")
         Dim ev As XElement = PlayRank(ids, 2)
