@@ -334,9 +334,8 @@ Partial Friend Class cLocal
     Default Public Property options(ByVal name As String, Optional SQLconnect As SQLiteConnection = Nothing, Optional CloseSQLconnect As Boolean = True) As String
         Get
 
-            _optionsListHits += 1
-
             SyncLock _optionsListLock
+                _optionsListHits += 1
                 ' A name that was never set reads as "0", so numeric options default to zero.
                 If _optionsList.ContainsKey(name) Then
                     Return _optionsList(name)
@@ -348,11 +347,10 @@ Partial Friend Class cLocal
         End Get
         Set(value As String)
 
-            _optionsListHits += 1
-
             Dim valueIsDifferent As Boolean = False
 
             SyncLock _optionsListLock
+                _optionsListHits += 1
                 If Not _optionsList.ContainsKey(name) Then
                     _optionsList.Add(name, value)
                     valueIsDifferent = True

@@ -237,9 +237,10 @@ Partial Class cLocal
                         data.Add(New XElement(s_score, score))
                         ' No cache query is given, because unsent rates stay in song_rate.
                         ' lastrate only moves forward on code "0", so rows newer than it are
-                        ' picked up again on the next call.
+                        ' picked up again on the next call. Sent anonymous rates move to userID
+                        ' only then too.
                         Dim sret As XElement = _SendToServerOrCacheIt("score", data, Nothing,
-                                                                      "UPDATE user SET lastrate=datetime('now') WHERE id='" & userID & "'", userID)
+                                                                      "UPDATE user SET lastrate=datetime('now') WHERE id='" & userID & "'" & IIf(sendNonUserRate, "; UPDATE song_rate SET user_id='" & userID & "' WHERE " & affectedScore, ""), userID)
 
                         If sret Is Nothing = False Then
                             If sret.Elements(s_score).Value <> "" Then
@@ -269,15 +270,12 @@ Partial Class cLocal
                         End If
                     End If
 
-                    ' The recursive call sends the anonymous rates first, and only then are they
-                    ' moved to userID, because after the move they no longer match affectedScore
-                    ' and would never be sent. The call passes sendNonUserRate True, so it skips
-                    ' this block and does not recurse again.
+                    ' The recursive call sends the anonymous rates, and only once the server has
+                    ' taken them are they moved to userID, because after the move they no longer
+                    ' match affectedScore and would never be sent. The call passes sendNonUserRate
+                    ' True, so it skips this block and does not recurse again.
                     If sendNonUserRate = False Then 'if userScore data comes from server! after all user score data has synchronized i can transfer sendNonUserRate rates (those wich i reecieved before logon) to correct user_id. This is done here only for optimization
                         SongScore(userID, , , , True, True)
-
-                        sqlc = Nothing
-                        SQL.SQLexecute(sqlc, "UPDATE song_rate SET user_id='" & userID & "' WHERE " & affectedScore)
                     End If
 
                 End If
@@ -311,7 +309,9 @@ Partial Class cLocal
             dsx.Add(New XElement(s_destination, "%destination%"))
             dsx.Add(New XElement(s_before, "%pdate%"))
 
-            Dim dts As XElement = SQL.SQLtoXML(SQL.NewSQLconnection, "SELECT song_id, destination, round((julianday('now')-julianday(pdate))*1440) AS pdate FROM tmp_played", dsx.ToString, True, "data")
+            ' Only the rows read here are deleted below, so plays cached meanwhile stay.
+            Dim lastRow As Long = CLng(SQL.SQLoneRow(Nothing, "SELECT MAX(rowid) AS lastrow FROM tmp_played", True)("lastrow"))
+            Dim dts As XElement = SQL.SQLtoXML(SQL.NewSQLconnection, "SELECT song_id, destination, round((julianday('now')-julianday(pdate))*1440) AS pdate FROM tmp_played WHERE rowid<=@lastrow", dsx.ToString, True, "data", Nothing, {New Data.SQLite.SQLiteParameter("@lastrow", lastRow)})
 
             Dim played As String = String.Empty
             For Each row As XElement In dts.Elements
@@ -325,7 +325,7 @@ Partial Class cLocal
                     ' again next time.
                     If aret.Elements(s_status).Elements(s_code).Value = "0" Then
                         Dim sqlc As Data.SQLite.SQLiteConnection = SQL.NewSQLconnection
-                        SQL.SQLexecute(sqlc, "DELETE FROM tmp_played WHERE 1")
+                        SQL.SQLexecute(sqlc, "DELETE FROM tmp_played WHERE rowid<=@lastrow", True, {New Data.SQLite.SQLiteParameter("@lastrow", lastRow)})
                     End If
                 Catch ex As Exception
                     Log.Add("cLocal.SongPlayed_SendCachedData.ServerAction", ex.Message, cLog.msgType.exception)
