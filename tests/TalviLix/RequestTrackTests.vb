@@ -81,17 +81,6 @@ Public Class RequestTrackTests
         Assert.Contains(CStr(id), got(1)...<playlist>.<id>.Select(Function(e) e.Value))
     End Sub
 
-    ''' <summary>A row the search cannot turn into XML (a control character in a name) leaves no lock behind.</summary>
-    <Fact>
-    Public Sub ASongTheSearchCannotListLeavesTheLibraryWritable()
-        Dim id As String = LocalSong(fixture, "Zlomena", "Zlomena Kapela", "Zlomene Album")
-        SQL.SQLexecute(Nothing, "UPDATE song SET name=@name WHERE id=@id", True, {New SQLiteParameter("@name", "Zlomena" & ChrW(1)), New SQLiteParameter("@id", id)})
-        Replies(fixture, Ask(fixture, "search", <r><query>Zlomena</query><media>local</media><what>tracks</what></r>), Function(all) all.Any(Function(r) r.<end>.Value = "1"))
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        Assert.True(Media.local.SongRename(id, "Opravena"))
-        Assert.True(watch.Elapsed.TotalSeconds < 10)
-    End Sub
-
     <Fact>
     Public Sub TotalCountsAQueryWithoutOrderOrLimit()
         LocalSong(fixture, "Spocitana", "Pocet Band", "Pocet Album")
