@@ -187,7 +187,7 @@ Partial Friend Class cLocal
                 ' An unknown name in what has no SQLsettings entry and throws. That exception
                 ' is caught and logged below.
                 XMLresult.Element(item).Add(SQL.SQLtoXML(SQLconnect, _
-                                                         SQLsettings(item).SQL.Replace("{query}", SQL.CheckInput(GetTXTid(query))).Replace("{offset}", offset * count).Replace("{count}", count), _
+                                                         SQLsettings(item).SQL.Replace("{query}", SQL.CheckInput(IIf(item = "playlists", query, GetTXTid(query)))).Replace("{offset}", offset * count).Replace("{count}", count), _
                                                          SQLsettings(item).template.ToString, _
                                                          False, _
                                                          "data", _
@@ -334,9 +334,8 @@ Partial Friend Class cLocal
     Default Public Property options(ByVal name As String, Optional SQLconnect As SQLiteConnection = Nothing, Optional CloseSQLconnect As Boolean = True) As String
         Get
 
-            _optionsListHits += 1
-
             SyncLock _optionsListLock
+                _optionsListHits += 1
                 ' A name that was never set reads as "0", so numeric options default to zero.
                 If _optionsList.ContainsKey(name) Then
                     Return _optionsList(name)
@@ -348,11 +347,10 @@ Partial Friend Class cLocal
         End Get
         Set(value As String)
 
-            _optionsListHits += 1
-
             Dim valueIsDifferent As Boolean = False
 
             SyncLock _optionsListLock
+                _optionsListHits += 1
                 If Not _optionsList.ContainsKey(name) Then
                     _optionsList.Add(name, value)
                     valueIsDifferent = True
