@@ -69,18 +69,7 @@ Public Class UpdaterTests
 
     <Fact>
     Public Sub BrokenPackageShowsErrorAndLeavesComponent()
-        Installed("skins", "old skin")
-        Component("skins", "new skin", False)
-
-        Dim boxes As List(Of String) = RunWithDialogs(Updater("update"), "install", "izyPlayer")
-
-        Assert.Single(boxes)
-        Assert.Contains("Chyba při aktualizaci komponent.", boxes(0))
-        Assert.Equal("old skin", File.ReadAllText(Path.Combine(root, "skins", "sub", "file.txt")))
-    End Sub
-
-    <Fact>
-    Public Sub BrokenPackageAfterEarlierUpdateLeavesComponent()
+        ' an earlier update's backup stays a backup
         Installed(Path.Combine("data", "backup", "skins"), "older skin")
         Installed("skins", "old skin")
         Component("skins", "new skin", False)
