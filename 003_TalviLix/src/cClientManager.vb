@@ -41,11 +41,9 @@ Friend Class cClientManager
             ' An unknown ID throws here and is only logged.
             SyncLock _clientsList
                 RaiseEvent ClientDisconect(clientID, _clientsList(clientID).userID)
-            End SyncLock
 
-            ' vymazanie z jednotlivych zoznamov
+                ' vymazanie z jednotlivych zoznamov
 
-            SyncLock _clientsList
                 _clientsList(clientID).Unload()
 
                 _clientsList.Remove(clientID)
