@@ -23,9 +23,9 @@ Module Update
 
 
             'Copy files from temp
-            For Each fff As String In addFiles
-                Using ff As ZipFile = ZipFile.Read(fff)
-                    ff.ExtractAll(Application.StartupPath & "\..\data\new\" & GetFileName(fff), ExtractExistingFileAction.OverwriteSilently)
+            For Each addFile As String In addFiles
+                Using zip As ZipFile = ZipFile.Read(addFile)
+                    zip.ExtractAll(Application.StartupPath & "\..\data\new\" & GetFileName(addFile), ExtractExistingFileAction.OverwriteSilently)
                 End Using
             Next
             files = addFiles
@@ -48,9 +48,9 @@ Module Update
             End Try
 
             'Delete temp files
-            For Each tmppp As String In addFiles
+            For Each addFile As String In addFiles
                 Try
-                    IO.File.Delete(tmppp)
+                    IO.File.Delete(addFile)
                 Catch
 
                 End Try
