@@ -15,10 +15,10 @@ Public Class Form1
 
             ' later if it's needed for to kill the previous application 
             Try
-                Process.GetProcessById(wmpHandle).CloseMainWindow()
+                Process.GetProcessById(wmpProcessId).CloseMainWindow()
                 ' Gives the player 2 seconds to close by itself before it is killed.
                 Threading.Thread.Sleep(2000)
-                Process.GetProcessById(wmpHandle).Kill()
+                Process.GetProcessById(wmpProcessId).Kill()
             Catch ex As Exception
                 ' The player has already ended
             End Try
@@ -38,10 +38,9 @@ Public Class Form1
 
     Dim autoActivate As Boolean = True
     ''' <summary>
-    ''' Holds the process ID returned by Shell, not a window handle. GetProcessById and AppActivate
-    ''' both expect an ID.
+    ''' The process ID returned by Shell.
     ''' </summary>
-    Dim wmpHandle As Integer
+    Dim wmpProcessId As Integer
     Public wmpMainWindowHandle As IntPtr
     ''' <summary>
     ''' Untyped, so each restored value keeps the registry type it was read with.
@@ -156,7 +155,7 @@ Public Class Form1
 
             ' Spusteni Windows Media Player a presunuti ho do praveho bottom sloupce
             Try
-                wmpHandle = Shell("""C:\Program Files\Windows Media Player\wmplayer.exe"" /Task:PortableDevice", vbNormalFocus)
+                wmpProcessId = Shell("""C:\Program Files\Windows Media Player\wmplayer.exe"" /Task:PortableDevice", vbNormalFocus)
             Catch ex As Exception
                 MsgBox("Nepodařilo se najít Windows Media Player." + vbNewLine + _
                        "Zkontrolujte prosím jeho umístění: C:\Program Files\Windows Media Player\wmplayer.exe")
@@ -166,7 +165,7 @@ Public Class Form1
             ' Time for Window Handle to be updated (CloseWMP action)
             For i = 0 To 50
                 Try
-                    wmpMainWindowHandle = Process.GetProcessById(wmpHandle).MainWindowHandle
+                    wmpMainWindowHandle = Process.GetProcessById(wmpProcessId).MainWindowHandle
                 Catch ex As Exception
                     ' Nic neudelam
                 End Try
@@ -178,7 +177,7 @@ Public Class Form1
                 End If
             Next
 
-            DoMagic()
+            AlignWmpWindow()
 
             ' SelectTabInWMP a updatne rozmery obrazovky
             Dim wmpplaylist As New wmpSelectPlaylist()
@@ -187,7 +186,7 @@ Public Class Form1
                 Threading.Thread.Sleep(100)
             Next
 
-            DoMagic()
+            AlignWmpWindow()
 
         Catch ex As Exception
             MsgBox("Nastala chyba při inicializaci aplikace..")
@@ -196,7 +195,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub DoMagic()
+    Private Sub AlignWmpWindow()
         ' The hole is inset from the form edges. For example, off NT 5.1 a form of 730x608 gives a
         ' hole at left 0, top 56, sized 714x450.
         TextBox1.Left = WmpVisual_left
@@ -223,11 +222,11 @@ Public Class Form1
 
 
     Private Sub Form1_Move(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Move
-        DoMagic()
+        AlignWmpWindow()
     End Sub
 
     Private Sub Form1_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
-        DoMagic()
+        AlignWmpWindow()
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
@@ -237,8 +236,8 @@ Public Class Form1
             ' input reaches it through the hole.
             If Form.ActiveForm Is Me Then
                 Try
-                    If wmpHandle <> 0 Then
-                        AppActivate(wmpHandle)    ' to je nutne... jinak blbne... tento zpusob se nezda spolehlivym..
+                    If wmpProcessId <> 0 Then
+                        AppActivate(wmpProcessId)    ' to je nutne... jinak blbne... tento zpusob se nezda spolehlivym..
                     End If
                 Catch ex As Exception
                     ' do nothing
