@@ -72,10 +72,10 @@ Partial Class cLocal
                     <name>%iname%</name>
                 </interpreter>
             </track>
-        Dim splnk As New Dictionary(Of String, String)
+        Dim listQueries As New Dictionary(Of String, String)
         ' The inner query picks the newest rows. The outer ORDER BY returns them oldest first.
         ' GROUP BY album.id keeps one song per album, and pcount 0 excludes never-played songs.
-        If type = "all" Or type = "last" Then splnk("lastplayed") = "SELECT * FROM " & _
+        If type = "all" Or type = "last" Then listQueries("lastplayed") = "SELECT * FROM " & _
             "(SELECT song.id as tid, song.name as tname, song.duration as tduration, song.status as tstatus, " & _
             "album.id as aid, album.name as aname, storage.path||album.path||'\cover.jpg' as cover, " & _
             "interpreter.id as iid, interpreter.name as iname, " & _
@@ -88,7 +88,7 @@ Partial Class cLocal
             "GROUP BY album.id " & _
             "ORDER BY song.lastplayed DESC LIMIT " & rows & ") " & _
             "ORDER BY last"
-        If type = "all" Or type = "dwl" Then splnk("lastdownloaded") = "SELECT * FROM " & _
+        If type = "all" Or type = "dwl" Then listQueries("lastdownloaded") = "SELECT * FROM " & _
             "(SELECT song.id as tid, song.name as tname, song.duration as tduration, song.status as tstatus, " & _
             "album.id as aid, album.name as aname, storage.path||album.path||'\cover.jpg' as cover, " & _
             "interpreter.id as iid, interpreter.name as iname, " & _
@@ -101,7 +101,7 @@ Partial Class cLocal
             "ORDER BY song.lastdownload DESC LIMIT " & rows & ") " & _
             "ORDER BY last"
         ' The WHERE on song_rate.user_id drops songs without a rating by the local user.
-        If type = "all" Or type = "rate" Then splnk("lastrated") = "SELECT * FROM " & _
+        If type = "all" Or type = "rate" Then listQueries("lastrated") = "SELECT * FROM " & _
             "(SELECT song.id as tid, song.name as tname, song.duration as tduration, song.status as tstatus, " & _
             "album.id as aid, album.name as aname, storage.path||album.path||'\cover.jpg' as cover, " & _
             "interpreter.id as iid, interpreter.name as iname, " & _
@@ -115,7 +115,7 @@ Partial Class cLocal
             "ORDER BY song_rate.last DESC LIMIT " & rows & ") " & _
             "ORDER BY last"
         Dim xout As New XElement("hometracks", "")
-        For Each kvp As KeyValuePair(Of String, String) In splnk
+        For Each kvp As KeyValuePair(Of String, String) In listQueries
             xout.Add(SQLtoXML(Nothing, kvp.Value, xtrack.ToString, True, kvp.Key, Nothing))
         Next
         If sendData Then
@@ -126,7 +126,7 @@ Partial Class cLocal
     ''' <summary>Pokud je storage local v databázi příliš velká, tak uvolní písničky tak, aby zase nebyla.</summary>
     ''' <remarks>Zde není třeba monitorování, jestli zde není lokální proces, vlastně monitorovat by se mělo, ale pokud ne, tak to taky nevadí.</remarks>
     Public Sub AutoReleaseDatabase()
-        Dim rchanged As Integer = 0
+        Dim freedCount As Integer = 0
         Dim watch As New System.Diagnostics.Stopwatch
         watch.Start()
         Try
@@ -146,25 +146,25 @@ Partial Class cLocal
                 Dim xml As XElement = SQLtoXML(Nothing, "SELECT storage.path || s.path AS sngpath, round((julianday('now')-julianday(s.lastdownload))*1440) AS dwlbefore FROM song AS s LEFT JOIN storage ON storage.id=s.storage_id WHERE SUBSTR(s.id,1,2) IN ('1-', '5-') AND s.status=1 AND dwlbefore>60 AND s.id NOT IN ( SELECT song_id FROM playlist_current UNION SELECT song_id FROM playlist_data WHERE playlist_id < 6 ) ORDER BY (dwlbefore < 720), s.lastplayed LIMIT 25", xsong.ToString, True, "data", Nothing)
                 For Each x As XElement In xml.Elements
                     Try
-                        Dim vr As Boolean = False
+                        Dim freed As Boolean = False
                         ' A file that is already missing also counts as freed, so its row still
                         ' drops to status 0. A file that fails to delete keeps status 1 and comes
                         ' up again next run.
                         If IO.File.Exists(x.Value) Then
                             Try
                                 IO.File.Delete(x.Value)
-                                vr = True
+                                freed = True
                             Catch e As Exception
-                                vr = False
+                                freed = False
                             End Try
                         Else
-                            vr = True
+                            freed = True
                         End If
-                        If vr Then
+                        If freed Then
                             ' The path is matched case-insensitively. SongNotFound matches
                             ' case-sensitively.
                             SQLexecute(Nothing, "UPDATE song SET status=0 WHERE id IN ( SELECT song.id FROM song LEFT JOIN storage ON storage.id=song.storage_id WHERE LOWER(storage.path||song.path)=""" & x.Value.ToLower & """ )", True)
-                            rchanged += 1
+                            freedCount += 1
                         End If
                     Catch ex As Exception
                         Log.Add("cLocal.AutoReleaseDatabase.For", ex.Message & ": " & x.Value, cLog.msgType.critical)
@@ -175,7 +175,7 @@ Partial Class cLocal
             Log.Add("cLocal.AutoReleaseDatabase", ex.Message, cLog.msgType.critical)
         End Try
         ' This runs after a failure too, logging how many tracks were freed and the time taken.
-        Log.Add("cLocal.AutoReleaseDatabase", "[ " & rchanged & " tracks -> " & Math.Round(watch.ElapsedMilliseconds / 1000, 2) & "s ]", cLog.msgType.information)
+        Log.Add("cLocal.AutoReleaseDatabase", "[ " & freedCount & " tracks -> " & Math.Round(watch.ElapsedMilliseconds / 1000, 2) & "s ]", cLog.msgType.information)
     End Sub
     ''' <summary>
     ''' Hromadná oprava statusů souboru z cesty od items od "cmd" až do "id".
@@ -193,10 +193,10 @@ Partial Class cLocal
             Next
             ' With no items there is no query and the XML is left unchanged.
             If itemsIN <> "" Then
-                Dim foundedIDs As New List(Of String)
+                Dim foundIDs As New List(Of String)
                 'najít všechny platné ID
                 For Each itm As XElement In SQLtoXML(Nothing, "SELECT id FROM song WHERE status=1 AND id IN(" & itemsIN & ")", "<id>%id%</id>", True, "data", Nothing).Elements
-                    foundedIDs.Add(itm.Value)
+                    foundIDs.Add(itm.Value)
                 Next
                 'zapsat nové status hodnoty do xml
                 For Each itm As XElement In xmlElementsPath.Elements
@@ -204,9 +204,9 @@ Partial Class cLocal
                     ' song is raised to 1, and a missing one keeps its old status, with empty
                     ' becoming "0".
                     If rewriteStatus Then 'hromadné ověření statusů a následná korekce XML
-                        state = IIf(foundedIDs.Contains(itm.<id>.Value), "1", "0")
+                        state = IIf(foundIDs.Contains(itm.<id>.Value), "1", "0")
                     Else
-                        If foundedIDs.Contains(itm.<id>.Value) Then
+                        If foundIDs.Contains(itm.<id>.Value) Then
                             state = "1"
                         Else
                             state = IIf(itm.<status>.Value = "", "0", itm.<status>.Value)
@@ -274,7 +274,7 @@ Partial Class cLocal
     End Function
     ''' <summary>Hledá v databázi nezařazené songy. Ty si pak vyžádá ze serveru a pokud jsou, tak je označí za vyřešené. Prostě tam někde ještě chybějí info o nich v DB, takže se do nich obluje loop...</summary>
     Public Sub SendUnsortedSongs()
-        Dim sql As String = "SELECT s.*, interpreter.name AS iname, album.name AS aname " & _
+        Dim query As String = "SELECT s.*, interpreter.name AS iname, album.name AS aname " & _
                             "FROM (SELECT id, name, duration, fsize, interpreter_id, album_id FROM song WHERE SUBSTR(id,1,2)='2-' EXCEPT SELECT id, name, duration, fsize, interpreter_id, album_id FROM song WHERE SUBSTR(id,1,2)='2-' AND lastcheck) AS s " & _
                             "LEFT JOIN interpreter ON interpreter.id=s.interpreter_id " & _
                             "LEFT JOIN album ON album.id=s.album_id " & _
@@ -289,7 +289,7 @@ Partial Class cLocal
                 <fsize>%fsize%</fsize>
             </unsorted>
         Try
-            Dim xlst As XElement = SQLtoXML(Nothing, sql, xtrack.ToString, True, "data", Nothing)
+            Dim xlst As XElement = SQLtoXML(Nothing, query, xtrack.ToString, True, "data", Nothing)
             ' With nothing unsorted the server is not contacted.
             If xlst.Elements.Count > 0 Then
                 Dim response As XElement = User.ServerAction("unsorted", xlst, 3, 0, 0, Nothing)

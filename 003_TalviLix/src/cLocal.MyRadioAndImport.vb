@@ -11,12 +11,12 @@ Partial Class cLocal
     ''' the radio ID and name are saved for later playback.
     ''' </summary>
     Public Function GenerateMyRadio(radioID As String, Optional ByVal request As cRequest = Nothing, Optional ByRef radioName As String = "", Optional ByVal AddSongs As Boolean = True) As Boolean
-        Dim NoSongs As String = ""
+        Dim insertRows As String = ""
         Dim i As Integer = 0           'counter for inserting
         Dim sqlQuery, beginQuery As String
 
         Dim myradio_struct As XElement
-        Dim alloweds As String()
+        Dim entries As String()
         Dim connection As SQLite.SQLiteConnection
         Dim myradioid As String = radioID
 
@@ -50,19 +50,19 @@ Partial Class cLocal
                 ' Entries have the form "interpreter:album:song". An entry with fewer than three
                 ' parts throws on ids(1) or ids(2). That ends the loop, and rows flushed before it
                 ' stay in the table.
-                alloweds = Split(myradio_struct.<izyradio>.<tracks>.Value, "|")
+                entries = Split(myradio_struct.<izyradio>.<tracks>.Value, "|")
 
                 'queries
-                For j As Integer = 0 To alloweds.Count - 1
+                For j As Integer = 0 To entries.Count - 1
 
                     'get ids
-                    Dim ids As String() = Split(alloweds(j), ":")
+                    Dim ids As String() = Split(entries(j), ":")
 
                     'sql build
-                    NoSongs = NoSongs & IIf(NoSongs = "", "", " UNION ALL") & " SELECT '" & Replace(ids(0), "'", "''") & "','" & Replace(ids(1), "'", "''") & "','" & Replace(ids(2), "'", "''") & "'"
-                    SQL.InsertDataToDB(beginQuery, NoSongs, i, 250)
+                    insertRows = insertRows & IIf(insertRows = "", "", " UNION ALL") & " SELECT '" & Replace(ids(0), "'", "''") & "','" & Replace(ids(1), "'", "''") & "','" & Replace(ids(2), "'", "''") & "'"
+                    SQL.InsertDataToDB(beginQuery, insertRows, i, 250)
                 Next
-                SQL.InsertDataToDB(beginQuery, NoSongs, i, 0)   'insert all remaining
+                SQL.InsertDataToDB(beginQuery, insertRows, i, 0)   'insert all remaining
 
 
             End If
@@ -170,7 +170,7 @@ Partial Class cLocal
 
         xElem = xData
 
-        For Each file As String In If(GetDirectoriesMultiSearch(path, "*.mp3|*.wma"), New String() {})
+        For Each file As String In If(GetFilesMultiSearch(path, "*.mp3|*.wma"), New String() {})
             If AddSong("2-|" & file, Nothing, True, xElem, Nothing) Then
                 i += 1
             End If
@@ -184,7 +184,7 @@ Partial Class cLocal
         Dim pathOrg, pathSplitTemp As String
         Dim pathSplit() As String
         Dim xElem, xAlbums, xAlbum As XElement
-        Dim files As Integer
+        Dim fileCount As Integer
 
         Dim ns As XNamespace = XNamespace.Get("")
         Dim ndata As XName = ns.GetName("data")
@@ -218,12 +218,12 @@ Partial Class cLocal
                     pathSplit = dir.Split("\")
                     ' Only subfolders with audio files directly inside become albums. A
                     ' subfolder that cannot be read counts as having none.
-                    files = If(GetDirectoriesMultiSearch(dir, "*.mp3|*.wma"), New String() {}).Length
-                    If files > 0 Then
+                    fileCount = If(GetFilesMultiSearch(dir, "*.mp3|*.wma"), New String() {}).Length
+                    If fileCount > 0 Then
                         xAlbum = New XElement(nalbum, New XElement(nname, pathSplit(pathSplit.Length - 1).Replace("_", " ")),      'first album
                                                       New XElement(npath, pathSplit(pathSplit.Length - 1)),
                                                       New XElement(nid, dir),
-                                                      New XElement(ntracks, files))
+                                                      New XElement(ntracks, fileCount))
                         xElem.Element("albums").Add(xAlbum)
                     End If
                 Next
@@ -240,10 +240,10 @@ Partial Class cLocal
     End Function
 
     Public Function ImportGetAlbumStructure(ByVal path As String) As XElement
-        Dim pathOrg, pathInt, pathAlb As String
+        Dim pathOrg, interpreterFolder, interpreterPath As String
         Dim pathSplit() As String
         Dim xElem, xAlbums, xAlbum As XElement
-        Dim files As Integer
+        Dim fileCount As Integer
 
         Dim ns As XNamespace = XNamespace.Get("")
         Dim ndata As XName = ns.GetName("data")
@@ -260,37 +260,37 @@ Partial Class cLocal
 
         If pathSplit.Length > 2 Then    'get interpreter
             pathOrg = path
-            pathAlb = path.Substring(0, path.Length - pathSplit(pathSplit.Length - 1).Length - 1)
-            pathInt = pathSplit(pathSplit.Length - 2)
+            interpreterPath = path.Substring(0, path.Length - pathSplit(pathSplit.Length - 1).Length - 1)
+            interpreterFolder = pathSplit(pathSplit.Length - 2)
 
-            ' For "C:\Music\Artist\Album", pathAlb is "C:\Music\Artist", which is used as the
-            ' interpreter id. pathInt is "Artist", and path becomes "C:\Music".
+            ' For "C:\Music\Artist\Album", interpreterPath is "C:\Music\Artist", which is used as the
+            ' interpreter id. interpreterFolder is "Artist", and path becomes "C:\Music".
             path = path.Substring(0, path.Length - pathSplit(pathSplit.Length - 1).Length - pathSplit(pathSplit.Length - 2).Length - 2)
             'create first interpreter
             xElem = New XElement(ndata,
                                  New XElement(npath, path),
                                  New XElement(ninterpreter,
-                                              New XElement(nname, pathInt.Replace("_", " ")),
-                                              New XElement(npath, pathInt),
-                                              New XElement(nid, pathAlb)),
+                                              New XElement(nname, interpreterFolder.Replace("_", " ")),
+                                              New XElement(npath, interpreterFolder),
+                                              New XElement(nid, interpreterPath)),
                                  New XElement(nalbums, New XAttribute(narray, "1"), ""))
 
 
             'get this album as first data
             pathSplit = pathOrg.Split("\")
-            files = If(GetDirectoriesMultiSearch(pathOrg, "*.mp3|*.wma"), New String() {}).Length
-            If files > 0 Then
+            fileCount = If(GetFilesMultiSearch(pathOrg, "*.mp3|*.wma"), New String() {}).Length
+            If fileCount > 0 Then
                 xAlbum = New XElement(nalbum, New XElement(nname, pathSplit(pathSplit.Length - 1).Replace("_", " ")),      'first album
                                       New XElement(npath, pathSplit(pathSplit.Length - 1)),
                                       New XElement(nid, pathOrg),
-                                      New XElement(ntracks, files))
+                                      New XElement(ntracks, fileCount))
                 xElem.Element("albums").Add(xAlbum)
             End If
 
             ImportGetAlbumStructure = xElem
         Else    'is album
             pathSplit = path.Split("\")
-            files = If(GetDirectoriesMultiSearch(path, "*.mp3|*.wma"), New String() {}).Length
+            fileCount = If(GetFilesMultiSearch(path, "*.mp3|*.wma"), New String() {}).Length
 
             xElem = New XElement(ndata,
                                  New XElement(npath, pathSplit(0)),
@@ -302,7 +302,7 @@ Partial Class cLocal
                                                        New XElement(nalbum, New XElement(nname, pathSplit(pathSplit.Length - 1).Replace("_", " ")),      'first album
                                                                             New XElement(npath, pathSplit(pathSplit.Length - 1)),
                                                                             New XElement(nid, path),
-                                                                            New XElement(ntracks, files))
+                                                                            New XElement(ntracks, fileCount))
                                              ))
 
             ImportGetAlbumStructure = xElem
@@ -315,15 +315,15 @@ Partial Class cLocal
     ''' twice. Any error, such as a missing or unreadable folder, returns Nothing, not an empty
     ''' array.
     ''' </summary>
-    Public Function GetDirectoriesMultiSearch(ByVal path As String, ByVal searchPattern As String, Optional ByVal SearchOption As IO.SearchOption = IO.SearchOption.TopDirectoryOnly) As String()
+    Public Function GetFilesMultiSearch(ByVal path As String, ByVal searchPattern As String, Optional ByVal SearchOption As IO.SearchOption = IO.SearchOption.TopDirectoryOnly) As String()
         Dim output As New ArrayList
         Try
             For Each line As String In searchPattern.Split("|")
                 output.AddRange(IO.Directory.GetFiles(path, line, SearchOption))
             Next
-            GetDirectoriesMultiSearch = CType(output.ToArray(GetType(String)), String())
+            GetFilesMultiSearch = CType(output.ToArray(GetType(String)), String())
         Catch ex As Exception
-            GetDirectoriesMultiSearch = Nothing
+            GetFilesMultiSearch = Nothing
         End Try
     End Function
 

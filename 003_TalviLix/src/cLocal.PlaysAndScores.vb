@@ -151,7 +151,7 @@ Partial Class cLocal
     ''' changes the server sends back.
     ''' </summary>
     Sub SongScore(ByVal userID As Integer, Optional ByVal SongID As String = Nothing, Optional ByVal rate As Integer = -99, Optional ByVal tags As String = Nothing, Optional ByVal ServerEnabled As Boolean = True, Optional ByVal sendNonUserRate As Boolean = False, Optional ByVal initSend As Boolean = False)
-        Dim affectedScore As String 'query clause for searching localy stored xsong_score data
+        Dim anonymousRatesWhere As String 'query clause for searching localy stored xsong_score data
 
         'set XML namespace
         Dim xns As XNamespace = XNamespace.Get("")
@@ -166,7 +166,7 @@ Partial Class cLocal
 
         ' Anonymous rates (user_id 0) count only for songs this user has not rated, so the user's
         ' own rating always wins over one given before logon.
-        affectedScore = "user_id=0 AND song_id NOT IN( SELECT song_id FROM song_rate WHERE user_id='" & userID & "' )"
+        anonymousRatesWhere = "user_id=0 AND song_id NOT IN( SELECT song_id FROM song_rate WHERE user_id='" & userID & "' )"
 
         Try
             If SongID Is Nothing = False Then
@@ -208,21 +208,21 @@ Partial Class cLocal
                     'server will return rate changes at first call.
 
                     'create xml
-                    Dim dts As XElement
-                    Dim songXML As New XElement(s_score)
-                    songXML.Add(New XElement(s_song, "%song_id%"))
-                    songXML.Add(New XElement(s_before, "%rlast%"))
-                    songXML.Add(New XElement(s_rate, "%rate%"))
-                    songXML.Add(New XElement(s_tags, "%tags%"))
+                    Dim changedRates As XElement
+                    Dim scoreTemplate As New XElement(s_score)
+                    scoreTemplate.Add(New XElement(s_song, "%song_id%"))
+                    scoreTemplate.Add(New XElement(s_before, "%rlast%"))
+                    scoreTemplate.Add(New XElement(s_rate, "%rate%"))
+                    scoreTemplate.Add(New XElement(s_tags, "%tags%"))
 
                     ' With sendNonUserRate it picks the anonymous rates instead of this user's
                     ' rows changed since lastrate.
-                    dts = SQL.SQLtoXML(Nothing, "SELECT song_id, rate, tags, round((julianday('now')-julianday(last))*1440) AS rlast FROM song_rate WHERE " & IIf(sendNonUserRate, affectedScore, "user_id='" & userID & "'" & " AND last>datetime('" & lastrate("lastrate") & "')"),
-                                           songXML.ToString, True, "scores")
+                    changedRates = SQL.SQLtoXML(Nothing, "SELECT song_id, rate, tags, round((julianday('now')-julianday(last))*1440) AS rlast FROM song_rate WHERE " & IIf(sendNonUserRate, anonymousRatesWhere, "user_id='" & userID & "'" & " AND last>datetime('" & lastrate("lastrate") & "')"),
+                                           scoreTemplate.ToString, True, "scores")
 
-                    'dts condition is correction of local score data after, for example clear local tables without cache local score data removing
+                    'changedRates condition is correction of local score data after, for example clear local tables without cache local score data removing
                     Dim score As String = ""
-                    For Each row As XElement In dts.Elements
+                    For Each row As XElement In changedRates.Elements
                         ' Each entry is song:minutes ago:rate:tags, joined by "|", for example
                         ' "5:123:15:4:rock".
                         score = score & IIf(score = "", "", "|") & row.Elements(s_song).Value.Replace("-", ":") & ":" & row.Elements(s_before).Value & ":" & row.Elements(s_rate).Value & ":" & row.Elements(s_tags).Value
@@ -239,40 +239,40 @@ Partial Class cLocal
                         ' lastrate only moves forward on code "0", so rows newer than it are
                         ' picked up again on the next call. Sent anonymous rates move to userID
                         ' only then too.
-                        Dim sret As XElement = _SendToServerOrCacheIt("score", data, Nothing,
-                                                                      "UPDATE user SET lastrate=datetime('now') WHERE id='" & userID & "'" & IIf(sendNonUserRate, "; UPDATE song_rate SET user_id='" & userID & "' WHERE " & affectedScore, ""), userID)
+                        Dim reply As XElement = _SendToServerOrCacheIt("score", data, Nothing,
+                                                                      "UPDATE user SET lastrate=datetime('now') WHERE id='" & userID & "'" & IIf(sendNonUserRate, "; UPDATE song_rate SET user_id='" & userID & "' WHERE " & anonymousRatesWhere, ""), userID)
 
-                        If sret Is Nothing = False Then
-                            If sret.Elements(s_score).Value <> "" Then
+                        If reply Is Nothing = False Then
+                            If reply.Elements(s_score).Value <> "" Then
                                 'convert returned string to match with my local score table
-                                Dim Scoretoinsert As String = ""
-                                Dim rowset As Integer = 0
-                                Dim inscore As String = "INSERT OR REPLACE INTO song_rate (user_id, song_id, rate, tags, last) "
+                                Dim insertRows As String = ""
+                                Dim rowCount As Integer = 0
+                                Dim insertPrefix As String = "INSERT OR REPLACE INTO song_rate (user_id, song_id, rate, tags, last) "
 
-                                Dim ul As String
-                                Dim scoresplit1 As String()
+                                Dim entry As String
+                                Dim parts As String()
 
-                                For Each ul In sret.Elements(s_score).Value.Split("|")
+                                For Each entry In reply.Elements(s_score).Value.Split("|")
                                     Try
-                                        scoresplit1 = ul.Split(":")        'score1: song1:song2:rminago:rate:tags
+                                        parts = entry.Split(":")        'score1: song1:song2:rminago:rate:tags
                                         ' For example, "5:123:30:4:rock" becomes song_id '5-123',
                                         ' rate '4', tags 'rock' and last set to now minus 30
                                         ' minutes. A non-numeric minute or fewer than five parts
                                         ' throws, and only that row is logged and skipped.
-                                        Scoretoinsert = Scoretoinsert & IIf(Scoretoinsert = "", "", " UNION ALL") & " SELECT '" & userID & "', '" & SqlText(scoresplit1(0)) & "-" & SqlText(scoresplit1(1)) & "', '" & SqlText(scoresplit1(3)) & "', '" & SqlText(scoresplit1(4)) & "', datetime('now', '-" & Convert.ToInt32(scoresplit1(2)) & " minute')"
-                                        SQL.InsertDataToDB(inscore, Scoretoinsert, rowset, 250)
+                                        insertRows = insertRows & IIf(insertRows = "", "", " UNION ALL") & " SELECT '" & userID & "', '" & SqlText(parts(0)) & "-" & SqlText(parts(1)) & "', '" & SqlText(parts(3)) & "', '" & SqlText(parts(4)) & "', datetime('now', '-" & Convert.ToInt32(parts(2)) & " minute')"
+                                        SQL.InsertDataToDB(insertPrefix, insertRows, rowCount, 250)
                                     Catch ex As Exception
-                                        Log.Add("cLocal.SongScore.scoreIn", "(" & ul & ") " & ex.Message, cLog.msgType.critical)
+                                        Log.Add("cLocal.SongScore.scoreIn", "(" & entry & ") " & ex.Message, cLog.msgType.critical)
                                     End Try
                                 Next
-                                SQL.InsertDataToDB(inscore, Scoretoinsert, rowset, 0)
+                                SQL.InsertDataToDB(insertPrefix, insertRows, rowCount, 0)
                             End If
                         End If
                     End If
 
                     ' The recursive call sends the anonymous rates, and only once the server has
                     ' taken them are they moved to userID, because after the move they no longer
-                    ' match affectedScore and would never be sent. The call passes sendNonUserRate
+                    ' match anonymousRatesWhere and would never be sent. The call passes sendNonUserRate
                     ' True, so it skips this block and does not recurse again.
                     If sendNonUserRate = False Then 'if userScore data comes from server! after all user score data has synchronized i can transfer sendNonUserRate rates (those wich i reecieved before logon) to correct user_id. This is done here only for optimization
                         SongScore(userID, , , , True, True)
@@ -304,26 +304,26 @@ Partial Class cLocal
 
 
         Try
-            Dim dsx As New XElement(s_data)
-            dsx.Add(New XElement(s_song, "%song_id%"))
-            dsx.Add(New XElement(s_destination, "%destination%"))
-            dsx.Add(New XElement(s_before, "%pdate%"))
+            Dim rowTemplate As New XElement(s_data)
+            rowTemplate.Add(New XElement(s_song, "%song_id%"))
+            rowTemplate.Add(New XElement(s_destination, "%destination%"))
+            rowTemplate.Add(New XElement(s_before, "%pdate%"))
 
             ' Only the rows read here are deleted below, so plays cached meanwhile stay.
             Dim lastRow As Long = CLng(SQL.SQLoneRow(Nothing, "SELECT MAX(rowid) AS lastrow FROM tmp_played", True)("lastrow"))
-            Dim dts As XElement = SQL.SQLtoXML(SQL.NewSQLconnection, "SELECT song_id, destination, round((julianday('now')-julianday(pdate))*1440) AS pdate FROM tmp_played WHERE rowid<=@lastrow", dsx.ToString, True, "data", Nothing, {New Data.SQLite.SQLiteParameter("@lastrow", lastRow)})
+            Dim cachedPlays As XElement = SQL.SQLtoXML(SQL.NewSQLconnection, "SELECT song_id, destination, round((julianday('now')-julianday(pdate))*1440) AS pdate FROM tmp_played WHERE rowid<=@lastrow", rowTemplate.ToString, True, "data", Nothing, {New Data.SQLite.SQLiteParameter("@lastrow", lastRow)})
 
             Dim played As String = String.Empty
-            For Each row As XElement In dts.Elements
+            For Each row As XElement In cachedPlays.Elements
                 played = played & IIf(played = "", "", "|") & row.Elements(s_song).Value.Replace("-", ":") & ":" & row.Elements(s_before).Value & ":" & row.Elements(s_destination).Value
             Next
 
             If played.Length > 0 Then
                 Try
-                    Dim aret As XElement = User.ServerAction("played", New XElement(s_data, New XElement(s_played, played)), 3, 0)
+                    Dim reply As XElement = User.ServerAction("played", New XElement(s_data, New XElement(s_played, played)), 3, 0)
                     ' On any other code or an exception the rows stay in tmp_played and are sent
                     ' again next time.
-                    If aret.Elements(s_status).Elements(s_code).Value = "0" Then
+                    If reply.Elements(s_status).Elements(s_code).Value = "0" Then
                         Dim sqlc As Data.SQLite.SQLiteConnection = SQL.NewSQLconnection
                         SQL.SQLexecute(sqlc, "DELETE FROM tmp_played WHERE rowid<=@lastrow", True, {New Data.SQLite.SQLiteParameter("@lastrow", lastRow)})
                     End If

@@ -233,27 +233,27 @@ Partial Friend Class cLocal
         optionsLoad()
         CheckLicensedSongs()
 
-        Dim tmp As tSQLsettings
+        Dim setting As tSQLsettings
 
         ' {query}, {offset} and {count} are filled in by Search. Each %name% in the template
         ' must match a column alias in the SQL.
-        tmp.SQL = "SELECT album.id as aid, album.name as aname, duration, count, year, storage.path||album.path||'\cover.jpg' as aimg, interpreter.id as iid, interpreter.name as iname FROM album LEFT JOIN interpreter ON album.interpreter_id=interpreter.id LEFT JOIN storage ON album.storage_id=storage.id WHERE NOT album.name='Audio CD' AND NOT album.txtid='' AND album.txtid LIKE('%{query}%') ORDER BY album.name LIMIT {offset},{count}"
-        tmp.template = New XElement(_album, New XElement(id, "%aid%"), New XElement(name, "%aname%"), New XElement(duration, "%duration%"), New XElement(count, "%count%"), New XElement(year, "%year%"), New XElement(status, "1"), New XElement(interpreter, New XElement(id, "%iid%"), New XElement(name, "%iname%")), New XElement(cover, "%aimg%"))
-        SQLsettings("albums") = tmp
+        setting.SQL = "SELECT album.id as aid, album.name as aname, duration, count, year, storage.path||album.path||'\cover.jpg' as aimg, interpreter.id as iid, interpreter.name as iname FROM album LEFT JOIN interpreter ON album.interpreter_id=interpreter.id LEFT JOIN storage ON album.storage_id=storage.id WHERE NOT album.name='Audio CD' AND NOT album.txtid='' AND album.txtid LIKE('%{query}%') ORDER BY album.name LIMIT {offset},{count}"
+        setting.template = New XElement(_album, New XElement(id, "%aid%"), New XElement(name, "%aname%"), New XElement(duration, "%duration%"), New XElement(count, "%count%"), New XElement(year, "%year%"), New XElement(status, "1"), New XElement(interpreter, New XElement(id, "%iid%"), New XElement(name, "%iname%")), New XElement(cover, "%aimg%"))
+        SQLsettings("albums") = setting
 
-        tmp.SQL = "SELECT id, name FROM interpreter WHERE NOT name='Audio CD' AND NOT txtid='' AND txtid LIKE('%{query}%') ORDER BY name LIMIT {offset},{count}"
-        tmp.template = New XElement(interpreter, New XElement(id, "%id%"), New XElement(name, "%name%"))
-        SQLsettings("interpreters") = tmp
+        setting.SQL = "SELECT id, name FROM interpreter WHERE NOT name='Audio CD' AND NOT txtid='' AND txtid LIKE('%{query}%') ORDER BY name LIMIT {offset},{count}"
+        setting.template = New XElement(interpreter, New XElement(id, "%id%"), New XElement(name, "%name%"))
+        SQLsettings("interpreters") = setting
 
-        tmp.SQL = "SELECT song.id as tid, song.name as tname, song.duration as tduration, song.status as tstatus, album.id as aid, album.name as aname, interpreter.id as iid, interpreter.name as iname FROM song LEFT JOIN interpreter ON song.interpreter_id=interpreter.id LEFT JOIN album ON song.album_id=album.id WHERE NOT song.txtid='' AND song.txtid LIKE('%{query}%') ORDER BY song.name LIMIT {offset},{count}"
-        tmp.template = New XElement(track, New XElement(id, "%tid%"), New XElement(name, "%tname%"), New XElement(duration, "%tduration%"), New XElement(status, "%tstatus%"), New XElement(_album, New XElement(id, "%aid%"), New XElement(name, "%aname%")), New XElement(interpreter, New XElement(id, "%iid%"), New XElement(name, "%iname%")))
-        SQLsettings("tracks") = tmp
+        setting.SQL = "SELECT song.id as tid, song.name as tname, song.duration as tduration, song.status as tstatus, album.id as aid, album.name as aname, interpreter.id as iid, interpreter.name as iname FROM song LEFT JOIN interpreter ON song.interpreter_id=interpreter.id LEFT JOIN album ON song.album_id=album.id WHERE NOT song.txtid='' AND song.txtid LIKE('%{query}%') ORDER BY song.name LIMIT {offset},{count}"
+        setting.template = New XElement(track, New XElement(id, "%tid%"), New XElement(name, "%tname%"), New XElement(duration, "%tduration%"), New XElement(status, "%tstatus%"), New XElement(_album, New XElement(id, "%aid%"), New XElement(name, "%aname%")), New XElement(interpreter, New XElement(id, "%iid%"), New XElement(name, "%iname%")))
+        SQLsettings("tracks") = setting
 
         ' The user column is 1 when synch_in is 0 or when |synch_in| equals |synch_out|, and 0
         ' otherwise.
-        tmp.SQL = "SELECT id, name, duration, count, public, synch_in, NOT(NOT synch_in=0 AND NOT ABS(synch_in)=ABS(synch_out)) as user FROM playlist WHERE (user_id>=0) AND name LIKE('%{query}%') ORDER BY edited DESC LIMIT {offset},{count}"
-        tmp.template = New XElement(playlist, New XElement(id, "%id%"), New XElement(name, "%name%"), New XElement(duration, "%duration%"), New XElement(count, "%count%"), New XElement(_public, "%public%"), New XElement(synchid, "%synch_in%"), New XElement(user, "%user%"))
-        SQLsettings("playlists") = tmp
+        setting.SQL = "SELECT id, name, duration, count, public, synch_in, NOT(NOT synch_in=0 AND NOT ABS(synch_in)=ABS(synch_out)) as user FROM playlist WHERE (user_id>=0) AND name LIKE('%{query}%') ORDER BY edited DESC LIMIT {offset},{count}"
+        setting.template = New XElement(playlist, New XElement(id, "%id%"), New XElement(name, "%name%"), New XElement(duration, "%duration%"), New XElement(count, "%count%"), New XElement(_public, "%public%"), New XElement(synchid, "%synch_in%"), New XElement(user, "%user%"))
+        SQLsettings("playlists") = setting
 
     End Sub
 
@@ -276,7 +276,7 @@ Partial Friend Class cLocal
         Dim interpreter As XName = XMLns.GetName("interpreter")
         Dim _album As XName = XMLns.GetName("album")
         Dim year As XName = XMLns.GetName("year")
-        Dim tracknum As XName = XMLns.GetName("trackcount")
+        Dim trackcount As XName = XMLns.GetName("trackcount")
         Dim cover As XName = XMLns.GetName("cover")
 
         Try
@@ -311,7 +311,7 @@ Partial Friend Class cLocal
                                                  New XElement(id, ""), _
                                                  New XElement(name, ID3.album), _
                                                  New XElement(year, ID3.year), _
-                                                 New XElement(tracknum, "0"), _
+                                                 New XElement(trackcount, "0"), _
                                                  New XElement(duration, "0"), _
                                                  New XElement(cover, ""), _
                                                  New XElement(interpreter, _
@@ -380,9 +380,9 @@ Partial Friend Class cLocal
         Dim name As XName = XMLns.GetName("name")
         Dim data As XName = XMLns.GetName("data")
 
-        Dim XMLsave As XElement = New XElement(item, New XElement(name, "%item%"), New XElement(data, "%data%"))
+        Dim rowTemplate As XElement = New XElement(item, New XElement(name, "%item%"), New XElement(data, "%data%"))
 
-        Dim dbXML As XElement = SQL.SQLtoXML(Nothing, "SELECT item, data FROM options", XMLsave.ToString, True, "data", Nothing)
+        Dim dbXML As XElement = SQL.SQLtoXML(Nothing, "SELECT item, data FROM options", rowTemplate.ToString, True, "data", Nothing)
 
         SyncLock _optionsListLock
             For Each i As XElement In dbXML.Elements

@@ -181,7 +181,7 @@ Partial Class cLocal
 
                 'process playlist songs
                 '------------------------------------------------------------------------
-                'PHASE 1 - download stack creation
+                'download stack creation
                 For Each r2 In plsXML.Elements()
                     ' Every selected song is queued, including ids that were not sent in the track
                     ' info request.
@@ -257,10 +257,10 @@ Partial Class cLocal
         Dim tracksCount As Integer
         Dim WMP As WMPLib.WindowsMediaPlayer
         Dim i As Integer
-        Dim dirs() As String
+        Dim drives() As String
         Dim files() As String
         Dim file As String
-        Dim item, item1 As String
+        Dim drive, songID As String
         Dim ex, ex1 As Exception
         Dim rank As Integer
 
@@ -295,31 +295,31 @@ Partial Class cLocal
 
                 'pokud je v CDcku novy kompaktik, tak podle vyhledanych souboru priradi do playlistu_2 ID stop
                 'seznam discu
-                dirs = Directory.GetLogicalDrives()
+                drives = Directory.GetLogicalDrives()
 
                 'projiti discu
-                For i = 0 To dirs.Length - 1
-                    item = dirs(i)
+                For i = 0 To drives.Length - 1
+                    drive = drives(i)
 
                     ' Each drive has its own try, so a drive that is not ready or cannot be read
                     ' is logged and the scan goes on.
                     Try
                         'hledani adresaru (= kompaktniho disku)
-                        files = Directory.GetFiles(item, "*.cda", SearchOption.TopDirectoryOnly)
+                        files = Directory.GetFiles(drive, "*.cda", SearchOption.TopDirectoryOnly)
 
                         For Each file In files
                             'procesing files
 
                             'load track ID from media system
-                            item1 = "2-|" & file
-                            Media.local.AddSong(item1, Nothing, True, Nothing, Nothing)
+                            songID = "2-|" & file
+                            Media.local.AddSong(songID, Nothing, True, Nothing, Nothing)
 
-                            If item1 <> "" AndAlso item1 <> "0" Then
+                            If songID <> "" AndAlso songID <> "0" Then
                                 ' The rank keeps counting across drives, so tracks from several
                                 ' discs form one ordered CD playlist.
                                 rank += 1
                                 'add track to actual CD playlist
-                                SQL.SQLexecute(Nothing, "INSERT INTO playlist_data (playlist_id, song_id, rank) VALUES ('2', '" & Replace(item1, "'", "''") & "', '" & rank & "')", True)
+                                SQL.SQLexecute(Nothing, "INSERT INTO playlist_data (playlist_id, song_id, rank) VALUES ('2', '" & Replace(songID, "'", "''") & "', '" & rank & "')", True)
                             End If
                         Next
                     Catch ex1

@@ -18,8 +18,8 @@ Friend Class cMedia
     End Function
 
     Public Sub Search(ByVal request As cRequest, ByVal query As String, ByVal what() As String, ByVal media() As String, Optional ByVal offset As Integer = 0)
-        ' Sorting is on unless exactly one kind is requested.
-        Dim sortAlfa As Boolean = IIf(what.Count = 1, False, True)
+        ' Short pages unless exactly one kind is requested.
+        Dim shortCount As Boolean = IIf(what.Count = 1, False, True)
         Log.Add("cMedia.Search", request.stopwatchTime, cLog.msgType.information)
         Dim mediac As String
         For Each mediac In media
@@ -27,7 +27,7 @@ Friend Class cMedia
             If SubMediaList.ContainsKey(mediac) AndAlso _
                 (query <> "" Or mediac = "local" Or mediac = "unsorted") Then
                 Log.Add("cMedia.Search (before " & mediac & ")", request.stopwatchTime, cLog.msgType.information)
-                SubMediaList(mediac).Search(request, query, what, offset, sortAlfa)
+                SubMediaList(mediac).Search(request, query, what, offset, shortCount)
                 Log.Add("cMedia.Search (after " & mediac & ")", request.stopwatchTime, cLog.msgType.information)
             End If
         Next

@@ -487,7 +487,7 @@ Public Class cPlayerEngine
                 Dim ignoreDisknameLength As Integer = songPath.LastIndexOf(":\") - 1
                 Dim actualPath As String = songPath.Substring(ignoreDisknameLength)
                 If IO.Directory.Exists(actualPath) Then
-                    For Each dir As String In Media.local.GetDirectoriesMultiSearch(actualPath, "*.mp3|*.wma", IO.SearchOption.AllDirectories)
+                    For Each dir As String In Media.local.GetFilesMultiSearch(actualPath, "*.mp3|*.wma", IO.SearchOption.AllDirectories)
                         destinations.Add(Me._PlayDestination_add(dir))
                     Next
                 Else

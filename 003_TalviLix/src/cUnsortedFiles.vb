@@ -52,7 +52,7 @@ Friend Class cUnsortedFiles
             SQL.SQLexecute(Nothing, "DELETE FROM tmp_unsortedfiles", True)
 
             Dim files() As String = Nothing
-            If cesta <> "" Then files = Media.local.GetDirectoriesMultiSearch(cesta, "*.mp3|*.wma", IO.SearchOption.AllDirectories)
+            If cesta <> "" Then files = Media.local.GetFilesMultiSearch(cesta, "*.mp3|*.wma", IO.SearchOption.AllDirectories)
             If files IsNot Nothing Then
                 Dim known As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For Each song As XElement In SQL.SQLtoXML(Nothing, "SELECT storage.path || song.path AS fullpath FROM song LEFT JOIN storage ON storage.id=song.storage_id", "<path>%fullpath%</path>", True, "data", Nothing).Elements
