@@ -20,7 +20,7 @@ Module Http
     ''' still on disk, so the table and the files stay in step.
     ''' </summary>
     Public Sub CacheDelete()
-        Dim note As String = ""
+        Dim keptIds As String = ""
 
         For Each filePath As String In Directory.GetFiles(CacheDirectory, _
                                                     "*.*", SearchOption.AllDirectories)
@@ -34,13 +34,13 @@ Module Http
             If File.Exists(filePath) Then
                 'problem soubor nelze smazat
                 Dim filename = New FileInfo(filePath).Name
-                note &= IIf(note = "", "", ",") & "'" & CheckInput(filename) & "'"
+                keptIds &= IIf(keptIds = "", "", ",") & "'" & CheckInput(filename) & "'"
             End If
         Next
 
         ' With nothing left behind the condition is "WHERE 1", which removes every row.
         SQLexecute(Nothing, "DELETE FROM cache WHERE " & _
-                            IIf(note = "", "1", "NOT id IN (" & note & ")"))
+                            IIf(keptIds = "", "1", "NOT id IN (" & keptIds & ")"))
     End Sub
 
     ''' <summary>
@@ -69,11 +69,11 @@ Module Http
             ' The day difference times 1440 gives minutes, so lifetime is in minutes. A page
             ' downloaded 2 hours ago with lifetime 60 gives 120 > 60, so it is expired. At most 25
             ' entries are handled per run.
-            Dim xdId3s As XElement = SQLtoXML(sqlc, _
+            Dim expiredIds As XElement = SQLtoXML(sqlc, _
                 "SELECT id FROM cache WHERE ((julianday('now')-julianday(downloaded))*1440) > lifetime LIMIT 25", _
                 "<id>%id%</id>", False, "root")
 
-            For Each xel As XElement In xdId3s.Elements
+            For Each xel As XElement In expiredIds.Elements
                 ' Files are spread into subfolders by the lowercased first character of the id.
                 ' For example, an id starting "Q" is stored in "qtmp".
                 cacheDir = CacheDirectory & "\" & Left(xel.Value, 1).ToLower & "tmp"
@@ -154,9 +154,6 @@ Module Http
                 Dim SWspeed As New Stopwatch     'konrola rychlosti nacitani ze zdroje
                 SWspeed.Start()
 
-                SWspeed = New Stopwatch
-                SWspeed.Start()
-
                 ' The cache file is found only by this id, so the same URL always maps to the same
                 ' file.
                 cacheID = _GenerateCacheID(URL)
@@ -233,8 +230,8 @@ Module Http
                         If Not Directory.Exists(cacheSubTmp) Then _
                         Directory.CreateDirectory(cacheSubTmp)
 
-                        Dim Prt As FileInfo = New FileInfo(cacheSubTmp & "\" & cacheID)
-                        Dim TextFile As StreamWriter = Prt.CreateText()
+                        Dim cacheFile As FileInfo = New FileInfo(cacheSubTmp & "\" & cacheID)
+                        Dim TextFile As StreamWriter = cacheFile.CreateText()
 
                         TextFile.Write(vyslStr)
                         TextFile.Close()
@@ -301,49 +298,49 @@ Module Http
         Dim vyslStr As String = String.Empty
 
         Try
-            Dim wReguest As HttpWebRequest = _
+            Dim wRequest As HttpWebRequest = _
             WebRequest.Create(URL)
 
-            If Not request Is Nothing Then request.ActionBeforeAbortAdd(New Action(AddressOf wReguest.Abort))
+            If Not request Is Nothing Then request.ActionBeforeAbortAdd(New Action(AddressOf wRequest.Abort))
 
             Dim btData As Byte() = Encoding.UTF8.GetBytes(data)
 
-            wReguest.Method = "POST"
+            wRequest.Method = "POST"
 
             ' The supplied collection replaces all request headers.
-            If Not header Is Nothing Then wReguest.Headers = header
+            If Not header Is Nothing Then wRequest.Headers = header
 
             'kontroly
-            If wReguest.Headers("ContentType") = "" Then
-                wReguest.ContentType = "application/x-www-form-urlencoded"
+            If wRequest.Headers("ContentType") = "" Then
+                wRequest.ContentType = "application/x-www-form-urlencoded"
             Else
-                wReguest.ContentType = wReguest.Headers("ContentType")
+                wRequest.ContentType = wRequest.Headers("ContentType")
             End If
 
-            If timeout > 0 Then wReguest.Timeout = timeout * 1000
+            If timeout > 0 Then wRequest.Timeout = timeout * 1000
 
             ' ContentLength is the UTF-8 byte count, not the character count, and it must be set
             ' before GetRequestStream.
-            wReguest.ContentLength = btData.Length
+            wRequest.ContentLength = btData.Length
 
             Dim _
                 sendStream As System.IO.Stream
 
-            sendStream = wReguest.GetRequestStream()
+            sendStream = wRequest.GetRequestStream()
             sendStream.Write(btData, 0, btData.Length)
             sendStream.Close()
 
             Dim _
-                ReguestResult As HttpWebResponse
+                respResult As HttpWebResponse
 
-            ReguestResult = wReguest.GetResponse()
+            respResult = wRequest.GetResponse()
 
-            Using sr As New StreamReader(ReguestResult.GetResponseStream)
+            Using sr As New StreamReader(respResult.GetResponseStream)
                 vyslStr = sr.ReadToEnd()
             End Using
 
             'otevreni vysledkoveho response streamu
-            ReguestResult.Close()
+            respResult.Close()
 
         Catch e As Exception
             Throw New Exception("Http._SendData( " & e.Message & " )")

@@ -93,11 +93,11 @@ Friend Class cBandZone : Inherits cMediaVirtual
                     Case w = "albums"
                         If xId = "" Then Return xml
                         ' Receives the count of all the band's albums, not just the returned page.
-                        Dim iRows As String = 0
+                        Dim albumTotal As String = 0
                         ' For album requests the current album id is passed so that album is
                         ' listed first.
-                        catalogueXml.Add(New XElement("albums", _AlbumsByInterpreter(xId, iRows, request, IIf(type = "album", id, ""))))
-                        xml.Element("albums").Add(New XElement("total", iRows))
+                        catalogueXml.Add(New XElement("albums", _AlbumsByInterpreter(xId, albumTotal, request, IIf(type = "album", id, ""))))
+                        xml.Element("albums").Add(New XElement("total", albumTotal))
                     Case w = "interpreter"
                         If xId = "" Then Return xml
                         catalogueXml.Add(_Interpreter(xId, request))
@@ -113,14 +113,14 @@ Friend Class cBandZone : Inherits cMediaVirtual
                         xId = catalogueXml.Elements("album").Elements("interpreter").Elements("id").Value.Substring(2)
                     Case type = "interpreter" And w = "interpreters"
                         Try
-                            Dim sqlArgs As String()
+                            Dim urlParams As String()
                             Dim xmlData As XElement
 
                             Dim url As String = GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("url").Elements("interpreters").Value
                             ' The name is sent with diacritics removed, and the id is sent with
                             ' its prefix.
-                            sqlArgs = {"5-" & xId, Media.local.RemoveDiacritics(request.xml.Elements("name").Value), User.sessionHash}
-                            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, sqlArgs), _
+                            urlParams = {"5-" & xId, Media.local.RemoveDiacritics(request.xml.Elements("name").Value), User.sessionHash}
+                            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, urlParams), _
                                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("interpreters").Value, _
                                                                        True, _
                                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("timeout").Elements("catalogue").Value, _
@@ -144,12 +144,12 @@ Friend Class cBandZone : Inherits cMediaVirtual
 
     Private Function _Interpreter(ByVal InterpreterID As String, request As cRequest) As XElement
         Try
-            Dim sqlArgs As String()
+            Dim urlParams As String()
             Dim xmlData As XElement
 
             Dim url As String = "http://203.0.113.10/api.php?action=bandzone&type=band&id={1}"
-            sqlArgs = {InterpreterID}
-            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, sqlArgs), _
+            urlParams = {InterpreterID}
+            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, urlParams), _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("catalogue").Value, _
                                                        True, _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("timeout").Elements("catalogue").Value, _
@@ -168,12 +168,12 @@ Friend Class cBandZone : Inherits cMediaVirtual
     End Function
     Private Function _AlbumsByInterpreter(ByVal InterpreterID As String, ByRef total As Integer, request As cRequest, Optional ByVal firstAlbumID As String = "", Optional ByVal offset As Integer = 0) As XElement
         Try
-            Dim sqlArgs As String()
+            Dim urlParams As String()
             Dim xmlData As XElement
 
             Dim url As String = "http://203.0.113.10/api.php?action=bandzone&type=band&id={1}&albumid={2}"
-            sqlArgs = {InterpreterID, firstAlbumID}
-            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, sqlArgs), _
+            urlParams = {InterpreterID, firstAlbumID}
+            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, urlParams), _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("catalogue").Value, _
                                                        True, _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("timeout").Elements("catalogue").Value, _
@@ -199,13 +199,13 @@ Friend Class cBandZone : Inherits cMediaVirtual
                 If firstAlbum = False Then stop_ = total
                 For i As Integer = start To stop_ - 1
                     Dim xmlAlbum As XElement = xmlData.Elements("band").Elements("albums").ElementAt(i)
-                    Dim xml2 As XElement
+                    Dim albumXml As XElement
                     ' Inside the first limit rows every album is kept. After that, only the
                     ' requested album is kept. For example, with limit 3 and the requested album
                     ' at index 7: indices 0-2 are added, 3-6 are skipped, and 7 goes to the front,
                     ' giving 4 albums.
                     If (index < limit) Or ((firstAlbum = False) AndAlso (firstAlbumID = xmlAlbum.Elements("id").Value)) Then
-                        xml2 = <album>
+                        albumXml = <album>
                                    <id>5-<%= xmlAlbum.Elements("id").Value %></id>
                                    <name><%= xmlAlbum.Elements("name").Value %></name>
                                    <count><%= xmlAlbum.Elements("count").Value %></count>
@@ -219,10 +219,10 @@ Friend Class cBandZone : Inherits cMediaVirtual
                                    <cover><%= xmlAlbum.Elements("image").Value %></cover>
                                </album>
                         If (firstAlbum = False) AndAlso (firstAlbumID = xmlAlbum.Elements("id").Value) Then
-                            xmlAlbums.AddFirst(New XElement(xml2))
+                            xmlAlbums.AddFirst(New XElement(albumXml))
                             firstAlbum = True
                         Else
-                            xmlAlbums.Add(New XElement(xml2))
+                            xmlAlbums.Add(New XElement(albumXml))
                         End If
 
                     End If
@@ -253,8 +253,8 @@ Friend Class cBandZone : Inherits cMediaVirtual
             ' Start and stop entries bracket the remote call.
             Log.Add("BandZone.Search", request.xml.Elements("query").Value & " - start", cLog.msgType.information)
             Dim url As String = "http://203.0.113.10/api.php?action=bandzonesearch&query={1}&limit={2}&offset={3}"
-            Dim sqlArgs As String() = {query, limit, (offset * limit)}
-            searchResult = XElement.Parse(Http.GetContent(UrlArgs(url, sqlArgs), _
+            Dim urlParams As String() = {query, limit, (offset * limit)}
+            searchResult = XElement.Parse(Http.GetContent(UrlArgs(url, urlParams), _
                                                           GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("search").Value, _
                                                           True, _
                                                           GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("timeout").Elements("search").Value, _
@@ -337,12 +337,12 @@ Friend Class cBandZone : Inherits cMediaVirtual
 
     Private Function _TracksByAlbum(ByVal AlbumID As String, request As cRequest) As XElement
         Try
-            Dim sqlArgs As String()
+            Dim urlParams As String()
             Dim xmlData As XElement
 
             Dim url As String = "http://203.0.113.10/api.php?action=bandzone&type=album&id={1}"
-            sqlArgs = {AlbumID}
-            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, sqlArgs), _
+            urlParams = {AlbumID}
+            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, urlParams), _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("catalogue").Value, _
                                                        True, _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("timeout").Elements("catalogue").Value, _
@@ -377,12 +377,12 @@ Friend Class cBandZone : Inherits cMediaVirtual
 
     Private Function _Album(ByVal AlbumID As String, request As cRequest) As XElement
         Try
-            Dim sqlArgs As String()
+            Dim urlParams As String()
             Dim xmlData As XElement
 
             Dim url As String = "http://203.0.113.10/api.php?action=bandzone&type=album&id={1}"
-            sqlArgs = {AlbumID}
-            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, sqlArgs), _
+            urlParams = {AlbumID}
+            xmlData = XElement.Parse(Http.GetContent(UrlArgs(url, urlParams), _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("catalogue").Value, _
                                                        True, _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("timeout").Elements("catalogue").Value, _
@@ -409,7 +409,7 @@ Friend Class cBandZone : Inherits cMediaVirtual
     End Function
 
     Public Overrides Function DWLdataInfo(DataID As String, Optional XMLdbData As XElement = Nothing) As XElement
-        Dim sqlArgs As String()
+        Dim urlParams As String()
         Dim xml As XElement
         Dim xmlData As XElement
         Try
@@ -429,8 +429,8 @@ Friend Class cBandZone : Inherits cMediaVirtual
                 If IO.File.Exists(path) = False Then path = ""
             End If
             Dim url As String = "http://203.0.113.10/api.php?action=bandzone&type=track&id={1}"
-            sqlArgs = {DataID}
-            remoteURL = UrlArgs(url, sqlArgs)
+            urlParams = {DataID}
+            remoteURL = UrlArgs(url, urlParams)
             xmlData = XElement.Parse(Http.GetContent(remoteURL, _
                                                        GlobalSettings.Elements("catalogue").Elements("sylaza").Elements("cache").Elements("catalogue").Value, _
                                                        True, _

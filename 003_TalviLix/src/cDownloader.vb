@@ -95,7 +95,7 @@ Friend Class cDownloader
     ''' </summary>
     Public Function GetList() As XElement
         Dim nm As XNamespace = ""
-        Dim Xpath As XElement
+        Dim rowTemplate As XElement
         Dim XresponseDataLOCAL As XElement
         Dim SQLconnect As SQLite.SQLiteConnection
 
@@ -104,13 +104,13 @@ Friend Class cDownloader
         Dim XNameTag As XName = nm.GetName("tag")
         Dim XNameId As XName = nm.GetName("id")
 
-        Xpath = New XElement(XNameSong)
-        Xpath.Add(New XElement(XNameGrp, "%grp%"))
-        Xpath.Add(New XElement(XNameTag, "%tag%"))
-        Xpath.Add(New XElement(XNameId, "%song_id%"))
+        rowTemplate = New XElement(XNameSong)
+        rowTemplate.Add(New XElement(XNameGrp, "%grp%"))
+        rowTemplate.Add(New XElement(XNameTag, "%tag%"))
+        rowTemplate.Add(New XElement(XNameId, "%song_id%"))
 
         SQLconnect = SQL.NewSQLconnection(Nothing)
-        XresponseDataLOCAL = SQL.SQLtoXML(SQLconnect, "SELECT song_id, tag, grp FROM downloader", Xpath.ToString, True, "list", Nothing)
+        XresponseDataLOCAL = SQL.SQLtoXML(SQLconnect, "SELECT song_id, tag, grp FROM downloader", rowTemplate.ToString, True, "list", Nothing)
 
         Return XresponseDataLOCAL
     End Function
@@ -149,9 +149,9 @@ Friend Class cDownloader
     Private Sub _Process()
         Dim mediaItem As cMediaVirtual
         Dim dbID As Integer
-        Dim path As String
+        Dim dataID As String
         Dim pathSongName As String
-        Dim pathError As Byte
+        Dim outcome As Byte
         Dim XresponseDataDWL As XElement
 
         Dim nm As XNamespace = ""
@@ -169,10 +169,10 @@ Friend Class cDownloader
         GlobalModule.Log.Add("cDownloader._Process", "START PROCESS", cLog.msgType.information)
 
         'Inicializace Variables
-        path = String.Empty
+        dataID = String.Empty
         ' Outcome codes: 1 ok, 2 download failed, 3 licence failed, 4 no media item, 5 info not
         ' loaded. Failures are stored as song status 100 plus the code, e.g. 102.
-        pathError = 9
+        outcome = 9
         XresponseDataDWL = Nothing
         pathSongName = String.Empty
 
@@ -213,21 +213,21 @@ Friend Class cDownloader
                     SQL.SQLexecute(SQLconnect, "UPDATE downloader SET status=1 WHERE song_id='" & _sqlText(_actualSongID) & "'", True)
                 End SyncLock
 
-                dbID = GlobalModule.Media.GetDBid(_actualSongID, path)
+                dbID = GlobalModule.Media.GetDBid(_actualSongID, dataID)
 
                 mediaItem = GlobalModule.Media(dbID)
 
                 '1- Zadany file v DB neexistuje
                 If mediaItem Is Nothing Then
-                    pathError = 4
+                    outcome = 4
                     GlobalModule.Log.Add("cDownloader._Process", "Bad ID: " & _actualSongID, cLog.msgType.information)
                 Else
 
                     Dim infoLoaded As Boolean = True
                     Try
-                        XresponseDataDWL = mediaItem.DWLdataInfo(path, Nothing)
+                        XresponseDataDWL = mediaItem.DWLdataInfo(dataID, Nothing)
                     Catch ex As Exception
-                        pathError = 5
+                        outcome = 5
                         GlobalModule.Log.Add("cDownloader._Process", ex.Message, cLog.msgType.information)
                         infoLoaded = False
                     End Try
@@ -246,10 +246,10 @@ Friend Class cDownloader
                         'jesli existuje plny file tak nastav jiny file:
                         If System.IO.File.Exists(XresponseDataDWL.Elements(XNameSong).Elements(XNamePath).Value) Then
                             Try
-                                ' An existing file causes "_(" & path & ")" to be inserted before
+                                ' An existing file causes "_(" & dataID & ")" to be inserted before
                                 ' the 4-character extension, e.g. "01_a.mp3" becomes
-                                ' "01_a_(p).mp3" when path is "p".
-                                pathSongName = pathSongName.Insert(pathSongName.Length - 4, "_(" & path & ")")
+                                ' "01_a_(p).mp3" when dataID is "p".
+                                pathSongName = pathSongName.Insert(pathSongName.Length - 4, "_(" & dataID & ")")
                             Catch
                             End Try
 
@@ -266,20 +266,20 @@ Friend Class cDownloader
                                 _sendDownloadStatus("license")
                                 'licence DRM
                                 If mediaItem.UnlockData(XresponseDataDWL.Elements(XNameSong).Elements(XNameContentID).Value) = True Then
-                                    pathError = 1
+                                    outcome = 1
                                     _sendDownloadStatus("licensedone")
                                 Else
                                     _sendDownloadStatus("licensefailed")
-                                    pathError = 3
+                                    outcome = 3
                                     GlobalModule.Log.Add("cDownloader._Process", "Chyba při licencování", cLog.msgType.critical)
                                     GlobalModule.User.ServerLog(cUser.logType.licenseFailed, _actualSongID)
                                 End If
                             Else
                                 'nepotrebuje licenci
-                                pathError = 1
+                                outcome = 1
                             End If
                         Else
-                            pathError = 2
+                            outcome = 2
 
                             GlobalModule.User.ServerLog(cUser.logType.downloadFailed, _actualSongID)
                         End If
@@ -290,7 +290,7 @@ Friend Class cDownloader
 
                     SQLconnect = SQL.NewSQLconnection(Nothing)
 
-                    If pathError = 1 Then
+                    If outcome = 1 Then
                         ' On success the song row gets its relative path, storage, licence and
                         ' size. The queue row is then deleted so _GetSong cannot return it again.
                         GlobalModule.Media.local.SetSongStatus(_actualSongID, cLocal.songStatus.ok, SQLconnect, False, _
@@ -311,10 +311,10 @@ Friend Class cDownloader
 
                         'OK
                     Else
-                        GlobalModule.Media.local.SetSongStatus(_actualSongID, 100 + pathError, SQLconnect, False, Nothing)
+                        GlobalModule.Media.local.SetSongStatus(_actualSongID, 100 + outcome, SQLconnect, False, Nothing)
                         ' Each failure uses one attempt. The row stays queued, and this loop
                         ' retries it until attempt reaches 0.
-                        SQL.SQLexecute(SQLconnect, "UPDATE downloader SET status='" & pathError & "', attempt=attempt-1 WHERE song_id='" & _sqlText(_actualSongID) & "'", True)
+                        SQL.SQLexecute(SQLconnect, "UPDATE downloader SET status='" & outcome & "', attempt=attempt-1 WHERE song_id='" & _sqlText(_actualSongID) & "'", True)
 
                         'if attempt=0 then disable DWL and event UI ikona / polozka seznamu s jiny barevny status na picka
                         If SQL.SQLoneRow(Nothing, "SELECT attempt FROM downloader WHERE song_id='" & _sqlText(_actualSongID) & "'", True)("attempt") = "0" Then
@@ -352,18 +352,18 @@ Friend Class cDownloader
     Private Sub Dwl_DownloadProgresChanged(ByVal percent As Integer) Handles Dwl.DownloadProgresChanged
         ' Static keeps the time of the last report between calls, so progress goes out at most
         ' every 500 ms. The first event never sends, because the time has just been set.
-        Static stopWatch As Date = Date.Now
+        Static lastProgressSent As Date = Date.Now
 
         'send max 2x per second
-        If (Date.Now - stopWatch).TotalMilliseconds > 500 Then
+        If (Date.Now - lastProgressSent).TotalMilliseconds > 500 Then
             _sendDownloadStatus("progress", percent.ToString)
-            stopWatch = Date.Now
+            lastProgressSent = Date.Now
         End If
     End Sub
 
     Private Sub _sendDownloadStatus(ByVal status As String, Optional ByVal percent As String = "")
         Dim nm As XNamespace = ""
-        Dim XrootLicense As XElement
+        Dim eventXml As XElement
         Dim XNameEvent As XName = nm.GetName("event")
         Dim XNameName As XName = nm.GetName("name")
         Dim XNameId As XName = nm.GetName("id")
@@ -379,12 +379,12 @@ Friend Class cDownloader
         End If
 
         'odeslat K userovi:
-        XrootLicense = New XElement(XNameEvent)
-        XrootLicense.Add(New XAttribute(XNameName, "onDownloadTick"))
-        XrootLicense.Add(New XElement(XNameId, actualSongID))
-        XrootLicense.Add(New XElement(XnameStatus, status))
-        XrootLicense.Add(New XElement(XNamePercent, percent))
-        GlobalModule.Clients.broadcast(XrootLicense)
+        eventXml = New XElement(XNameEvent)
+        eventXml.Add(New XAttribute(XNameName, "onDownloadTick"))
+        eventXml.Add(New XElement(XNameId, actualSongID))
+        eventXml.Add(New XElement(XnameStatus, status))
+        eventXml.Add(New XElement(XNamePercent, percent))
+        GlobalModule.Clients.broadcast(eventXml)
 
         GlobalModule.Log.Add("cDownloader._Process", "STATUS: " & status & " (" & percent & ")", cLog.msgType.information)
 

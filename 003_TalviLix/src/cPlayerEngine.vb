@@ -64,8 +64,8 @@ Public Class cPlayerEngine
     ''' timer keeps ticking.
     ''' </summary>
     Private Sub WatchDog_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles WatchDog.Tick
-        Static cj As Integer = 0
-        cj += 1
+        Static tickCount As Integer = 0
+        tickCount += 1
         Try
             Const startFadeOutTime As Byte = 2
             ' Starts the next song when 2 s or less remain. It only fires in normal mode:
@@ -106,8 +106,8 @@ Public Class cPlayerEngine
 
             End If
             ' Every 5 ticks of 100 ms, so clients get the position about twice a second.
-            If cj >= 5 Then
-                Dim eventDataXml As XElement = <event name="onPlayerTick"><duration><%= Math.Round(Me.ActualPlayer.duration) %></duration><position><%= Math.Round(Me.ActualPlayer.position(cPlayer.positionType.fromStart)) %></position><playstate><%= Me.ActualPlayer.PlayState.ToString %></playstate></event> : Clients.broadcast(eventDataXml) : cj = 0
+            If tickCount >= 5 Then
+                Dim eventDataXml As XElement = <event name="onPlayerTick"><duration><%= Math.Round(Me.ActualPlayer.duration) %></duration><position><%= Math.Round(Me.ActualPlayer.position(cPlayer.positionType.fromStart)) %></position><playstate><%= Me.ActualPlayer.PlayState.ToString %></playstate></event> : Clients.broadcast(eventDataXml) : tickCount = 0
             End If
             ' The stall check measures time since the player last changed state or since a song
             ' was started.
@@ -132,8 +132,8 @@ Public Class cPlayerEngine
                 Me.DetectionWindowsMediaRevocationAndRenewal()
             ElseIf Me.CheckStreamSongName AndAlso (Now - Me.CheckStreamSongNameTime).TotalSeconds > 30 Then
                 Me.CheckStreamSongNameTime = Now
-                Dim threadNTY As New Thread(AddressOf Me._getStationURLandLoadToMemory)
-                threadNTY.Start(Me.ActualSong.<id>.Value)
+                Dim stationThread As New Thread(AddressOf Me._getStationURLandLoadToMemory)
+                stationThread.Start(Me.ActualSong.<id>.Value)
             End If
         Catch ex As Exception
             Log.Add("cPlayerEngine.WatchDog_Tick", ex.Message, cLog.msgType.critical)
@@ -144,13 +144,13 @@ Public Class cPlayerEngine
     ''' the server is told. It is checked after a song is logged and after a stall.
     ''' </summary>
     Private Sub DetectionWindowsMediaRevocationAndRenewal()
-        Dim tagsErrorURL As String = "http://app.example/download.php?action=components&component=drmerror"
+        Dim drmErrorHelpUrl As String = "http://app.example/download.php?action=components&component=drmerror"
         Dim hwnd As Integer = AppMessages.FindWindow(Nothing, "Windows Media Revocation and Renewal") 'Alebo "Windows Media Player"
         If hwnd <> 0 Then
             Me.StopPlaying()
             Clients.broadcast(
                 <event name="onMsgbox">
-                    <text><%= "Aplikace izyPlayer detekovala na vašem systému problém s přehráváním chráněného obsahu.<br /><br />Řešení toho problému je popsáno <a href='izyplayer:openurl?url=" & tagsErrorURL & "'><strong>zde</strong></a>.<br />Klikněte prosím na <a href='izyplayer:openurl?url=" & tagsErrorURL & "'><strong>uvedený odkaz</strong></a> a postupujte podle pokynů.<br /><br />" %></text>
+                    <text><%= "Aplikace izyPlayer detekovala na vašem systému problém s přehráváním chráněného obsahu.<br /><br />Řešení toho problému je popsáno <a href='izyplayer:openurl?url=" & drmErrorHelpUrl & "'><strong>zde</strong></a>.<br />Klikněte prosím na <a href='izyplayer:openurl?url=" & drmErrorHelpUrl & "'><strong>uvedený odkaz</strong></a> a postupujte podle pokynů.<br /><br />" %></text>
                     <title>Problém s přehráváním chráněného obsahu</title>
                     <type>warning</type>
                     <delay>0</delay>
@@ -475,20 +475,19 @@ Public Class cPlayerEngine
     Public Sub PlayDestination(ByVal data As String)
         Try
             Dim destinations As New List(Of String)
-            Dim returnValue As String = ""
-            Dim returnValueCounter As Integer = 0
+            Dim pendingSelects As String = ""
+            Dim pendingRowCount As Integer = 0
             Dim sqlQuery_start As String = "INSERT INTO playlist_data (playlist_id,song_id,rank)"
             Dim playlistID As String = cLocal.playlistID.destination
             Dim songPath As String = data
-            Dim randomTest As Integer = 0
 
             Media.local.GUIprocessAdd("play-destination", "Načítání skladeb")
             While songPath.LastIndexOf(":\") > 0
                 Dim ignoreDisknameLength As Integer = songPath.LastIndexOf(":\") - 1
                 Dim actualPath As String = songPath.Substring(ignoreDisknameLength)
                 If IO.Directory.Exists(actualPath) Then
-                    For Each dir As String In Media.local.GetFilesMultiSearch(actualPath, "*.mp3|*.wma", IO.SearchOption.AllDirectories)
-                        destinations.Add(Me._PlayDestination_add(dir))
+                    For Each filePath As String In Media.local.GetFilesMultiSearch(actualPath, "*.mp3|*.wma", IO.SearchOption.AllDirectories)
+                        destinations.Add(Me._PlayDestination_add(filePath))
                     Next
                 Else
                     destinations.Add(Me._PlayDestination_add(actualPath))
@@ -497,16 +496,16 @@ Public Class cPlayerEngine
             End While
             If destinations.Count > 0 Then
                 Playlist.Switch_Playlist(cLocal.playlistID.destination, False, False)
-                Dim SQLcmd As SQLite.SQLiteConnection = Nothing
-                SQL.SQLexecute(SQLcmd, "DELETE FROM playlist_data WHERE playlist_id='" & playlistID & "'", True)
+                Dim SQLconnect As SQLite.SQLiteConnection = Nothing
+                SQL.SQLexecute(SQLconnect, "DELETE FROM playlist_data WHERE playlist_id='" & playlistID & "'", True)
                 For i = 1 To destinations.Count
                     ' Paths were collected from the end of data, so the list is read backwards to
                     ' make rank 1 the first path given. Single quotes in paths are doubled for the
                     ' SQL literal.
-                    returnValue &= IIf(returnValue = "", "", " UNION ALL") & " SELECT '" & playlistID & "','" & destinations(destinations.Count - i).Replace("'", "''") & "','" & i & "'" 'Songs in SQL is from 1!!
-                    SQL.InsertDataToDB(sqlQuery_start, returnValue, returnValueCounter, 250)
+                    pendingSelects &= IIf(pendingSelects = "", "", " UNION ALL") & " SELECT '" & playlistID & "','" & destinations(destinations.Count - i).Replace("'", "''") & "','" & i & "'" 'Songs in SQL is from 1!!
+                    SQL.InsertDataToDB(sqlQuery_start, pendingSelects, pendingRowCount, 250)
                 Next
-                SQL.InsertDataToDB(sqlQuery_start, returnValue, returnValueCounter, 0)
+                SQL.InsertDataToDB(sqlQuery_start, pendingSelects, pendingRowCount, 0)
                 Playlist.Switch_Playlist(cLocal.playlistID.destination, False, True)
                 Me.Play(1)
             End If

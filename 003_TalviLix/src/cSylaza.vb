@@ -188,14 +188,14 @@ Friend Class cSylaza
     Public Overrides Function DWLdataInfo(ByVal DataID As String, Optional ByVal XMLdbData As XElement = Nothing) As System.Xml.Linq.XElement
 
         Dim localPath As String = ""
-        Dim isWMPcached As Boolean = False
+        Dim hasLocalFile As Boolean = False
 
         Dim xnsID As String
         Dim xnsName As String
         Dim xnsRank As String
         Dim xnsDuration As String
-        Dim xnsComment As String
-        Dim xnsTrackID As String
+        Dim xnsRemotePath As String
+        Dim xnsContentID As String
         Dim xnsInterpreterID As String
         Dim xnsInterpreterName As String
         Dim xnsAlbumID As String
@@ -217,10 +217,10 @@ Friend Class cSylaza
                 ' A local path is kept only if the file still exists, and only then is the
                 ' song status "1".
                 If Not System.IO.File.Exists(localPath) Then
-                    isWMPcached = False
+                    hasLocalFile = False
                     localPath = ""
                 Else
-                    isWMPcached = True
+                    hasLocalFile = True
                 End If
             End If
 
@@ -259,8 +259,8 @@ Friend Class cSylaza
                 xnsName = track.<track>.<name>.Value
                 xnsRank = rank
                 xnsDuration = CStr(_DurationFromString(track.<track>.<length>.Value))
-                xnsComment = track.<track>.<filePath>.Value
-                xnsTrackID = track.<track>.<contentID>.Value
+                xnsRemotePath = track.<track>.<filePath>.Value
+                xnsContentID = track.<track>.<contentID>.Value
 
                 xnsInterpreterID = "1-" & track.<track>.<interpreter>.@id
                 xnsInterpreterName = track.<track>.<interpreter>.Value
@@ -282,8 +282,8 @@ Friend Class cSylaza
                 xnsDuration = xns.<duration>.Value
                 ' Cached rows have no remote path or content id, so both stay empty on this
                 ' branch.
-                xnsComment = ""
-                xnsTrackID = ""
+                xnsRemotePath = ""
+                xnsContentID = ""
 
                 xnsInterpreterID = xns.<interpreter>.<id>.Value
                 xnsInterpreterName = xns.<interpreter>.<name>.Value
@@ -306,12 +306,12 @@ Friend Class cSylaza
                                                           <db>1</db>
                                                           <id><%= xnsID %></id>
                                                           <name><%= xnsName %></name>
-                                                          <status><%= IIf(isWMPcached, "1", "0") %></status>
+                                                          <status><%= IIf(hasLocalFile, "1", "0") %></status>
                                                           <path><%= localPath %></path>
                                                           <track><%= xnsRank %></track>
                                                           <duration><%= xnsDuration %></duration>
-                                                          <remotepath><%= xnsComment %></remotepath>
-                                                          <contentid><%= xnsTrackID %></contentid>
+                                                          <remotepath><%= xnsRemotePath %></remotepath>
+                                                          <contentid><%= xnsContentID %></contentid>
                                                           <storage>
                                                               <id><%= _rootMusicStorageID %></id>
                                                               <path><%= _rootMusicPath %></path>
@@ -375,7 +375,7 @@ Friend Class cSylaza
         End Get
     End Property
 
-    Private izyManImportIsBussy As Boolean
+    Private izyManImportIsBusy As Boolean
 
     ''' <summary>
     ''' Imports tracks from the older manager's SQLite library once. The busy flag makes an
@@ -383,8 +383,8 @@ Friend Class cSylaza
     ''' </summary>
     Private Function _ImportIzyManData() As Boolean
 
-        If izyManImportIsBussy Then Exit Function
-        izyManImportIsBussy = True
+        If izyManImportIsBusy Then Exit Function
+        izyManImportIsBusy = True
 
         Media.local.GUIprocessAdd("izyman-import", "Import skladeb z izyManažeru")
 
@@ -394,14 +394,14 @@ Friend Class cSylaza
             ' Runs on the import thread started by DataImport.
             Dim msgResult As MsgBoxResult = MsgBox("Byla nalezena data izyManažeru.." & vbCrLf & "Mají se skladby automaticky importovat?", MsgBoxStyle.YesNo, "IzyManažer import")
             If msgResult = MsgBoxResult.Yes Then
-                Dim q As XElement
-                q = <track>
+                Dim rowTemplate As XElement
+                rowTemplate = <track>
                             <url>%Url%</url>
                             <path>%LocalPath%</path>
                         </track>
 
                 Dim sqLiteConn As System.Data.SQLite.SQLiteConnection = SQL.NewSQLconnection(dbPath)
-                Dim xns As XElement = SQL.SQLtoXML(sqLiteConn, "SELECT Title, Artist, Album, LocalPath, Url, LastUpdated FROM MediaFile WHERE 1", q.ToString, True, "tracks", Nothing)
+                Dim xns As XElement = SQL.SQLtoXML(sqLiteConn, "SELECT Title, Artist, Album, LocalPath, Url, LastUpdated FROM MediaFile WHERE 1", rowTemplate.ToString, True, "tracks", Nothing)
                 For Each xn As XElement In xns.Elements
                     ' Each row becomes the same "1-id|path" form that DWLdataInfo splits.
                     _parent.local.AddSong("1-" & _GetIDfromURL(xn.<url>.Value) & "|" & xn.<path>.Value, Nothing, True, Nothing, Nothing)
@@ -418,7 +418,7 @@ Friend Class cSylaza
         End If
         Media.local.GUIprocessRemove("izyman-import")
 
-        izyManImportIsBussy = False
+        izyManImportIsBusy = False
     End Function
 
     ''' <summary>
@@ -578,13 +578,13 @@ Friend Class cSylaza
 
                     Dim itm As XElement = xmlSylaza.<interpreter>.<albums>.Elements.ElementAt(offsetIndex)
 
-                    Dim m_length As Integer
+                    Dim albumSeconds As Integer
                     Try
                         ' The store's album duration is read as whole seconds. A missing or
                         ' non-numeric value becomes 0.
-                        m_length = Convert.ToInt32(itm.<duration>.Value)
+                        albumSeconds = Convert.ToInt32(itm.<duration>.Value)
                     Catch ex As Exception
-                        m_length = 0
+                        albumSeconds = 0
                     End Try
 
                     ' poradi counts scanned positions, not added items. Past the page size
@@ -594,7 +594,7 @@ Friend Class cSylaza
                                                        <id>1-<%= itm.<id>.Value %></id>
                                                        <name><%= itm.<name>.Value %></name>
                                                        <count><%= itm.<count>.Value %></count>
-                                                       <duration><%= Media.local.DurationString(m_length) %></duration>
+                                                       <duration><%= Media.local.DurationString(albumSeconds) %></duration>
                                                        <year><%= itm.<year>.Value %></year>
                                                        <status><%= _songStatus(itm.@subscription) %></status>
                                                        <interpreter>
@@ -744,16 +744,16 @@ Friend Class cSylaza
 
             Dim xmlSylaza As XElement = XElement.Parse(Http.GetContent(UrlArgs(GlobalSettings.<catalogue>.<sylaza>.<url>.<album>.Value, AlbumID), CInt(GlobalSettings.<catalogue>.<sylaza>.<cache>.<catalogue>.Value), True, CInt(GlobalSettings.<catalogue>.<sylaza>.<timeout>.<catalogue>.Value), request, 2))
 
-            Dim albumLenght As Integer
+            Dim albumLength As Integer
             For Each itm As XElement In xmlSylaza.<album>.<tracks>.Elements
-                albumLenght = albumLenght + _DurationFromString(itm.<length>.Value)
+                albumLength = albumLength + _DurationFromString(itm.<length>.Value)
             Next
 
             Dim item As XElement = <album>
                                            <id>1-<%= xmlSylaza.<album>.<id>.Value %></id>
                                            <name><%= xmlSylaza.<album>.<name>.Value %></name>
                                            <count><%= xmlSylaza.<album>.<tracks>.Elements.Count %></count>
-                                           <duration><%= Media.local.DurationString(albumLenght) %></duration>
+                                           <duration><%= Media.local.DurationString(albumLength) %></duration>
                                            <year><%= xmlSylaza.<album>.<year>.Value %></year>
                                            <status><%= IIf(xmlSylaza.<album>.<subscriptions>.@active.ToLower = "true", "0", "403") %></status>
                                            <interpreter>
