@@ -1,6 +1,6 @@
 <System.Runtime.InteropServices.ComVisible(False)>
 Friend Class cDownloader
-    Private IamBussy As Boolean = False
+    Private IamBusy As Boolean = False
     Private WithEvents Dwl As New cDwl
     Private _actualSongID As String
     Private LockObj As New Object
@@ -180,21 +180,21 @@ Friend Class cDownloader
         ' The check and the set happen under one lock, so two workers started together cannot
         ' both pass.
         SyncLock LockObj
-            If IamBussy = True Then
+            If IamBusy = True Then
                 ' Only one loop downloads at a time. Rows queued meanwhile are found by the running
                 ' loop on its next pass.
                 Exit Sub
             End If
 
-            IamBussy = True
+            IamBusy = True
         End SyncLock
         Try
             Do While True
-                ' An empty queue clears IamBussy under the lock AddSong inserts under, so a row
+                ' An empty queue clears IamBusy under the lock AddSong inserts under, so a row
                 ' queued meanwhile is either found here or its worker starts a new loop.
                 SyncLock LockObj
                     _actualSongID = _GetSong()
-                    If _actualSongID = "0" Then IamBussy = False
+                    If _actualSongID = "0" Then IamBusy = False
                 End SyncLock
                 GlobalModule.Log.Add("cDownloader._Process", "CHECK, songID: " & _actualSongID, cLog.msgType.information)
 
@@ -329,11 +329,11 @@ Friend Class cDownloader
                 'pracuj dokud je co stahovat
             Loop
 
-            ' IamBussy was cleared above with the empty check, and the catch clears it too, so a
+            ' IamBusy was cleared above with the empty check, and the catch clears it too, so a
             ' later StartProcess can run.
         Catch ex As Exception
             GlobalModule.Log.Add("cDownloader._Process", ex.Message, cLog.msgType.critical)
-            IamBussy = False
+            IamBusy = False
         End Try
     End Sub
 

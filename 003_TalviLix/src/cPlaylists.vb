@@ -3,8 +3,8 @@ Imports System.Threading
 <System.Runtime.InteropServices.ComVisible(False)>
 Friend Class cPlaylists
     Private dataLock As New Object
-    Private SynchInIamBussy As Boolean = False
-    Private SynchOutIamBussy As Boolean = False
+    Private SynchInIamBusy As Boolean = False
+    Private SynchOutIamBusy As Boolean = False
     Private SynchInRepeatIt As Boolean = False
     Private SynchOutRepeatIt As Boolean = False
 
@@ -178,24 +178,24 @@ Friend Class cPlaylists
     Public Function GetPlaylists(Optional ByVal limit As Integer = 4, Optional ByVal query As String = "", Optional ByRef Total As String = Nothing, Optional ByVal request As cRequest = Nothing) As XElement
         Dim resultType As String
         Dim NOT_ As String
-        Dim str_listUserID As String
-        Dim res As XElement, Sub1 As XElement
-        Dim SQLparam As String
-        Dim Sql_functions As XElement
+        Dim userFilter As String
+        Dim res As XElement, result As XElement
+        Dim sqlQuery As String
+        Dim rowTemplate As XElement
 
-        Sql_functions = <playlist>
+        rowTemplate = <playlist>
                                 <id>%id%</id>
                                 <name>%name%</name>
                                 <duration>%duration%</duration>
                                 <count>%count%</count>
                             </playlist>
 
-        res = Sql_functions : Sub1 = <data></data>
+        res = rowTemplate : result = <data></data>
 
         If request Is Nothing Then
-            str_listUserID = "user_id>=0"
+            userFilter = "user_id>=0"
         Else
-            str_listUserID = "user_id='" & request.userID & "'"
+            userFilter = "user_id='" & request.userID & "'"
         End If
 
         Try
@@ -208,15 +208,15 @@ Friend Class cPlaylists
                     resultType = "shared"
                 End If
 
-                SQLparam = "SELECT id, name, duration, count FROM playlist WHERE (" & str_listUserID & ")" &
+                sqlQuery = "SELECT id, name, duration, count FROM playlist WHERE (" & userFilter & ")" &
                     IIf(query = "", "", " AND name LIKE('%" & SqlText(query) & "%')") &
                     " AND " & NOT_ & "(NOT synch_in=0 AND NOT ABS(synch_in)=ABS(synch_out))" &
                     " ORDER BY edited DESC LIMIT " & limit
 
-                Sub1.Add(SQLtoXML(NewSQLconnection(), SQLparam, res.ToString(), True, resultType, Total))
+                result.Add(SQLtoXML(NewSQLconnection(), sqlQuery, res.ToString(), True, resultType, Total))
             Next
 
-            Return Sub1
+            Return result
         Catch ex As Exception
             Log.Add("cPlaylists.GetPlaylists", ex.Message, cLog.msgType.critical)
             Return Nothing
@@ -240,11 +240,11 @@ Friend Class cPlaylists
 
         ' Checked and set under one lock, so two calls at once cannot both run.
         SyncLock dataLock
-            If SynchOutIamBussy Then
+            If SynchOutIamBusy Then
                 SynchOutRepeatIt = forced
                 Exit Sub
             End If
-            SynchOutIamBussy = True
+            SynchOutIamBusy = True
         End SyncLock
 
         'Prepare data for server
@@ -284,8 +284,8 @@ Friend Class cPlaylists
                         ''SEND PLAYLIST DATA
                         'aby vše fungovalo optimálně je další dotaz (pro každý sdílený pls)
 
-                        Dim rootSub As XElement
-                        rootSub = <root>
+                        Dim payload As XElement
+                        payload = <root>
                                           <playlistout>
                                               <id><%= eachResponse.<id>.Value %></id>
                                               <localid><%= eachResponse.@localid %></localid>
@@ -294,7 +294,7 @@ Friend Class cPlaylists
                                           </playlistout>
                                       </root>
 
-                        Dim xresponseData As XElement = User.ServerAction("playlist", rootSub, 3, 120)
+                        Dim xresponseData As XElement = User.ServerAction("playlist", payload, 3, 120)
 
                         If xresponseData.<responses>.<response>.<status>.<code>.Value = "0" Then
                             ''update SynchInStamp
@@ -315,24 +315,24 @@ Friend Class cPlaylists
         End Try
 
         Media.local.GUIprocessRemove("pls-synch-out")
-        SynchOutIamBussy = False
+        SynchOutIamBusy = False
         If SynchOutRepeatIt Then SynchOutRepeatIt = False : SynchOut()
     End Sub
 
     Public Sub SynchIn(Optional ByVal forced As Boolean = False, Optional ByVal SynchPlsID As Integer = 0)
-        Dim UserData As XElement, sqlData As XElement, evEl As XElement, Readed As XElement
-        Dim out_State As String, out_ID As String, sql As String, PlsSongs() As String, dTmp As String
-        Dim SQLplsData As String
+        Dim UserData As XElement, sqlData As XElement, response As XElement, answer As XElement
+        Dim statusCode As String, localID As String, sql As String, PlsSongs() As String, insertPrefix As String
+        Dim pendingSelects As String
         Dim SynchID As String
         Dim i, DataCounter As Integer
 
         ' Checked and set under one lock, so two calls at once cannot both run.
         SyncLock dataLock
-            If SynchInIamBussy Then
+            If SynchInIamBusy Then
                 SynchInRepeatIt = forced
                 Exit Sub
             End If
-            SynchInIamBussy = True
+            SynchInIamBusy = True
         End SyncLock
         SynchID = ""
 
@@ -349,48 +349,48 @@ Friend Class cPlaylists
             sql = "SELECT synch_in, id, datetime(synch_in_stamp) as stamp FROM playlist WHERE user_id='" & User.localUserID & "' AND " &
                 IIf(SynchPlsID = 0, "(synch_in>0)", "(id='" & SynchPlsID & "')")
             sqlData = SQLtoXML(NewSQLconnection(), sql, UserData.ToString())
-            Readed = User.ServerAction("playlist", sqlData)
+            answer = User.ServerAction("playlist", sqlData)
 
-            SQLplsData = ""
+            pendingSelects = ""
             i = 0
-            dTmp = "INSERT INTO playlist_data (playlist_id,song_id,rank)"
-            For Each evEl In Readed.<responses>.Elements
+            insertPrefix = "INSERT INTO playlist_data (playlist_id,song_id,rank)"
+            For Each response In answer.<responses>.Elements
                 Try
-                    out_ID = evEl.@localid
-                    out_State = evEl.<status>.<code>.Value
+                    localID = response.@localid
+                    statusCode = response.<status>.<code>.Value
 
-                    If out_State = "3" Then
+                    If statusCode = "3" Then
                         'nemam plst je vypnuty synch (je zakazne uzivatele)
-                        _remove(Convert.ToInt32(out_ID))
+                        _remove(Convert.ToInt32(localID))
                     Else
 
-                        If evEl.<changed>.Value = "1" Then
+                        If response.<changed>.Value = "1" Then
                             Dim conn As SQLite.SQLiteConnection
-                            SynchID = SynchID & IIf(SynchID = "", "", ",") & out_ID
+                            SynchID = SynchID & IIf(SynchID = "", "", ",") & localID
 
                             conn = NewSQLconnection()
-                            SQLexecute(conn, "UPDATE playlist SET name='" & SqlText(evEl.<name>.Value) &
-                                             "', count='" & SqlText(evEl.<count>.Value) &
-                                             "', duration='" & SqlText(evEl.<duration>.Value) &
-                                             "', synch_in_stamp=datetime('" & SqlText(evEl.<synched>.Value) &
-                                             "') WHERE id='" & SqlText(evEl.@localid) & "'", False)
+                            SQLexecute(conn, "UPDATE playlist SET name='" & SqlText(response.<name>.Value) &
+                                             "', count='" & SqlText(response.<count>.Value) &
+                                             "', duration='" & SqlText(response.<duration>.Value) &
+                                             "', synch_in_stamp=datetime('" & SqlText(response.<synched>.Value) &
+                                             "') WHERE id='" & SqlText(response.@localid) & "'", False)
 
                             conn = NewSQLconnection()
-                            SQLexecute(conn, "DELETE FROM playlist_data WHERE playlist_id='" & SqlText(out_ID) & "'")
+                            SQLexecute(conn, "DELETE FROM playlist_data WHERE playlist_id='" & SqlText(localID) & "'")
 
-                            If evEl.<playlist>.Value <> "" Then
-                                PlsSongs = Split(evEl.<playlist>.Value, "|")
+                            If response.<playlist>.Value <> "" Then
+                                PlsSongs = Split(response.<playlist>.Value, "|")
                                 For DataCounter = 1 To PlsSongs.Count
-                                    SQLplsData = SQLplsData &
-                                                 IIf(SQLplsData = "", "", " UNION ALL") & " SELECT '" & SqlText(out_ID) & "','" & SqlText(PlsSongs(DataCounter - 1)) & "','" & DataCounter & "'"
+                                    pendingSelects = pendingSelects &
+                                                 IIf(pendingSelects = "", "", " UNION ALL") & " SELECT '" & SqlText(localID) & "','" & SqlText(PlsSongs(DataCounter - 1)) & "','" & DataCounter & "'"
 
-                                    InsertDataToDB(dTmp, SQLplsData, i, 250)
+                                    InsertDataToDB(insertPrefix, pendingSelects, i, 250)
                                 Next
 
                                 'last time insert rest of events
-                                InsertDataToDB(dTmp, SQLplsData, i, 0)
+                                InsertDataToDB(insertPrefix, pendingSelects, i, 0)
 
-                                Media.local.CheckPlaylistAndDownloadSongs(out_ID)
+                                Media.local.CheckPlaylistAndDownloadSongs(localID)
                             End If
                         End If
                     End If
@@ -410,12 +410,12 @@ Friend Class cPlaylists
 
 
         Media.local.GUIprocessRemove("pls-synch-in")
-        SynchInIamBussy = False
+        SynchInIamBusy = False
         If SynchInRepeatIt Then SynchInRepeatIt = False : SynchIn()
     End Sub
 
     Public Sub SendPlaylistMirror(ByVal playlistID As Integer)
-        Dim UserData As XElement, sqlData As XElement, Readed As XElement
+        Dim UserData As XElement, sqlData As XElement, answer As XElement
         Dim sql As String
 
         UserData = <playlistmirror>
@@ -426,7 +426,7 @@ Friend Class cPlaylists
         Try
             sql = "SELECT ABS(synch_in) AS globalid, public, (synch_in>0) AS xsynched FROM playlist WHERE id=" & playlistID
             sqlData = SQLtoXML(NewSQLconnection(), sql, UserData.ToString())
-            Readed = User.ServerAction("playlist", sqlData)
+            answer = User.ServerAction("playlist", sqlData)
 
 
         Catch ex As Exception
@@ -438,15 +438,15 @@ Friend Class cPlaylists
 
     Private Function _getPlaylistData(ByVal playlistID As Integer) As String
         Dim sqlData As XElement
-        Dim SQLtempPLs() As String
+        Dim songIDs() As String
         Dim i As Integer
         Try
             sqlData = SQLtoXML(NewSQLconnection(), "SELECT song_id FROM playlist_data WHERE playlist_id='" & playlistID & "' ORDER BY rank", "<id>%song_id%</id>")
-            ReDim SQLtempPLs(sqlData.Elements.Count - 1)
+            ReDim songIDs(sqlData.Elements.Count - 1)
             For i = 0 To sqlData.Elements.Count - 1
-                SQLtempPLs(i) = sqlData.Elements.ElementAt(i).Value.Replace("-", ":")
+                songIDs(i) = sqlData.Elements.ElementAt(i).Value.Replace("-", ":")
             Next
-            Return Join(SQLtempPLs, "|")
+            Return Join(songIDs, "|")
         Catch ex As Exception
             Log.Add("cPlaylists._getPlaylistData", ex.Message, cLog.msgType.critical)
             Return ""
