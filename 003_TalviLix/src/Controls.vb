@@ -44,7 +44,7 @@ Friend NotInheritable Class Controls
             Case "logoutlicense" : Return AddressOf FceDefinitions.LogoutLicense
             Case "logoutuser" : Return AddressOf FceDefinitions.LogoutUser
 
-            Case "unsortedscan" : Return AddressOf FceDefinitions.ScanDirectorie
+            Case "unsortedscan" : Return AddressOf FceDefinitions.ScanDirectory
             Case "unsortedadd" : Return AddressOf FceDefinitions.UnsortedAdd
             Case "import" : Return AddressOf FceDefinitions.Import
             Case "albumcover" : Return AddressOf FceDefinitions.AlbumCover

@@ -19,10 +19,9 @@ Partial Module FceDefinitions
             ' Adding an empty string makes the element serialize with open and close tags even
             ' when nothing else is added.
             response.Add("")
-            Dim toSend As XElement = response
             ' pointer and count are passed on as the raw strings from the request.
-            toSend.Add(GlobalModule.Playlist.GetPlaylist(request.xml.Elements(xn_pointer).Value, request.xml.Elements(xn_count).Value))
-            request.Send(toSend, True)
+            response.Add(GlobalModule.Playlist.GetPlaylist(request.xml.Elements(xn_pointer).Value, request.xml.Elements(xn_count).Value))
+            request.Send(response, True)
         Catch ex As Exception
             Log.Add("FceDefinicions.PlaylistScroll", ex.Message, cLog.msgType.exception)
         End Try
@@ -84,16 +83,16 @@ Partial Module FceDefinitions
 
                 ' This element is passed so that SampleDataUrl can add song, interpreter and album
                 ' children. They are read back after the call.
-                Dim sondo As XElement = New XElement(xn_null, "")
-                Dim songdata As String = Media.db(Media.GetDBid(request.xml.Elements(xn_sampleid).Value, Nothing)).SampleDataUrl(request.xml.Elements(xn_sampleid).Value, request, sondo)
+                Dim sampleInfo As XElement = New XElement(xn_null, "")
+                Dim sampleUrl As String = Media.db(Media.GetDBid(request.xml.Elements(xn_sampleid).Value, Nothing)).SampleDataUrl(request.xml.Elements(xn_sampleid).Value, request, sampleInfo)
                 ' An empty URL means no sample is available. The failure event carries the
                 ' sampleid as its id.
-                If songdata = "" Then
+                If sampleUrl = "" Then
                     Clients.broadcast(New XElement(xn_event, New XAttribute(xn_name, "onPlayerFailed"), New XElement(xn_id, request.xml.Elements(xn_sampleid).Value)))
                     Exit Sub
                 End If
-                Player.setSong(sondo.Elements(xn_song).Elements(xn_id).Value, sondo.Elements(xn_song).Elements(xn_name).Value, "3", "", sondo.Elements(xn_interpreter).Elements(xn_id).Value, sondo.Elements(xn_interpreter).Elements(xn_name).Value, sondo.Elements(xn_album).Elements(xn_id).Value, sondo.Elements(xn_album).Elements(xn_name).Value, sondo.Elements(xn_album).Elements(xn_cover).Value, "0", -1, "")
-                Player.Play(songdata, False)
+                Player.setSong(sampleInfo.Elements(xn_song).Elements(xn_id).Value, sampleInfo.Elements(xn_song).Elements(xn_name).Value, "3", "", sampleInfo.Elements(xn_interpreter).Elements(xn_id).Value, sampleInfo.Elements(xn_interpreter).Elements(xn_name).Value, sampleInfo.Elements(xn_album).Elements(xn_id).Value, sampleInfo.Elements(xn_album).Elements(xn_name).Value, sampleInfo.Elements(xn_album).Elements(xn_cover).Value, "0", -1, "")
+                Player.Play(sampleUrl, False)
 
             ElseIf request.xml.Elements(xn_stationid).Value <> "" Then
 
@@ -101,13 +100,13 @@ Partial Module FceDefinitions
 
             ElseIf request.xml.Elements(xn_unsorted).Value <> "" Then
 
-                Dim interpreter As String = String.Empty
-                ' Called only to fill interpreter through the second argument. The returned value
+                Dim dataID As String = String.Empty
+                ' Called only to fill dataID through the second argument. The returned value
                 ' is not used here.
-                Media.GetDBid(request.xml.Elements(xn_unsorted).Value, interpreter)
-                Dim file As XElement = Media.db(4).DWLdataInfo(interpreter & "|%load", Nothing)
+                Media.GetDBid(request.xml.Elements(xn_unsorted).Value, dataID)
+                Dim file As XElement = Media.db(4).DWLdataInfo(dataID & "|%load", Nothing)
                 ' The storage path and the song path are joined with no separator, so the storage
-                ' path has to end in a backslash. The folder dialog in _ScanDirectorie stores it
+                ' path has to end in a backslash. The folder dialog in _ScanDirectory stores it
                 ' that way.
                 Player.PlayFile(file.Elements(xn_song).Elements(xn_storage).Elements(xn_path).Value & file.Elements(xn_song).Elements(xn_path).Value, request.xml.Elements(xn_unsorted).Value)
 
@@ -197,32 +196,32 @@ Partial Module FceDefinitions
                         request.xml.Elements(xn_after).Value = "0"
                     End If
 
-                    Dim posPlus As Integer = Convert.ToInt32(request.xml.Elements(xn_after).Value)
+                    Dim insertAt As Integer = Convert.ToInt32(request.xml.Elements(xn_after).Value)
 
-                    Dim ksStitoveInfo As XElement = Nothing
+                    Dim albumTracks As XElement = Nothing
                     ' The remote track list is fetched only for a licensed user or for an id
                     ' starting with "5-". An id shorter than two characters throws here, the error
                     ' is logged and no onAlbumEnd is sent.
                     If User.licenseID <> 0 Or request.xml.Elements(xn_id).Value.Substring(0, 2) = "5-" Then
-                        ksStitoveInfo = Media.db(Media.GetDBid(request.xml.Elements(xn_id).Value, Nothing)).TracksByAlbum(request.xml.Elements(xn_id).Value, request)
+                        albumTracks = Media.db(Media.GetDBid(request.xml.Elements(xn_id).Value, Nothing)).TracksByAlbum(request.xml.Elements(xn_id).Value, request)
                     End If
-                    If ksStitoveInfo Is Nothing Then
+                    If albumTracks Is Nothing Then
                         If Media.local.Exist(request.xml.Elements(xn_id).Value, cLocal.what.album, cLocal.column.id, Nothing, True) = False Then
                             ' The album exists neither remotely nor locally. The jump skips
                             ' straight to onAlbumEnd, so clients still get the end event.
-                            GoTo abc
+                            GoTo AlbumEnd
                         End If
-                        ksStitoveInfo = Media.local.TracksByAlbum(request.xml.Elements(xn_id).Value, request)
+                        albumTracks = Media.local.TracksByAlbum(request.xml.Elements(xn_id).Value, request)
                     End If
 
-                    If ksStitoveInfo Is Nothing = False Then
+                    If albumTracks Is Nothing = False Then
 
                         Dim add As Integer = 0
-                        For Each track As XElement In ksStitoveInfo.Elements
+                        For Each track As XElement In albumTracks.Elements
                             ' PlaylistSwitch sets this flag to stop an album add that is still
                             ' running. The jump still broadcasts onAlbumEnd with the position
                             ' reached so far.
-                            If Playlist.abortAlbumAdd Then GoTo abc
+                            If Playlist.abortAlbumAdd Then GoTo AlbumEnd
 
                             ' Tracks with status 200, 201 or 403 are skipped and do not count
                             ' towards add.
@@ -232,19 +231,19 @@ Partial Module FceDefinitions
                                 ' Only the first track tried gets playSongInPlaylist, and only
                                 ' when play is 1.
                                 Dim afterPlay As cDownloader.afterDwlType = IIf(add = 1 AndAlso request.xml.Elements(xn_play).Value = "1", cDownloader.afterDwlType.playSongInPlaylist, cDownloader.afterDwlType.none)
-                                If Playlist.AddSong(track.Elements(xn_id).Value, posPlus, , True, afterPlay) Then
-                                    ' posPlus moves on only after a successful add, so the next
+                                If Playlist.AddSong(track.Elements(xn_id).Value, insertAt, , True, afterPlay) Then
+                                    ' insertAt moves on only after a successful add, so the next
                                     ' track lands right after the last one added. With after = 5
                                     ' and three tracks added, they go to 5, 6 and 7, and
                                     ' onAlbumEnd reports rank 8.
-                                    posPlus += 1
+                                    insertAt += 1
                                 End If
                             End If
                         Next
                     End If
 
-abc:
-                    Clients.broadcast(New XElement(xn_event, New XAttribute(xn_name, "onAlbumEnd"), New XElement(xn_id, request.xml.Elements(xn_id).Value), New XElement(xn_rank, posPlus)))
+AlbumEnd:
+                    Clients.broadcast(New XElement(xn_event, New XAttribute(xn_name, "onAlbumEnd"), New XElement(xn_id, request.xml.Elements(xn_id).Value), New XElement(xn_rank, insertAt)))
                     Exit Sub
                 End If
 
@@ -284,9 +283,9 @@ abc:
         Dim xn_id As XName = xnm.GetName("id")
 
         Try
-            Dim sendRespone As XElement = New XElement(xn_track)
-            sendRespone.Add(Media.local.GetSongInfo(request.xml.Elements(xn_id).Value).Elements)
-            request.Send(sendRespone, True)
+            Dim response As XElement = New XElement(xn_track)
+            response.Add(Media.local.GetSongInfo(request.xml.Elements(xn_id).Value).Elements)
+            request.Send(response, True)
         Catch ex As Exception
             Log.Add("FceDefinitions.Track", ex.Message, cLog.msgType.critical)
         End Try
@@ -630,13 +629,13 @@ abc:
         Dim xn_unsortedadd As XName = xnm.GetName("unsortedadd")
 
         Try
-            Dim interpret As String = String.Empty
-            ' GetDBid returns the media index used below and fills interpret through its second
+            Dim dataID As String = String.Empty
+            ' GetDBid returns the media index used below and fills dataID through its second
             ' argument.
-            Dim mode As Integer = Media.GetDBid(request.xml.Elements(xn_id).Value, interpret)
+            Dim dbID As Integer = Media.GetDBid(request.xml.Elements(xn_id).Value, dataID)
             Dim response As XElement = New XElement(xn_unsortedadd)
             response.Add(New XElement(xn_id, request.xml.Elements(xn_id).Value))
-            response.Add(Media.db(mode).DWLdataInfo(interpret & "|%load", Nothing))
+            response.Add(Media.db(dbID).DWLdataInfo(dataID & "|%load", Nothing))
 
             request.Send(response, True)
         Catch ex As Exception
@@ -723,17 +722,17 @@ abc:
         Playlist.Shuffle()
     End Sub
 
-    Sub ScanDirectorie(ByVal request As cRequest)
+    Sub ScanDirectory(ByVal request As cRequest)
         ' Common dialogs need an STA thread, so the work runs on a dedicated STA thread. Join
         ' blocks the caller until the dialog and the import have finished, so the request stays
         ' synchronous.
-        Dim ThreadForImport As New System.Threading.Thread(AddressOf _ScanDirectorie)
+        Dim ThreadForImport As New System.Threading.Thread(AddressOf _ScanDirectory)
         ThreadForImport.SetApartmentState(Threading.ApartmentState.STA)
         ThreadForImport.Start(request)
         ThreadForImport.Join()
     End Sub
 
-    Private Sub _ScanDirectorie(ByVal request As cRequest)
+    Private Sub _ScanDirectory(ByVal request As cRequest)
 
         Dim xnm As XNamespace = XNamespace.Get("")
         Dim xn_kamikadze As XName = xnm.GetName("kamikadze")
@@ -767,12 +766,12 @@ abc:
 
         Else
 
-            Dim ksDialog As New FolderBrowserDialog
-            ksDialog.SelectedPath = IIf(System.IO.Directory.Exists(cesta), cesta, System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyMusic))
-            ksDialog.Description = "Vyberte adresář, který chcete načíst. Budou načteny pouze nesetříděné skladby, které zatím nejsou v katalogu."
-            ksDialog.ShowNewFolderButton = False
-            If ksDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                cesta = ksDialog.SelectedPath
+            Dim folderDialog As New FolderBrowserDialog
+            folderDialog.SelectedPath = IIf(System.IO.Directory.Exists(cesta), cesta, System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyMusic))
+            folderDialog.Description = "Vyberte adresář, který chcete načíst. Budou načteny pouze nesetříděné skladby, které zatím nejsou v katalogu."
+            folderDialog.ShowNewFolderButton = False
+            If folderDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                cesta = folderDialog.SelectedPath
                 ' Ensures a trailing backslash, because stored paths are joined to file paths by
                 ' plain concatenation. For example, "D:\Music" becomes "D:\Music\" and an existing
                 ' "D:\Music\" is left alone.
@@ -852,7 +851,7 @@ abc:
 
     Sub Import(ByVal request As cRequest)
         ' Runs _Import on its own STA thread and waits for it with Join, the same way
-        ' ScanDirectorie does.
+        ' ScanDirectory does.
         Dim ThreadForImport As New System.Threading.Thread(AddressOf _Import)
         ThreadForImport.SetApartmentState(Threading.ApartmentState.STA)
         ThreadForImport.Start(request)
@@ -902,10 +901,10 @@ abc:
     Sub AlbumCover(ByVal request As cRequest)
         ' OpenFileDialog needs an STA thread. Join keeps the handler from returning before the
         ' cover is copied.
-        Dim ThreadForKS As New System.Threading.Thread(AddressOf _AlbumCover)
-        ThreadForKS.SetApartmentState(Threading.ApartmentState.STA)
-        ThreadForKS.Start(request)
-        ThreadForKS.Join()
+        Dim coverThread As New System.Threading.Thread(AddressOf _AlbumCover)
+        coverThread.SetApartmentState(Threading.ApartmentState.STA)
+        coverThread.Start(request)
+        coverThread.Join()
     End Sub
 
     Sub _AlbumCover(ByVal request As cRequest)
@@ -1056,20 +1055,20 @@ abc:
 
                 Case "playlists"
 
-                    Dim tSearchType As cPlaylists.tSearchType
+                    Dim searchType As cPlaylists.tSearchType
                     ' Flag precedence is user, then shared, then popular. With none set, all items
                     ' are searched.
                     If request.xml.Elements(xn_user).Value = "1" Then
-                        tSearchType = tSearchType.userOnly
+                        searchType = cPlaylists.tSearchType.userOnly
                     ElseIf request.xml.Elements(xn_shared).Value = "1" Then
-                        tSearchType = tSearchType.sharedOnly
+                        searchType = cPlaylists.tSearchType.sharedOnly
                     ElseIf request.xml.Elements(xn_popular).Value = "1" Then
-                        tSearchType = tSearchType.popularOnly
+                        searchType = cPlaylists.tSearchType.popularOnly
                     Else
-                        tSearchType = tSearchType.allItems
+                        searchType = cPlaylists.tSearchType.allItems
                     End If
 
-                    findItems = Playlists.Search(request.xml.Elements(xn_query).Value, request.xml.Elements(xn_offset).Value, request.xml.Elements(xn_limit).Value, request, totalCountOfOneItem, tSearchType)
+                    findItems = Playlists.Search(request.xml.Elements(xn_query).Value, request.xml.Elements(xn_offset).Value, request.xml.Elements(xn_limit).Value, request, totalCountOfOneItem, searchType)
 
                     findItemsAll = New XElement(xn_playlists)
                     findItemsAll.Add(New XElement(xn_total, totalCountOfOneItem))
@@ -1115,23 +1114,23 @@ abc:
 
         Try
             ' An empty ids value splits into one empty entry, which matches no song.
-            Dim arr As String() = request.xml.Elements(xn_ids).Value.Split(","c)
+            Dim ids As String() = request.xml.Elements(xn_ids).Value.Split(","c)
             Dim idList As String = ""
-            Dim xml As XElement
+            Dim rowTemplate As XElement
 
-            xml = New XElement(xn_track)
+            rowTemplate = New XElement(xn_track)
             ' Row template for SQLtoXML, with %id% and %status% as the column placeholders.
-            xml.Add(New XElement(xn_id, "%id%"))
-            xml.Add(New XElement(xn_status, "%status%"))
+            rowTemplate.Add(New XElement(xn_id, "%id%"))
+            rowTemplate.Add(New XElement(xn_status, "%status%"))
 
-            For Each items As String In arr
+            For Each id As String In ids
                 ' Each id is quoted with single quotes doubled, so "a,b" becomes 'a','b'.
-                idList &= IIf(idList = "", "", ",") & "'" & Replace(items, "'", "''") & "'"
+                idList &= IIf(idList = "", "", ",") & "'" & Replace(id, "'", "''") & "'"
             Next
 
             ' Only songs with status 1, 100 or 101 are returned. Other ids simply do not appear in
             ' the reply.
-            Dim vystupJinyXML As XElement = SQL.SQLtoXML(Nothing, "SELECT id, status FROM song WHERE (status=1 OR status=100 OR status=101) AND id IN(" & idList & ")", xml.ToString, True, "tracks", Nothing)
+            Dim vystupJinyXML As XElement = SQL.SQLtoXML(Nothing, "SELECT id, status FROM song WHERE (status=1 OR status=100 OR status=101) AND id IN(" & idList & ")", rowTemplate.ToString, True, "tracks", Nothing)
 
             request.Send(New XElement(xn_trackstatus, vystupJinyXML), True)
         Catch ex As Exception

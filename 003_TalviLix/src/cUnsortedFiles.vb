@@ -13,7 +13,7 @@ Friend Class cUnsortedFiles
 
     ''' <summary>
     ''' Like cBandZone: a stored id of "0" means no storage is assigned yet, so this source takes id 2
-    ''' with an empty path, which the folder dialog of ScanDirectorie fills in.
+    ''' with an empty path, which the folder dialog of ScanDirectory fills in.
     ''' </summary>
     Sub New(ByVal parent As cMedia)
         _parent = parent
