@@ -5,7 +5,7 @@
 ''' </summary>
 <System.Runtime.InteropServices.ComVisible(False)> _
 Friend Class AppMessages
-    Private Const WM_USER As Integer = &H400
+    Friend Const WM_USER As Integer = &H400
 
     Public Event IncomingMessage(ByVal Message As String)
 

@@ -152,7 +152,7 @@ Module GlobalModule
                                       <responses>
                                           <clientinit>
                                               <mode><%= IIf(User.OnlineMode, "online", "offline") %></mode>
-                                              <server><%= IIf(User.appServerInicialized, "1", "0") %></server>
+                                              <server><%= IIf(User.appServerInitialized, "1", "0") %></server>
                                               <player>
                                                   <volume><%= Player.volume %></volume>
                                                   <queueid><%= Player.WaitForDWLsongID(0) %></queueid>
@@ -424,7 +424,7 @@ Module GlobalModule
         ElseIf (Date.Now - MinuteLastTime).TotalSeconds > 60 Then
             MinuteLastTime = Date.Now
             watchDogEvent = "minute"
-            If User.appServerInicialized = False Then User.ServerInit(True)
+            If User.appServerInitialized = False Then User.ServerInit(True)
             Media.local.optionsSave()
         ElseIf (Date.Now - HalfHourLastTime).TotalMinutes > 30 Then
             HalfHourLastTime = Date.Now
@@ -514,7 +514,7 @@ Module GlobalModule
         End Try
     End Sub
 
-    Private Sub Clients_ClientDisconect(clientID As Integer, userID As Integer) Handles Clients.ClientDisconect
+    Private Sub Clients_ClientDisconnect(clientID As Integer, userID As Integer) Handles Clients.ClientDisconnect
     End Sub
 
     ''' <summary>

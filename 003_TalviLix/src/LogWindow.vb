@@ -11,7 +11,7 @@ Class LogWindow
         Select Case m.Msg
             ' Messages at WM_USER (&H400) go to AppMsg.ProcessString with their LParam and are not
             ' passed on to the base window procedure.
-            Case &H400
+            Case AppMessages.WM_USER
                 AppMsg.ProcessString(m.LParam)
             Case Else
                 MyBase.WndProc(m)

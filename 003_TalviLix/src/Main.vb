@@ -12,18 +12,18 @@ Friend Class Main
     <STAThread()> _
     Public Shared Sub Main()
         Dim startDestination As String = ""
-        Dim winupdate As Boolean
-        Dim updateMutex As System.Threading.Mutex = New System.Threading.Mutex(False, "izyPlayer-update", winupdate)
+        Dim updateMutexCreated As Boolean
+        Dim updateMutex As System.Threading.Mutex = New System.Threading.Mutex(False, "izyPlayer-update", updateMutexCreated)
         updateMutex.WaitOne()
         updateMutex.ReleaseMutex()
-        If Not winupdate Then MsgBox("Vyčkejte prosím na dokončení aktualizačního procesu!", MsgBoxStyle.Exclamation, "Nahrávání aktualizace")
-        If Not winupdate Then Exit Sub
+        If Not updateMutexCreated Then MsgBox("Vyčkejte prosím na dokončení aktualizačního procesu!", MsgBoxStyle.Exclamation, "Nahrávání aktualizace")
+        If Not updateMutexCreated Then Exit Sub
 
-        Dim lhMutex As Boolean
+        Dim isFirstInstance As Boolean
 
-        AppMutex = New Mutex(False, "izyPlayer-core", lhMutex)
+        AppMutex = New Mutex(False, "izyPlayer-core", isFirstInstance)
 
-        If Not lhMutex Then
+        If Not isFirstInstance Then
             If Command() <> "" Then AppMsg.SendMessage("TalviLix-player", "URL=" & Command().Replace("""", ""))
             Exit Sub
         End If

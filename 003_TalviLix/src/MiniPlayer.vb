@@ -208,16 +208,16 @@ Partial Class MiniPlayer
 
 #Region "buttons"
 
-    Dim z As DateTime
+    Dim lastNextClick As DateTime
     Private Sub b_next_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_next.Click
 
         ' avoid double calls
         Dim sp As TimeSpan
-        ' Ignore clicks within 200 ms of the last accepted one. z starts at DateTime.MinValue, so
-        ' the first click always passes.
-        sp = (DateTime.Now - z)
+        ' Ignore clicks within 200 ms of the last accepted one. lastNextClick starts at
+        ' DateTime.MinValue, so the first click always passes.
+        sp = (DateTime.Now - lastNextClick)
         If sp.TotalMilliseconds <= 200 Then Exit Sub
-        z = DateTime.Now
+        lastNextClick = DateTime.Now
 
         ' go forward
         _parent.Send(<request action="playerforward" tag="auto"></request>)
@@ -292,7 +292,7 @@ Partial Class MiniPlayer
         b_exit.Image = img_exit
     End Sub
 
-    Private Sub b_play_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_play.MouseMove
+    Private Sub b_play_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_play.MouseMove
         If b_play.Image IsNot img_hover_play Then b_play.Image = img_hover_play
     End Sub
 
@@ -308,7 +308,7 @@ Partial Class MiniPlayer
         b_next.Image = img_next
     End Sub
 
-    Private Sub b_volume_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_volume.MouseMove
+    Private Sub b_volume_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_volume.MouseMove
         If b_volume.Image IsNot img_hover_volume Then b_volume.Image = img_hover_volume
     End Sub
 
@@ -316,7 +316,7 @@ Partial Class MiniPlayer
         b_volume.Image = img_volume
     End Sub
 
-    Private Sub b_app_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_app.MouseMove
+    Private Sub b_app_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_app.MouseMove
         If b_app.Image IsNot img_hover_app Then b_app.Image = img_hover_app
     End Sub
 
@@ -324,7 +324,7 @@ Partial Class MiniPlayer
         b_app.Image = img_app
     End Sub
 
-    Private Sub b_pause_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_pause.MouseMove
+    Private Sub b_pause_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_pause.MouseMove
         If b_pause.Image IsNot img_hover_pause Then b_pause.Image = img_hover_pause
     End Sub
 

@@ -4,7 +4,7 @@ Friend Class cClientManager
 
     Dim _clientsList As New Dictionary(Of Integer, cClientVirtual)
 
-    Public Event ClientDisconect(ByVal clientID As Integer, ByVal userID As Integer)
+    Public Event ClientDisconnect(ByVal clientID As Integer, ByVal userID As Integer)
 
     Public Function connect(ByVal client As cClientVirtual, Optional ByVal title As String = "") As cClientVirtual
 
@@ -40,7 +40,7 @@ Friend Class cClientManager
             ' The event is raised before removal so handlers can still read this client's userID.
             ' An unknown ID throws here and is only logged.
             SyncLock _clientsList
-                RaiseEvent ClientDisconect(clientID, _clientsList(clientID).userID)
+                RaiseEvent ClientDisconnect(clientID, _clientsList(clientID).userID)
 
                 ' vymazanie z jednotlivych zoznamov
 
@@ -99,20 +99,20 @@ Friend Class cClientManager
 
         Try
 
-            Dim clientsID() As Integer
+            Dim userIDs() As Integer
 
             SyncLock _clientsList
 
                 ' An empty list gives Count - 1 = -1, which makes a zero-length array.
-                ReDim clientsID(_clientsList.Count - 1)
+                ReDim userIDs(_clientsList.Count - 1)
 
                 Dim clientIndex As Integer = 0
                 For Each client In _clientsList.Values
-                    clientsID(clientIndex) = client.userID
+                    userIDs(clientIndex) = client.userID
                     clientIndex += 1
                 Next
 
-                Return clientsID
+                Return userIDs
 
             End SyncLock
 

@@ -54,5 +54,5 @@ Friend MustInherit Class cClientVirtual
 
        Public MustOverride Sub Unload()
        Public Requests As cRequests
-       Public MustOverride Function Activate(Optional ByVal ifClietHasGUIopenIt As Boolean = True)
+       Public MustOverride Function Activate(Optional ByVal ifClientHasGUIopenIt As Boolean = True)
    End Class

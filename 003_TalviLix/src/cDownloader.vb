@@ -349,7 +349,7 @@ Friend Class cDownloader
         _sendDownloadStatus("failed")
     End Sub
 
-    Private Sub Dwl_DownloadProgresChanged(ByVal percent As Integer) Handles Dwl.DownloadProgresChanged
+    Private Sub Dwl_DownloadProgressChanged(ByVal percent As Integer) Handles Dwl.DownloadProgressChanged
         ' Static keeps the time of the last report between calls, so progress goes out at most
         ' every 500 ms. The first event never sends, because the time has just been set.
         Static lastProgressSent As Date = Date.Now

@@ -2,7 +2,7 @@ Public Class cDwl
 
     Public Event DownloadStart()
     Public Event DownloadFailed()
-    Public Event DownloadProgresChanged(ByVal percent As Integer)
+    Public Event DownloadProgressChanged(ByVal percent As Integer)
     Public Event DownloadStartGetFileSize(ByVal filesize As Long)
     Public Event DownloadComplete()
     Public Event DownloadAbort()
@@ -81,7 +81,7 @@ Public Class cDwl
                 ' Example: ContentLength 2000 with 1000 bytes read gives 100/2000*1000 = 50. The
                 ' event fires only when the rounded value changes.
                 If iOldProgressValue <> iNewProgressValue Then
-                    RaiseEvent DownloadProgresChanged(iNewProgressValue)
+                    RaiseEvent DownloadProgressChanged(iNewProgressValue)
                     iOldProgressValue = iNewProgressValue
                 End If
 

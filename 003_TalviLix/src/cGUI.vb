@@ -135,8 +135,8 @@ Class cGUI
     End Sub
 
 
-    Public Overrides Function Activate(Optional ByVal ifClietHasGUIopenIt As Boolean = True) As Object
-        If ifClietHasGUIopenIt Then window.Show()
+    Public Overrides Function Activate(Optional ByVal ifClientHasGUIopenIt As Boolean = True) As Object
+        If ifClientHasGUIopenIt Then window.Show()
         Return window
     End Function
 

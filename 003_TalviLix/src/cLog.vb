@@ -199,9 +199,9 @@ Friend Class cLog
 
         ' Ku kazdemu msgType pridame usporiadane zodpovedajuci listbox, cize zodpovedajuci id
         ' Bude to direct mapping
-        ListBoxes(0) = _logWindow.ListExceptions
-        ListBoxes(2) = _logWindow.ListCriticals
-        ListBoxes(1) = _logWindow.ListInformations
+        ListBoxes(msgType.exception) = _logWindow.ListExceptions
+        ListBoxes(msgType.critical) = _logWindow.ListCriticals
+        ListBoxes(msgType.information) = _logWindow.ListInformations
 
         _logWindow.Tabs.SelectedTab = _logWindow.TabInformations
 

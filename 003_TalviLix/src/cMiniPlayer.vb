@@ -10,8 +10,8 @@ Class cMiniPlayer
     ''' The window is returned whether or not it is shown, so callers get it even when the flag is
     ''' False.
     ''' </summary>
-    Public Overrides Function Activate(Optional ifClietHasGUIopenIt As Boolean = True) As Object
-        If ifClietHasGUIopenIt Then
+    Public Overrides Function Activate(Optional ifClientHasGUIopenIt As Boolean = True) As Object
+        If ifClientHasGUIopenIt Then
             window.Show()
         End If
 

@@ -29,7 +29,7 @@
             SyncLock _threads
                 _threads.Add(req)
             End SyncLock
-            ' The thread is listed before it starts, so Disapose can find it even if it ends at
+            ' The thread is listed before it starts, so Dispose can find it even if it ends at
             ' once.
             req.Start(arg)
             Return req
@@ -49,7 +49,7 @@
         End Try
     End Sub
 
-    Public Sub Disapose()
+    Public Sub Dispose()
         Try
             SyncLock _callsBeforeAbort
                 ' Registered cleanup actions all run before any thread of the request is aborted.
@@ -60,7 +60,7 @@
 
             SyncLock _threads
                 For Each thr As Threading.Thread In _threads
-                    ' Disapose can run on one of this request's own threads, so that thread is
+                    ' Dispose can run on one of this request's own threads, so that thread is
                     ' skipped rather than aborted and finishes on its own.
                     If thr IsNot System.Threading.Thread.CurrentThread AndAlso thr.IsAlive Then thr.Abort()
                 Next
@@ -69,7 +69,7 @@
             Log.Add("oRequest.Disapose", ex.Message, cLog.msgType.exception)
         End Try
     End Sub
-    Public Sub WillBeDisapose()
+    Public Sub WillBeDisposed()
         ' A replaced request keeps running until aborted; clearing this flag makes Send drop
         ' anything it still produces.
         _isActive = False

@@ -22,7 +22,7 @@
                 If RequestList.ContainsKey(xml.@tag) Then
                     oldREQUEST = RequestList(xml.@tag)
                     RequestList.Remove(xml.@tag)
-                    oldREQUEST.WillBeDisapose()
+                    oldREQUEST.WillBeDisposed()
                 End If
             End SyncLock
 
@@ -34,7 +34,7 @@
             newREQUEST.ThreadAdd(AddressOf ExecuteFce, New With {.fce = Execute, .request = newREQUEST})
 
             ' The old request is torn down on its own thread, so this call does not wait for it.
-            If oldREQUEST IsNot Nothing Then oldREQUEST.ThreadAdd(Sub() oldREQUEST.Disapose())
+            If oldREQUEST IsNot Nothing Then oldREQUEST.ThreadAdd(Sub() oldREQUEST.Dispose())
         End If
     End Sub
     Private Sub ExecuteFce(ByVal data As Object)
@@ -59,7 +59,7 @@
         Log.Add("cRequests.ExecuteFce", "THREAD TIME: " & request.xml.@action & " = " & request.stopwatchTime & " s", cLog.msgType.information)
 
         ' This aborts any other threads the action started that are still running.
-        request.Disapose()
+        request.Dispose()
         request = Nothing
     End Sub
 

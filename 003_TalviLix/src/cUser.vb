@@ -19,7 +19,7 @@ Friend Class cUser
     End Enum
 
     Private _onlineMode As Boolean = False
-    Private _appServerInicialized As Boolean = False
+    Private _appServerInitialized As Boolean = False
     ''' <summary>
     ''' Set only on the thread of ServerInit, so its own request can reach the server while the
     ''' rest of the program still sees the offline state.
@@ -38,9 +38,9 @@ Friend Class cUser
             Return _onlineMode OrElse _serverTest
         End Get
     End Property
-    Public ReadOnly Property appServerInicialized() As Boolean
+    Public ReadOnly Property appServerInitialized() As Boolean
         Get
-            Return _appServerInicialized
+            Return _appServerInitialized
         End Get
     End Property
     Public ReadOnly Property sessionHash() As String
@@ -109,7 +109,7 @@ Friend Class cUser
         Try
             If answer Is Nothing OrElse answer.<status>.<code>.Value <> "0" Then Exit Sub
             _sessionHash = answer.<hash>.Value
-            _appServerInicialized = True
+            _appServerInitialized = True
             _onlineMode = True
             Log.Add("cUser.ServerInit", "Aplikační server inicializován", cLog.msgType.information)
 
@@ -152,7 +152,7 @@ Friend Class cUser
                 'server neodpovida - offline, watchdog zkusi ServerInit
                 If _onlineMode Then Log.Add("cUser.ServerAction", "Přechod do Offline stavu (" & action & ")", cLog.msgType.information)
                 _onlineMode = False
-                _appServerInicialized = False
+                _appServerInitialized = False
                 Return Nothing
             End If
 

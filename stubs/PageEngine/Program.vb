@@ -106,7 +106,7 @@ Friend Class PageClient
     Public Overrides Sub Unload()
     End Sub
 
-    Public Overrides Function Activate(Optional ByVal ifClietHasGUIopenIt As Boolean = True) As Object
+    Public Overrides Function Activate(Optional ByVal ifClientHasGUIopenIt As Boolean = True) As Object
         Return Nothing
     End Function
 End Class

@@ -119,7 +119,7 @@ Friend Class TestClient
     Public Overrides Sub Unload()
     End Sub
 
-    Public Overrides Function Activate(Optional ByVal ifClietHasGUIopenIt As Boolean = True) As Object
+    Public Overrides Function Activate(Optional ByVal ifClientHasGUIopenIt As Boolean = True) As Object
         Return Nothing
     End Function
 

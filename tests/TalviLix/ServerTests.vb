@@ -77,7 +77,7 @@ Public Class ServerTests
             WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:9")
             Assert.Null(User.ServerAction("ping", <data></data>))
             Assert.False(User.OnlineMode)
-            Assert.False(User.appServerInicialized)
+            Assert.False(User.appServerInitialized)
             WebRequest.DefaultWebProxy = proxy
             Assert.Null(User.ServerAction("ping", <data></data>))
 
