@@ -834,7 +834,7 @@ AlbumEnd:
             Playlist.abortAlbumAdd = True
             ' Read before the switch, so it reflects the song that was playing when the request
             ' arrived.
-            Dim play As Boolean = IIf(Player.playing AndAlso Player.song.Elements(xn_destination).Value = "1", True, False)
+            Dim play As Boolean = Player.playing AndAlso Player.song.Elements(xn_destination).Value = "1"
             Playlist.Switch_Playlist(request.xml.Elements(xn_id).Value, False, False)
             If request.xml.Elements(xn_play).Value = "1" Then
                 ' Playback resumes only if a track with destination 1 was playing and the new
@@ -1084,7 +1084,7 @@ AlbumEnd:
 
                 Case "tracks"
 
-                    findItems = Media.local.AutoCompleteTracks(request.xml.Elements(xn_query).Value, request.xml.Elements(xn_offset).Value, request.xml.Elements(xn_limit).Value, totalCountOfOneItem, IIf(request.xml.Elements(xn_rated).Value = "1", True, False))
+                    findItems = Media.local.AutoCompleteTracks(request.xml.Elements(xn_query).Value, request.xml.Elements(xn_offset).Value, request.xml.Elements(xn_limit).Value, totalCountOfOneItem, request.xml.Elements(xn_rated).Value = "1")
 
                     findItemsAll = New XElement(xn_tracks)
                     findItemsAll.Add(New XElement(xn_total, totalCountOfOneItem))

@@ -22,7 +22,7 @@ Module FileAssociation
         End If
 
         Dim pKeyCurrentUser As RegistryKey = Nothing
-        Dim pKeyBaseSoftware As RegistryKey = Nothing
+        Dim pKeyExtension As RegistryKey = Nothing
         Dim pKeyBaseBelongToApp As RegistryKey = Nothing
         Dim pKeyShell As RegistryKey = Nothing
 
@@ -36,8 +36,8 @@ Module FileAssociation
         End Try
 
         Try
-            pKeyBaseSoftware = Registry.ClassesRoot.CreateSubKey(extension)
-            pKeyBaseSoftware.SetValue("", className)
+            pKeyExtension = Registry.ClassesRoot.CreateSubKey(extension)
+            pKeyExtension.SetValue("", className)
 
             pKeyBaseBelongToApp = Registry.ClassesRoot.CreateSubKey(className)
             pKeyBaseBelongToApp.SetValue("", description)
@@ -51,19 +51,19 @@ Module FileAssociation
             ' key opened.
             Return False
         Finally
-            If (Not (pKeyCurrentUser) Is Nothing) Then
+            If pKeyCurrentUser IsNot Nothing Then
                 pKeyCurrentUser.Close()
             End If
 
-            If (Not (pKeyBaseSoftware) Is Nothing) Then
-                pKeyBaseSoftware.Close()
+            If pKeyExtension IsNot Nothing Then
+                pKeyExtension.Close()
             End If
 
-            If (Not (pKeyBaseBelongToApp) Is Nothing) Then
+            If pKeyBaseBelongToApp IsNot Nothing Then
                 pKeyBaseBelongToApp.Close()
             End If
 
-            If (Not (pKeyShell) Is Nothing) Then
+            If pKeyShell IsNot Nothing Then
                 pKeyShell.Close()
             End If
         End Try

@@ -34,7 +34,7 @@ Friend Class Main
                     Dim prmParts() As String = prm.Split(":")
                     Select Case prmParts(0)
                         Case "arm"
-                            AutoReleaseMemory = IIf(prmParts(1) = "1", True, False)
+                            AutoReleaseMemory = prmParts(1) = "1"
                         Case "about"
                             MsgBox("SolsaTix.cz")
                         Case "dev-mode-disable"
@@ -79,7 +79,7 @@ Friend Class Main
         Try
             Dim regKey As Microsoft.Win32.RegistryKey
             regKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\izyPlayer")
-            firstStart = IIf(regKey.GetValue("flag") = "", True, False)
+            firstStart = regKey.GetValue("flag") = ""
             regKey.SetValue("flag", Date.Now.ToString)
             regKey.Close()
         Catch ex As Exception

@@ -20,7 +20,7 @@ Public Class OptionsWindow
         ComboBox1.SelectedIndex = MinimizationMode
 
         ' Autoplay is stored as the strings "1" and "0", as written in CheckBox2_CheckedChanged.
-        CheckBox2.Checked = IIf(Media.local("player-autoplay") = "1", True, False)
+        CheckBox2.Checked = Media.local("player-autoplay") = "1"
 
         LabelVersion.Text = "v" & AppVersion
         initiated = True

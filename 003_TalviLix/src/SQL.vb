@@ -91,8 +91,8 @@ Module SQL
 
                 ' Each placeholder must sit directly between ">" and "<", as in "<id>%id%</id>".
                 ' Only the last one on each template line is found.
-                Dim myRegex1 As New Regex(".*\>\%(?<sqlitemname>.+)\%\<.*")
-                Dim XMLmatches As MatchCollection = myRegex1.Matches(XMLtemplate)
+                Dim placeholderRegex As New Regex(".*\>\%(?<sqlitemname>.+)\%\<.*")
+                Dim XMLmatches As MatchCollection = placeholderRegex.Matches(XMLtemplate)
                 Dim XMLrow As String
                 Dim XMLitemName As String
                 Dim XMLmatch As Match

@@ -96,7 +96,6 @@ Friend Class cDownloader
     Public Function GetList() As XElement
         Dim nm As XNamespace = ""
         Dim rowTemplate As XElement
-        Dim XresponseDataLOCAL As XElement
         Dim SQLconnect As SQLite.SQLiteConnection
 
         Dim XNameSong As XName = nm.GetName("song")
@@ -110,9 +109,7 @@ Friend Class cDownloader
         rowTemplate.Add(New XElement(XNameId, "%song_id%"))
 
         SQLconnect = SQL.NewSQLconnection(Nothing)
-        XresponseDataLOCAL = SQL.SQLtoXML(SQLconnect, "SELECT song_id, tag, grp FROM downloader", rowTemplate.ToString, True, "list", Nothing)
-
-        Return XresponseDataLOCAL
+        Return SQL.SQLtoXML(SQLconnect, "SELECT song_id, tag, grp FROM downloader", rowTemplate.ToString, True, "list", Nothing)
     End Function
 
     ''' <summary>

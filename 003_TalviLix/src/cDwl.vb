@@ -16,7 +16,7 @@ Public Class cDwl
 
         Dim data() As Byte
         Dim numBytesRead As Integer = 0
-        Dim barValue As Integer
+        Dim totalBytesRead As Integer
 
         _abort = False
 
@@ -66,13 +66,13 @@ Public Class cDwl
 
                 'write the readed Bytes to the hddfile
                 DestFile.Write(data, 0, numBytesRead)
-                barValue += numBytesRead
+                totalBytesRead += numBytesRead
 
                 ' Received bytes are capped at ContentLength so the percentage cannot pass 100.
-                If objWebResp.ContentLength < barValue Then
+                If objWebResp.ContentLength < totalBytesRead Then
                     iCurrentProgressValue = CType(objWebResp.ContentLength, Integer)
                 Else
-                    iCurrentProgressValue = barValue
+                    iCurrentProgressValue = totalBytesRead
                 End If
 
                 'report progress

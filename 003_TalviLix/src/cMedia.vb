@@ -19,7 +19,7 @@ Friend Class cMedia
 
     Public Sub Search(ByVal request As cRequest, ByVal query As String, ByVal what() As String, ByVal media() As String, Optional ByVal offset As Integer = 0)
         ' Short pages unless exactly one kind is requested.
-        Dim shortCount As Boolean = IIf(what.Count = 1, False, True)
+        Dim shortCount As Boolean = what.Count <> 1
         Log.Add("cMedia.Search", request.stopwatchTime, cLog.msgType.information)
         Dim mediac As String
         For Each mediac In media

@@ -464,7 +464,7 @@ Public Class cPlayerEngine
         Get
             ' Reflects the state last seen by the watchdog, so it can lag by up to one 100 ms
             ' tick.
-            Return IIf(Me.PlayState = cPlayer.tPlayState.playing, True, False)
+            Return Me.PlayState = cPlayer.tPlayState.playing
         End Get
     End Property
     ''' <summary>

@@ -703,7 +703,7 @@ Friend Class cPlaylist
         songID = row.Item("song_id")
         ' Ready means the song at rank 1 has status "1". Its ID is returned through songID either
         ' way.
-        Return IIf(row.Item("status") = "1", True, False)
+        Return row.Item("status") = "1"
     End Function
     Public Sub SongWasDownloaded(ByVal songID As String)
         Dim row As Dictionary(Of String, String) = SQL.SQLoneRow(Nothing, "SELECT rank FROM playlist_current WHERE song_id='" & Replace(songID, "'", "''") & "'", True)

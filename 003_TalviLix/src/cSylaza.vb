@@ -558,7 +558,7 @@ Friend Class cSylaza
             poradi = 0
             ' Pinning applies only to the first page. Later pages are plain slices.
             If offset > 0 Then firstAlbumID = ""
-            Dim firstInList As Boolean = If(firstAlbumID = "", True, False)
+            Dim firstInList As Boolean = firstAlbumID = ""
             total = xmlSylaza.<interpreter>.<albums>.Elements.Count
             ' An offset past the end yields an empty data element, while total still holds the
             ' full count.
