@@ -30,7 +30,6 @@ Public Class OptionsWindow
         Dim xStorages As XName
         Dim xStorage As XElement
         Dim xStorage_path, xStorage_id As XName
-        Dim SQLconn As SQLiteConnection
 
         xStorages = XNamespace.Get("").GetName("storage")
         xStorage_id = XNamespace.Get("").GetName("id")
@@ -60,9 +59,7 @@ Public Class OptionsWindow
     Private Sub DatabasesCount()
         Dim xDatabases As XElement
         Dim xDatabase As XElement
-        Dim xTotalSize As XElement
         Dim xStorageId, xTotalSizeId, xStorage As XName
-        Dim SQLconn As SQLiteConnection
 
         xStorage = XNamespace.Get("").GetName("storage")
         xStorageId = XNamespace.Get("").GetName("id")

@@ -151,7 +151,7 @@ Partial Class cLocal
 
         Dim i As Integer = 0
         Dim xElem As XElement
-        Dim xData, xInterpreter, xInterpreterName, xAlbum, xAlbumName As XElement
+        Dim xData As XElement
         Dim ns As XNamespace = XNamespace.Get("")
         Dim ndata As XName = ns.GetName("data")
         Dim ninterpreter As XName = ns.GetName("interpreter")
@@ -181,9 +181,9 @@ Partial Class cLocal
     End Function
 
     Public Function ImportGetInterpreterStructure(ByVal path As String) As XElement
-        Dim pathOrg, pathSplitTemp As String
+        Dim pathOrg As String
         Dim pathSplit() As String
-        Dim xElem, xAlbums, xAlbum As XElement
+        Dim xElem, xAlbum As XElement
         Dim fileCount As Integer
 
         Dim ns As XNamespace = XNamespace.Get("")
@@ -242,7 +242,7 @@ Partial Class cLocal
     Public Function ImportGetAlbumStructure(ByVal path As String) As XElement
         Dim pathOrg, interpreterFolder, interpreterPath As String
         Dim pathSplit() As String
-        Dim xElem, xAlbums, xAlbum As XElement
+        Dim xElem, xAlbum As XElement
         Dim fileCount As Integer
 
         Dim ns As XNamespace = XNamespace.Get("")
