@@ -127,24 +127,24 @@ Module GlobalModule
 
 #Region "Event handlers"
     Private Sub Player_SongChange() Handles Player.SongChange
-        Dim ComList As XElement = _
+        Dim eventXml As XElement = _
             <event name="onTrackChange">
                 <queueid><%= Player.WaitForDWLsongID(0) %></queueid>
             </event>
 
         ' The track's child elements are copied into the event next to queueid.
-        ComList.Add(Player.song.Elements)
+        eventXml.Add(Player.song.Elements)
         'komunikace s klientem
         Try ' odeslání inicializačních dat (hlavně pro GUI)
             ' Failures here are logged as critical. Volume broadcasts swallow their errors
             ' silently.
-            Clients.broadcast(ComList)
+            Clients.broadcast(eventXml)
         Catch ex As Exception
             Log.Add("Player_SongChange", ex.Message, cLog.msgType.critical)
         End Try
     End Sub
     Public Function GetInitData(request As cRequest) As XElement
-        Dim ComList As XElement = <goq>
+        Dim initXml As XElement = <goq>
                                       <request>
                                           <playlist>current</playlist>
                                       </request>
@@ -174,7 +174,7 @@ Module GlobalModule
                                           <hometracks><%= Media.local.HomeScreenData("all", False).Elements %></hometracks>
                                       </responses>
                                   </goq>
-        Return ComList
+        Return initXml
     End Function
     Public Function GetPlaylistInit() As XElement
         Dim pl As XElement
@@ -342,12 +342,12 @@ Module GlobalModule
     End Function
 
     Private Sub Player_VolumeChange(value As Byte) Handles Player.VolumeChange
-        Dim ComList As XElement
-        ComList = <event name="onVolumeChange">
-                      <percent><%= value %></percent>
-                  </event>
+        Dim eventXml As XElement
+        eventXml = <event name="onVolumeChange">
+                       <percent><%= value %></percent>
+                   </event>
         Try ' odeslání nového stavu hlasitosti
-            Clients.broadcast(ComList)
+            Clients.broadcast(eventXml)
         Catch
         End Try
     End Sub
@@ -382,8 +382,8 @@ Module GlobalModule
     End Function
 
     Private Sub WatchDog_Tick(sender As Object, e As System.EventArgs) Handles WatchDog.Tick 'Každou minutu zkontroluje stav připojení k serveru
-        Dim tW As New Threading.Thread(AddressOf _WatchDog_Tick)
-        tW.Start()
+        Dim watchDogThread As New Threading.Thread(AddressOf _WatchDog_Tick)
+        watchDogThread.Start()
     End Sub
     ''' <summary>
     ''' This runs on its own thread for every tick, so the statics are shared by every tick that
@@ -474,15 +474,15 @@ Module GlobalModule
         Try
             ' The format is "key=value|key=value". Each part is split at the first "=", so a value
             ' may itself contain "=". A part with no "=" gets an empty value.
-            Dim spl As String() = Message.Split(New Char() {"|"c})
-            For Each words As String In spl
-                Dim index As Integer = words.IndexOf("=")
+            Dim parts As String() = Message.Split(New Char() {"|"c})
+            For Each part As String In parts
+                Dim index As Integer = part.IndexOf("=")
 
                 If index > -1 Then
-                    key = words.Substring(0, index)
-                    value = words.Substring(index + 1)
+                    key = part.Substring(0, index)
+                    value = part.Substring(index + 1)
                 Else
-                    key = words
+                    key = part
                     value = ""
                 End If
 
@@ -490,8 +490,8 @@ Module GlobalModule
                 ' thread, so several can be played one after another.
                 Select Case key
                     Case "URL"
-                        Dim tW As New Threading.Thread(AddressOf Player.PlayDestination)
-                        tW.Start(value)
+                        Dim playThread As New Threading.Thread(AddressOf Player.PlayDestination)
+                        playThread.Start(value)
                 End Select
             Next
         Catch ex As Exception
@@ -501,14 +501,14 @@ Module GlobalModule
     End Sub
 
     Private Sub Playlist_OnPlaylistChange(ChangeAtPosition As Integer, highlight As Integer) Handles Playlist.OnPlaylistChange
-        Dim ComList As XElement = _
+        Dim eventXml As XElement = _
             <event name="onPlaylistChange">
                 <%= GetPlaylistInit.Elements %>
                 <rank><%= ChangeAtPosition %></rank>
                 <highlight><%= highlight %></highlight>
             </event>
         Try
-            Clients.broadcast(ComList)
+            Clients.broadcast(eventXml)
         Catch ex As Exception
             Log.Add("Playlist_OnPlaylistChange", ex.Message, cLog.msgType.critical)
         End Try

@@ -25,7 +25,7 @@ Class cMiniPlayer
     ''' the same batch are skipped.
     ''' </summary>
     Public Overrides Sub ProcessResponse(xml As System.Xml.Linq.XElement)
-        Dim name As XNamespace = ""
+        Dim ns As XNamespace = ""
 
         Try
             If xml.Name.ToString = "event" Then
@@ -44,14 +44,14 @@ Class cMiniPlayer
 
             Else
                 ' Names are matched with no namespace, so elements in any namespace do not match.
-                For Each e As XElement In xml.Elements(name + "responses").Elements()
+                For Each e As XElement In xml.Elements(ns + "responses").Elements()
                     Select Case e.Name
-                        Case name + "clientinit"
+                        Case ns + "clientinit"
                             MiniPlayerFunctions.ClientInit(e)
 
-                        Case name + "player.setvolume"
-                        Case name + "player.next"
-                        Case name + "player.prev"
+                        Case ns + "player.setvolume"
+                        Case ns + "player.next"
+                        Case ns + "player.prev"
 
                     End Select
                 Next
@@ -78,13 +78,13 @@ Class cMiniPlayer
     End Sub
 
     Public Sub Send(ByVal xml As XElement)
-        Dim name As XNamespace = ""
+        Dim ns As XNamespace = ""
         ' The result has the shape <solsatix><requests>xml</requests></solsatix>.
-        Dim r As New XElement(name + "solsatix")
+        Dim r As New XElement(ns + "solsatix")
         Dim requests, body As XElement
 
 
-        requests = New XElement(name + "requests")
+        requests = New XElement(ns + "requests")
         requests.Add(xml)
 
         r.Add(requests)

@@ -10,13 +10,13 @@ Class cMiniPlayerFunctions
     End Sub
 
     Public Sub onPlayerTick(ByVal xml As XElement)
-        Dim name As XNamespace = ""
+        Dim ns As XNamespace = ""
 
         ' VB's Value on an element sequence reads the first match, or Nothing when there is none.
-        window.l_track_position.Text = Media.local.DurationString(xml.Elements(name + "position").Value)
+        window.l_track_position.Text = Media.local.DurationString(xml.Elements(ns + "position").Value)
 
         ' Any state other than "playing", including a missing element, shows the play button.
-        If xml.Elements(name + "playstate").Value = "playing" Then
+        If xml.Elements(ns + "playstate").Value = "playing" Then
             window.b_play.Visible = False
             window.b_pause.Visible = True
         Else
@@ -26,35 +26,35 @@ Class cMiniPlayerFunctions
     End Sub
 
     Public Sub onTrackChange(ByVal xml As XElement)
-        Dim name As XNamespace = ""
+        Dim ns As XNamespace = ""
 
-        window.l_track_name.Text = xml.Elements(name + "name").Value
-        window.l_track_interpreter.Text = xml.Elements(name + "interpreter").Elements(name + "name").Value
-        _loadCoverImage(xml.Elements(name + "album").Elements(name + "cover").Value)
+        window.l_track_name.Text = xml.Elements(ns + "name").Value
+        window.l_track_interpreter.Text = xml.Elements(ns + "interpreter").Elements(ns + "name").Value
+        _loadCoverImage(xml.Elements(ns + "album").Elements(ns + "cover").Value)
     End Sub
 
     Public Sub ClientInit(ByVal xml As XElement)
-        Dim name As XNamespace = ""
+        Dim ns As XNamespace = ""
 
-        window.l_volume.Text = xml.Elements(name + "player").Elements(name + "volume").Value & "%"
-        window.l_track_name.Text = xml.Elements(name + "player").Elements(name + "track").Elements(name + "name").Value
-        window.l_track_interpreter.Text = xml.Elements(name + "player").Elements(name + "track").Elements(name + "interpreter").Elements(name + "name").Value
-        _loadCoverImage(xml.Elements(name + "player").Elements(name + "track").Elements(name + "album").Elements(name + "cover").Value)
+        window.l_volume.Text = xml.Elements(ns + "player").Elements(ns + "volume").Value & "%"
+        window.l_track_name.Text = xml.Elements(ns + "player").Elements(ns + "track").Elements(ns + "name").Value
+        window.l_track_interpreter.Text = xml.Elements(ns + "player").Elements(ns + "track").Elements(ns + "interpreter").Elements(ns + "name").Value
+        _loadCoverImage(xml.Elements(ns + "player").Elements(ns + "track").Elements(ns + "album").Elements(ns + "cover").Value)
         Try
             ' If the volume is not a number, the error is swallowed and volumeValue keeps its old
             ' value, but the label still shows the raw text.
-            window.volumeValue = Convert.ToInt32(xml.Elements(name + "player").Elements(name + "volume").Value)
+            window.volumeValue = Convert.ToInt32(xml.Elements(ns + "player").Elements(ns + "volume").Value)
         Catch ex As Exception
         End Try
     End Sub
 
     Public Sub onVolumeChange(ByVal xml As XElement)
-        Dim name As XNamespace = ""
+        Dim ns As XNamespace = ""
 
-        window.l_volume.Text = xml.Elements(name + "percent").Value & "%"
+        window.l_volume.Text = xml.Elements(ns + "percent").Value & "%"
         ' There is no Try here, so a non-numeric percent sets the label and then throws into
         ' ProcessResponse.
-        window.volumeValue = Convert.ToInt32(xml.Elements(name + "percent").Value)
+        window.volumeValue = Convert.ToInt32(xml.Elements(ns + "percent").Value)
     End Sub
 
     Private Sub _loadCoverImage(ByVal URL As String)
