@@ -10,8 +10,8 @@
     End Function
     Private Sub Process(ByVal xml As XElement)
         ' Actions with no handler are ignored, and no request is created for them.
-        Dim Execute As Action(Of Object) = Controls.Process(xml.@action)
-        If Execute IsNot Nothing Then
+        Dim handler As Action(Of Object) = Controls.Process(xml.@action)
+        If handler IsNot Nothing Then
             Dim oldREQUEST As cRequest = Nothing
 
             SyncLock RequestList
@@ -31,7 +31,7 @@
                 RequestList.Add(xml.@tag, newREQUEST)
             End SyncLock
 
-            newREQUEST.ThreadAdd(AddressOf ExecuteFce, New With {.fce = Execute, .request = newREQUEST})
+            newREQUEST.ThreadAdd(AddressOf ExecuteFce, New With {.fce = handler, .request = newREQUEST})
 
             ' The old request is torn down on its own thread, so this call does not wait for it.
             If oldREQUEST IsNot Nothing Then oldREQUEST.ThreadAdd(Sub() oldREQUEST.Dispose())
