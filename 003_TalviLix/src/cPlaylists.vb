@@ -179,7 +179,7 @@ Friend Class cPlaylists
         Dim resultType As String
         Dim NOT_ As String
         Dim userFilter As String
-        Dim res As XElement, result As XElement
+        Dim result As XElement
         Dim sqlQuery As String
         Dim rowTemplate As XElement
 
@@ -190,7 +190,7 @@ Friend Class cPlaylists
                                 <count>%count%</count>
                             </playlist>
 
-        res = rowTemplate : result = <data></data>
+        result = <data></data>
 
         If request Is Nothing Then
             userFilter = "user_id>=0"
@@ -213,7 +213,7 @@ Friend Class cPlaylists
                     " AND " & NOT_ & "(NOT synch_in=0 AND NOT ABS(synch_in)=ABS(synch_out))" &
                     " ORDER BY edited DESC LIMIT " & limit
 
-                result.Add(SQLtoXML(NewSQLconnection(), sqlQuery, res.ToString(), True, resultType, Total))
+                result.Add(SQLtoXML(NewSQLconnection(), sqlQuery, rowTemplate.ToString(), True, resultType, Total))
             Next
 
             Return result
